@@ -1,0 +1,99 @@
+Option Strict Off
+Option Explicit On
+
+Module wwFlushing
+	''' <summary>
+	''' Advances the flushing procedure by one page from gPagp. The abort check after the Select can
+	''' override the chosen page.
+	''' </summary>
+	Public Sub wwFlushing_Automa(Optional ByVal intMode As AUTOMA = AUTOMA.none, Optional ByVal intParam As Integer = -1, Optional ByVal intOption As Integer = -1)
+		Dim PagReturn As PAG = -10
+		Static str As String
+		
+		Application.DoEvents()
+		
+		Select Case gPagp
+			' Unlike charge and automatic, a work order here always goes to IUP and never opens
+			' the database first.
+			Case PAG.PELVEBEX
+				gblnPoeSelected = False
+				PagReturn = app_GotoPag(PAG.IUP)
+				gblnPelveBexIntroProc = True
+				
+			Case PAG.STBY, PAG.MENURRR
+				PagReturn = app_GotoPag(PAG.IUP)
+				gstrPhaseProcedure = "PRC_START"
+				Call app_SendIXTEVIOMessageToServerApp(False)
+				
+			Case PAG.IUP
+				If gblnBrowseDbRequest = True Then
+					gPagReturn = PAG.FLUSHING
+					PagReturn = app_GotoPag(PAG.MENUDBASE)
+				Else
+					PagReturn = app_GotoPag(PAG.F00)
+				End If
+				
+			Case PAG.D11, PAG.D21, PAG.MENUDBASE
+				gblnBrowseDbRequest = False
+				gPagReturn = PAG.init
+				PagReturn = app_GotoPag(PAG.IUP)
+				
+				' Database browsing during a work order resumes at F00 instead of returning to
+				' IUP.
+				If gblnPelveBexProcedureDb = True Or gblnPelveBexAnalisiDb = True Then
+					PagReturn = app_GotoPag(PAG.F00)
+					gblnPelveBexIntroProc = False
+				End If
+				
+			Case PAG.F00
+				PagReturn = app_GotoPag(PAG.ESI)
+				
+			Case PAG.ESI
+				gblnIXTEVIOTask = False
+				Call app_AggiornaReport(PAG.FLUSHING)
+				If gblnAsanetProcedure = True Then
+					PagReturn = app_GotoPag(PAG.ASANET)
+				Else
+					PagReturn = app_GotoPag(PAG.STBY)
+				End If
+				
+				If gblnPelveBexProcedurePDF = True Then
+					PagReturn = app_GotoPag(PAG.PELVEBEX)
+				Else
+					PagReturn = app_GotoPag(PAG.STBY)
+				End If
+				
+		End Select
+		
+		
+		' Runs after the page step, so an abort wins over any page chosen above.
+		If gblnAbortUser = True Or gblnAbortProc = True Then
+			gstrPhaseProcedure = "PRC_ABORT"
+			Call app_SendIXTEVIOMessageToServerApp(False)
+			
+			gblnIXTEVIOTask = False
+			
+			If gblnAsanetProcedure = True Then
+				gblnAsanetProcedure = False
+				
+				' Tells the remote service the order stopped, sent as "<ordine>;STOP".
+				Call ce_SendEventData(CStr(AsanetRunningService.ordine & ";STOP"))
+				PagReturn = app_GotoPag(PAG.ASANET)
+                
+			ElseIf gblnPelveBexProcedurePDF = True Then 
+				gblnAbortUser = False
+				gblnAbortProc = False
+				gblnPelveBexProcedureCanceled = True
+				PagReturn = app_GotoPag(PAG.PELVEBEX)
+				
+			Else
+				PagReturn = app_GotoPag(PAG.STBY)
+			End If
+			
+		End If
+		
+		Call app_StartPag(gPag, -1, PagReturn)
+		
+	End Sub
+	
+End Module

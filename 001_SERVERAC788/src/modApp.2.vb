@@ -12,7 +12,7 @@ Imports Microsoft.Win32
 
 
 
-Module modApp
+Partial Module modApp
 
 
 #Region "AC788"
@@ -84,9 +84,6 @@ Module modApp
     ' *************** MESSAGGI FOR AC_EU
     ' **************************************
 
-    Public guiIdMsg_Ac_Eu_Value As UInt32
-    Public guiIdMsg_Ac_Eu_Keyb As UInt32
-    Public guiIdMsg_Ac_Eu_Logic As UInt32
 
     ' **************************************
     ' *************** COSTANTI 
@@ -148,12 +145,6 @@ Module modApp
 
     Public Const WM_SETTINGCHANGE As Int64 = &H1AL
 
-    Public Declare Function EnableWindow Lib "coredll.dll" ( _
-       ByVal hwnd As IntPtr, _
-       ByVal bEnable As Boolean) As Boolean
-
-    Declare Function ShowWindow Lib "coredll.dll" (ByVal _
-    hwnd As IntPtr, ByVal bEnable As Integer) As Boolean
 
 
     Declare Function CreateFile Lib "coredll" (ByVal lpFileName As String, _
@@ -216,15 +207,6 @@ Module modApp
     Public Function ReleaseDC(ByVal hWnd As IntPtr, ByVal hDC As IntPtr) As Int32
     End Function
     Public Const SRCCOPY As UInt32 = &HCC0020UI
-    ''' <summary>
-    ''' The field order and sizes must match the native structure passed with WM_COPYDATA.
-    ''' </summary>
-    Structure COPYDATASTRUCT
-        Dim dwData As Int32
-        Dim cbData As Int32
-        Dim lpData As IntPtr
-    End Structure
-
     Public Const WM_COPYDATA As Int32 = &H4A
     Declare Sub keybd_event Lib "coredll.dll" (ByVal bVk As Byte, ByVal bScan As Byte, ByVal dwFlags As Int32, ByVal dwExtraInfo As Int32)
 

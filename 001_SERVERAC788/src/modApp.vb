@@ -4,7 +4,7 @@ Option Strict On
 ''' <summary>
 ''' Native coredll.dll imports and Win32 constants shared by the whole server.
 ''' </summary>
-Public Module modApp
+Public Partial Module modApp
 
     ' CONTROL PANEL SETTING
 
@@ -32,7 +32,6 @@ Public Module modApp
 
 
     ' MESSAGGES
-    Public Const WM_COPYDATA = &H4A&
     ''' <summary>
     ''' Private window messages start at this value.
     ''' </summary>
@@ -56,7 +55,6 @@ Public Module modApp
 
 
     ' SEND MESSAGES
-    Public Declare Function PostMessage Lib "coredll.dll" Alias "PostMessageW" (ByVal hWnd As Int32, ByVal Msg As Int32, ByVal wParam As Int32, ByVal lParam As Int32) As Int32
     ''' <summary>
     ''' SendMessage waits until the target window has processed the message; PostMessage only queues
     ''' it and returns.
@@ -80,8 +78,6 @@ Public Module modApp
     Public guiIdMsg_Ac_Eu_Keyb As UInt32
     Public guiIdMsg_Ac_Eu_Logic As UInt32
 
-    'REGISTER MESSAGE hANDLER
-    Public Declare Function ce_RegisterWindowMessage Lib "coredll.dll" Alias "RegisterWindowMessageW" (ByVal lpName As String) As UInt32
 
 #End Region
     'DELL4100 keyboard

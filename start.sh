@@ -1,0 +1,36 @@
+#!/usr/bin/env bash
+# Lays out the unit folder (the CE file system of the A/C service unit) with the built programs and
+# the stand-ins, then starts one program in it:  ./start.sh app | server | updater | unit
+#   unit     only lays the unit out.   UNIT=<folder> picks another unit folder (default ./unit).
+# Build first: make -C stubs/native && dotnet build AC788.sln
+set -e
+here=$(cd "$(dirname "$0")" && pwd)
+unit=$(mkdir -p "${UNIT:-$here/unit}" && cd "${UNIT:-$here/unit}" && pwd)
+cfg=${CONFIGURATION:-Debug}
+out() { echo "$here/$1/bin/$cfg/net48"; }
+
+mkdir -p "$unit"/NANDFlash/ac "$unit"/SDMemory/{i,u,r,db,Reports} "$unit"/Server "$unit"/Windows
+# CE system folder: the OS version file, the native stand-ins and the Compact Framework stand-in.
+[ -f "$unit/Windows/osversion" ] || printf 'WinCE 6.00\r\nOS 1.0.0\r\n' > "$unit/Windows/osversion"
+cp -f "$here"/stubs/native/lib*.so "$unit/Windows/" 2>/dev/null || true
+cp -f "$(out stubs/Microsoft.WindowsCE.Forms)"/Microsoft.WindowsCE.Forms.dll "$unit/Windows/"
+# The programs where the unit keeps them: the app and the server in the flash, the updater on the SD card.
+cp -f "$(out 001_SERVERAC788/src)"/SERVER_AC788.exe "$unit/NANDFlash/ac/"
+[ -f "$(out 003_AC788app/src)/AC788app.exe" ] && cp -f "$(out 003_AC788app/src)"/*.{exe,dll} "$unit/NANDFlash/ac/"
+[ -f "$(out 002_updAC788/src)/updAC788.exe" ] && cp -f "$(out 002_updAC788/src)"/*.{exe,dll} "$unit/SDMemory/"
+
+export LD_LIBRARY_PATH="$unit/Windows${LD_LIBRARY_PATH:+:$LD_LIBRARY_PATH}"
+export MONO_PATH="$unit/Windows${MONO_PATH:+:$MONO_PATH}"
+export MONO_IOMAP=all CE_ROOT="$unit"
+[ -f "$unit/Windows/libcefs.so" ] && export LD_PRELOAD="$unit/Windows/libcefs.so${LD_PRELOAD:+:$LD_PRELOAD}"
+
+case "$1" in
+  app) exe=NANDFlash/ac/AC788app.exe ;;
+  server) exe=NANDFlash/ac/SERVER_AC788.exe ;;
+  updater) exe=SDMemory/updAC788.exe ;;
+  unit) exit 0 ;;
+  *) echo "usage: $0 app|server|updater|unit" >&2; exit 2 ;;
+esac
+cd "$unit"
+if [ -z "$DISPLAY" ]; then exec xvfb-run -a -s "-screen 0 1024x768x24" mono "$exe"; fi
+exec mono "$exe"

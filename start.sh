@@ -1,7 +1,8 @@
 #!/usr/bin/env bash
 # Lays out the unit folder (the CE file system of the A/C service unit) with the built programs and
-# the stand-ins, then starts one program in it:  ./start.sh app | server | updater | unit
-#   unit     only lays the unit out.   UNIT=<folder> picks another unit folder (default ./unit).
+# the stand-ins, then starts one program in it:  ./start.sh app | server | updater | unit | exec CMD..
+#   unit     only lays the unit out;  exec runs CMD in it.  UNIT=<folder> picks another unit folder
+#   (default ./unit).
 # Build first: make -C stubs/native && dotnet build AC788.sln
 set -e
 here=$(cd "$(dirname "$0")" && pwd)
@@ -13,6 +14,8 @@ mkdir -p "$unit"/NANDFlash/ac "$unit"/SDMemory/{i,u,r,db,Reports} "$unit"/Server
 # CE system folder: the OS version file, the native stand-ins and the Compact Framework stand-in.
 [ -f "$unit/Windows/osversion" ] || printf 'WinCE 6.00\r\nOS 1.0.0\r\n' > "$unit/Windows/osversion"
 cp -f "$here"/stubs/native/lib*.so "$unit/Windows/" 2>/dev/null || true
+# The unit's registry (Mono keeps it in files): the Ethernet adapter's key the network setup writes.
+mkdir -p "$unit/Windows/registry/LocalMachine/comm/fec1/parms/tcpip"
 cp -f "$(out stubs/Microsoft.WindowsCE.Forms)"/Microsoft.WindowsCE.Forms.dll "$unit/Windows/"
 # The programs where the unit keeps them: the app and the server in the flash, the updater on the SD card.
 cp -f "$(out 001_SERVERAC788/src)"/SERVER_AC788.exe "$unit/NANDFlash/ac/"
@@ -21,7 +24,7 @@ cp -f "$(out 001_SERVERAC788/src)"/SERVER_AC788.exe "$unit/NANDFlash/ac/"
 
 export LD_LIBRARY_PATH="$unit/Windows${LD_LIBRARY_PATH:+:$LD_LIBRARY_PATH}"
 export MONO_PATH="$unit/Windows${MONO_PATH:+:$MONO_PATH}"
-export MONO_IOMAP=all CE_ROOT="$unit"
+export MONO_IOMAP=all CE_ROOT="$unit" MONO_REGISTRY_PATH="$unit/Windows/registry"
 [ -f "$unit/Windows/libcefs.so" ] && export LD_PRELOAD="$unit/Windows/libcefs.so${LD_PRELOAD:+:$LD_PRELOAD}"
 
 case "$1" in
@@ -29,6 +32,7 @@ case "$1" in
   server) exe=NANDFlash/ac/SERVER_AC788.exe ;;
   updater) exe=SDMemory/updAC788.exe ;;
   unit) exit 0 ;;
+  exec) shift; cd "$unit"; exec "$@" ;;   # any command in the unit's environment (the tests)
   *) echo "usage: $0 app|server|updater|unit" >&2; exit 2 ;;
 esac
 cd "$unit"

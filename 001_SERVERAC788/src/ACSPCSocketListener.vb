@@ -7,17 +7,27 @@ Imports System.Threading
 ''' <summary>
 ''' TCP listener of the ACSPC tool (found through the UDP 3014 discovery). It speaks the same
 ''' command protocol as the Interface listener: each accepted client is read by
-''' AsynchronousSocketListener.ReadCallback. Listener, client socket, flags and keep-alive timer
-''' are its own.
+''' AsynchronousSocketListener.ReadCallback, which keeps the session flags (keep-alive, download)
+''' and drops a silent keep-alive client on its own timer; the flags here read those. Listener and
+''' client socket are its own; it keeps accepting, so a client may follow one that left.
 ''' </summary>
 Class ACSPCSocketListener
     Public Shared listener As Socket
     Private Const PORT As Integer = 4017
     Public Shared handler As Socket
-    Public Shared blnKAInterface As Boolean = False
-    Public Shared blnComunicationAppDownload As Boolean = False
     Public Shared WithEvents tmrKAInterface As System.Windows.Forms.Timer
-    Private Shared count_no_comunication As Integer = 0
+
+    Public Shared ReadOnly Property blnKAInterface As Boolean
+        Get
+            Return AsynchronousSocketListener.blnKAInterface
+        End Get
+    End Property
+
+    Public Shared ReadOnly Property blnComunicationAppDownload As Boolean
+        Get
+            Return AsynchronousSocketListener.blnComunicationAppDownload
+        End Get
+    End Property
 
     Public Shared Sub LaunchListeningInterface()
         Dim t As New Thread(AddressOf ACSPCSocketListener.StartListening_Interface)
@@ -41,30 +51,15 @@ Class ACSPCSocketListener
 
     Public Shared Sub AcceptCallback(ByVal ar As IAsyncResult)
         Try
-            handler = CType(ar.AsyncState, Socket).EndAccept(ar)
-            blnKAInterface = False
-            blnComunicationAppDownload = False
-            count_no_comunication = 0
+            Dim l As Socket = CType(ar.AsyncState, Socket)
+            handler = l.EndAccept(ar)
+            l.BeginAccept(New AsyncCallback(AddressOf AcceptCallback), l)
             Dim state As New StateObject
             state.workSocket = handler
             handler.BeginReceive(state.buffer, 0, StateObject.BufferSize, 0, New AsyncCallback(AddressOf AsynchronousSocketListener.ReadCallback), state)
         Catch e As Exception
             Console.WriteLine(e.ToString())
         End Try
-    End Sub
-
-    Private Shared Sub tmrKAInterface_Tick(ByVal sender As Object, ByVal e As System.EventArgs) Handles tmrKAInterface.Tick
-        If blnKAInterface = True And handler IsNot Nothing Then
-            count_no_comunication += 1
-            If count_no_comunication > 20 Then
-                If handler.Connected Then handler.Shutdown(SocketShutdown.Both)
-                handler.Close()
-                handler = Nothing
-                count_no_comunication = 0
-                blnKAInterface = False
-                LaunchListeningInterface()
-            End If
-        End If
     End Sub
 
 End Class

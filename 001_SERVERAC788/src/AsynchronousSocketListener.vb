@@ -67,6 +67,7 @@ Class AsynchronousSocketListener
         Dim localEndPoint As New IPEndPoint(localip, PORT)
 
         ' Create a TCP/IP socket.
+        If Not listener Is Nothing Then listener.Close()
         listener = New Socket(AddressFamily.InterNetwork, _
             SocketType.Stream, ProtocolType.Tcp)
 
@@ -103,7 +104,7 @@ Class AsynchronousSocketListener
 
                 ' Get the socket that handles the client request.
                 Dim listener As Socket = CType(ar.AsyncState, Socket)
-                If listener.Connected = False Then
+                If listener.IsBound = False Then
                     gstrDebug = "AcceptCallback Sub: listener NOT connected"
                     Exit Sub
                 End If

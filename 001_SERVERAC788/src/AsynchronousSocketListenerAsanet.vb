@@ -77,6 +77,7 @@ Class AsynchronousSocketListenerAsanet
         Dim localEndPointAsanet As New IPEndPoint(ipAddressAsanet, PORT_TCP_COMUNICATION)
 
         ' Create a TCP/IP socket.
+        If listenerAsanet IsNot Nothing Then listenerAsanet.Close()
         listenerAsanet = New Socket(AddressFamily.InterNetwork, SocketType.Stream, ProtocolType.Tcp)
 
         Try
@@ -112,7 +113,7 @@ Class AsynchronousSocketListenerAsanet
 
             ' Get the socket that handles the client request.
             Dim listenerAsanet As Socket = CType(ar.AsyncState, Socket)
-            If (Not listenerAsanet.Connected) Then
+            If (Not listenerAsanet.IsBound) Then
                 Exit Sub
             End If
             Dim handlerAsanet As Socket = listenerAsanet.EndAccept(ar)

@@ -210,6 +210,7 @@ Partial Module modApp
     Public Const WM_COPYDATA As Int32 = &H4A
     Declare Sub keybd_event Lib "coredll.dll" (ByVal bVk As Byte, ByVal bScan As Byte, ByVal dwFlags As Int32, ByVal dwExtraInfo As Int32)
 
+    Private Declare Function settimeofday Lib "libc" (ByVal tv() As Long, ByVal tz As IntPtr) As Integer
     Declare Function GetAsyncKeyState Lib "coredll" (ByVal vkey As Integer) As Short
     Declare Function GetKeyState Lib "coredll" (ByVal vkey As Integer) As Short
 
@@ -954,9 +955,9 @@ Partial Module modApp
                 ' passes them, but the constructor throws and False is returned. Seconds are
                 ' always 0.
                 d = New DateTime(intyy, intmo, intdd, inthh, intmm, intss)
-                ' The date is set before the time, and both change the device clock.
-                Today = d.Date
-                TimeOfDay = d
+                ' The device clock is set through the C library: the framework's Today and
+                ' TimeOfDay setters are not supported on this platform.
+                SetDateTime = settimeofday({New DateTimeOffset(d).ToUnixTimeSeconds(), 0}, IntPtr.Zero) = 0
             Catch
                 SetDateTime = False
             End Try

@@ -250,7 +250,7 @@ Partial Public Class frmMain
         Me.MaximizeBox = False
         Me.MinimizeBox = False
         Me.Name = "frmMain"
-        Me.Text = "AC788 PRO"
+        Me.Text = "AC788PRO"
         Me.pnlMsgBox.ResumeLayout(False)
         Me.ResumeLayout(False)
 

@@ -13,7 +13,7 @@ Module modCe
     ' --- Funzioni diverse ------------------------------------------------------
 
     Private Structure COPYDATASTRUCT
-        Public dwData As Integer
+        Public dwData As IntPtr
         Public cbData As Integer
         Public lpData As IntPtr
     End Structure
@@ -43,7 +43,7 @@ Module modCe
     Private Declare Function LocalAlloc Lib "coredll.dll" (ByVal uFlags As Integer, ByVal uBytes As Integer) As IntPtr
     Private Declare Function LocalFree Lib "coredll.dll" (ByVal hMem As IntPtr) As IntPtr
 
-    Private Declare Function FindWindow Lib "coredll.dll" (ByVal className As String, ByVal windowName As String) As IntPtr
+    Private Declare Function FindWindow Lib "coredll.dll" (<MarshalAs(UnmanagedType.LPStr)> ByVal className As String, ByVal windowName As String) As IntPtr
     Private Declare Function SetForegroundWindow Lib "coredll.dll" (ByVal hWnd As IntPtr) As Boolean
     Private Declare Function SendMessage Lib "coredll.dll" (ByVal hWnd As IntPtr, ByVal Msg As Integer, ByVal wParam As IntPtr, ByRef lParam As COPYDATASTRUCT) As Boolean
     Private Declare Function PostMessage Lib "coredll.dll" (ByVal hWnd As IntPtr, ByVal Msg As Integer, ByVal wParam As IntPtr, ByRef lParam As COPYDATASTRUCT) As Boolean
@@ -60,7 +60,7 @@ Module modCe
     Public Declare Function RemoveFontResource Lib "coredll.dll" (ByVal lpName As String) As Integer
 
     '--- Windows CE Winapi for FullScreen ----
-    Private Declare Function FindWindowW Lib "coredll.dll" (ByVal lpClassName As String, ByVal lpWindowName As String) As IntPtr
+    Private Declare Function FindWindowW Lib "coredll.dll" (ByVal lpClassName As String, <MarshalAs(UnmanagedType.LPStr)> ByVal lpWindowName As String) As IntPtr
     Private Declare Function MoveWindow Lib "coredll.dll" (ByVal hWnd As IntPtr, ByVal X As Integer, ByVal Y As Integer, ByVal nWidth As Integer, ByVal nHeight As Integer, ByVal bRepaint As Integer) As Integer
     Private Declare Function SetRect Lib "coredll.dll" (ByRef lprc As RECT, ByVal xLeft As Integer, ByVal yTop As Integer, ByVal xRight As Integer, ByVal yBottom As Integer) As Integer
 
@@ -89,7 +89,7 @@ Module modCe
 
     ' --- Powermanagemant --------------------------------------------------------
 
-    Public Declare Function SetSystemPowerState Lib "coredll.dll" (ByVal StrState As String, ByVal StateFlag As EXITFLAG, ByVal Opt As EXITFLAG_OPTION) As Integer
+    Public Declare Function SetSystemPowerState Lib "coredll.dll" (<MarshalAs(UnmanagedType.LPStr)> ByVal StrState As String, ByVal StateFlag As EXITFLAG, ByVal Opt As EXITFLAG_OPTION) As Integer
 
     Public Enum EXITFLAG As Integer
         POWER_STATE_ON = &H10000

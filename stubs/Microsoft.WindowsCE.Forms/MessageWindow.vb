@@ -19,7 +19,7 @@ Namespace Microsoft.WindowsCE.Forms
         Private Delegate Function WndCallback(ByVal hwnd As IntPtr, ByVal msg As Integer, ByVal wParam As IntPtr, ByVal lParam As IntPtr, ByVal sync As Integer) As IntPtr
 
         <DllImport("coredll.dll", CallingConvention:=CallingConvention.Cdecl)>
-        Private Shared Function CeMsgWindowCreate(ByVal cb As WndCallback) As IntPtr
+        Private Shared Function CeMsgWindowCreate(ByVal cb As WndCallback, ByVal xwindow As IntPtr) As IntPtr
         End Function
         <DllImport("coredll.dll", CallingConvention:=CallingConvention.Cdecl)>
         Private Shared Sub CeMsgWindowSetText(ByVal hwnd As IntPtr, ByVal text As String)
@@ -36,9 +36,8 @@ Namespace Microsoft.WindowsCE.Forms
         Public Sub New()
             mOwner = New Control()
             mOwner.CreateControl()
-            Dim h As IntPtr = mOwner.Handle
             mCallback = AddressOf Deliver
-            mHwnd = CeMsgWindowCreate(mCallback)
+            mHwnd = CeMsgWindowCreate(mCallback, mOwner.Handle)
         End Sub
 
         Public ReadOnly Property Hwnd() As IntPtr
@@ -57,15 +56,19 @@ Namespace Microsoft.WindowsCE.Forms
             End Set
         End Property
 
-        ' Called by the coredll stand-in from any thread: a sent message waits for WndProc and
-        ' returns its Result, a posted one is queued to the window's thread.
+        ' Called by the coredll stand-in from any thread: a sent message waits for WndProc (at most
+        ' as long as the sender waits) and returns its Result, a posted one is queued to the window's
+        ' thread. Nothing may be thrown back into native code.
         Private Function Deliver(ByVal hwnd As IntPtr, ByVal msg As Integer, ByVal wParam As IntPtr, ByVal lParam As IntPtr, ByVal sync As Integer) As IntPtr
             Dim m As New Message With {.HWnd = hwnd, .Msg = msg, .WParam = wParam, .LParam = lParam}
-            If mOwner.IsDisposed Then Return IntPtr.Zero
-            If sync <> 0 Then
-                Return CType(mOwner.Invoke(New Func(Of Message, IntPtr)(AddressOf Dispatch), m), IntPtr)
-            End If
-            mOwner.BeginInvoke(New Func(Of Message, IntPtr)(AddressOf Dispatch), m)
+            Try
+                If mOwner.IsDisposed Then Return IntPtr.Zero
+                If sync <> 0 AndAlso Not mOwner.InvokeRequired Then Return Dispatch(m)
+                Dim r As IAsyncResult = mOwner.BeginInvoke(New Func(Of Message, IntPtr)(AddressOf Dispatch), m)
+                If sync <> 0 AndAlso r.AsyncWaitHandle.WaitOne(10000) Then Return CType(mOwner.EndInvoke(r), IntPtr)
+            Catch ex As Exception
+                Console.Error.WriteLine(ex)
+            End Try
             Return IntPtr.Zero
         End Function
 

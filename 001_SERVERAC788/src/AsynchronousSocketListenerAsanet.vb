@@ -300,11 +300,9 @@ Class AsynchronousSocketListenerAsanet
 
                         End Select
 
-                    End If
-
 
                     'Procedura ricezione invio file di trasmissione richiesti
-                    If (content.StartsWith("AC788#W#")) Then ' indica che e' un comando
+                    ElseIf (content.StartsWith("AC788#W#")) Then ' indica che e' un comando
                         arraySplit = content.Split("#")
 
                         ' Form a String

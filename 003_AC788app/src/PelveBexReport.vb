@@ -105,10 +105,10 @@ Public Class PelveBexReport
                 .Subject = "AC report for PelveBex" : .Title = repTitle
             End With
 
-            Dim font2 As New XFont("Helvetica", 10, XFontStyle.Regular)
-            Dim headerFont As New XFont("Helvetica", 24, XFontStyle.Regular)
-            Dim dataFont As New XFont("Helvetica", 10, XFontStyle.Bold)
-            Dim dataFont8 As New XFont("Helvetica", 8, XFontStyle.Regular)
+            Dim font2 As New XFont("Helvetica", 10, XFontStyleEx.Regular)
+            Dim headerFont As New XFont("Helvetica", 24, XFontStyleEx.Regular)
+            Dim dataFont As New XFont("Helvetica", 10, XFontStyleEx.Bold)
+            Dim dataFont8 As New XFont("Helvetica", 8, XFontStyleEx.Regular)
 
             ' Create an empty page
             Dim page As PdfPage = document.AddPage()

@@ -337,7 +337,7 @@ Partial Public Class frmMain
             blnFirst = False
             Me.BackColor = gColBackground
             gBruBack = New SolidBrush(gColBackground)
-            Call wStby_Automa(AUTOMA.GOTOSTS, STS.STATUS, -1)
+            Call wStby_Automa(AUTOMA.GOTOSTS, STSMAIN.okpaint, -1)
         End If
 
         If gblnShipMode Then

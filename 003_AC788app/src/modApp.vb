@@ -302,6 +302,63 @@ Module modApp
         IOMESSAGE = 4
     End Enum
 
+    ' The names some pages give the AUTOMA modes, and the -1 "none" of their parameters.
+    Public Enum AUTOMA_MODE
+        OUT2IN_TRIGGER = AUTOMA.none
+        OUT2IN_INIT = AUTOMA.INIT
+        OUT2IN_SETSTS = AUTOMA.GOTOSTS
+        OUT2IN_KEY = AUTOMA.KEYPC
+        IO2APP_MSG = AUTOMA.IOMESSAGE
+    End Enum
+    Public Enum AUTOMA_CMD
+        RUN = AUTOMA.none
+        INIT = AUTOMA.INIT
+        SET_STATUS = AUTOMA.GOTOSTS
+        USERINPUT = AUTOMA.KEYPC
+        MSGIO = AUTOMA.IOMESSAGE
+    End Enum
+    Public Enum Enuappstsmode
+        idle = AUTOMA.none
+        gotosts = AUTOMA.INIT
+        gotosts_ret = AUTOMA.GOTOSTS
+        gotosts_message = AUTOMA.KEYPC
+        gotosts_evento = AUTOMA.IOMESSAGE
+    End Enum
+    Public Enum umod
+        initonly = AUTOMA.INIT
+        forcests = AUTOMA.GOTOSTS
+        sendmsg = AUTOMA.KEYPC
+        sendinputmsg = AUTOMA.IOMESSAGE
+    End Enum
+    Public Enum PAG_WFI
+        NOP = AUTOMA.none
+        INIT = AUTOMA.INIT
+        EXEC = AUTOMA.GOTOSTS
+    End Enum
+    Public Enum WFI_ITM
+        NOP = -1
+        USERINPUT = AUTOMA.KEYPC
+    End Enum
+    Public Enum WFI_OPT
+        NOP = -1
+    End Enum
+    Public Enum IO_MSG
+        TOKEN = AUTOMA.IOMESSAGE
+    End Enum
+    Public Enum AUTOMA_OLDSTS
+        excp = -2
+    End Enum
+    Public Const AUTOMA_CLEAR As Integer = AUTOMA.none
+    Public Const AUTOMA_INIT As Integer = AUTOMA.INIT
+    Public Const AUTOMA_SETSTS As Integer = AUTOMA.GOTOSTS
+    Public Const AUTOMA_SENDKEY As Integer = AUTOMA.KEYPC
+    Public Const AUTOMA_SENDMSG As Integer = AUTOMA.IOMESSAGE
+    Public Const AUTOMA_EXIT As Integer = -1
+    Public Const PARAM_NONE As Integer = -1
+    Public Const INT_NULL As Integer = -1
+    Public Const TYP_NULL As Integer = -1
+    Public Const INVALIDO As Integer = -1
+
     Public gstrSerialNumber As String
     Public gstrSerialNumber_display As String
     Public gNow As Date
@@ -360,7 +417,7 @@ Module modApp
 #End Region
 
 
-    Public Sub app_StartPag(ByVal dapag As Integer, ByVal mode As Integer, ByVal intparam As Integer)
+    Public Sub app_StartPag(ByVal dapag As Integer, Optional ByVal mode As Integer = -1, Optional ByVal intparam As Integer = -1)
         ' Only mode -1 is handled; other modes do nothing. Source pages 0 and 89 also clear the
         ' abort flags. intparam is converted to PAG implicitly.
         Select Case mode
@@ -383,6 +440,85 @@ Module modApp
         End Select
     End Sub
 
+
+    ''' <summary>
+    ''' Hands mode, parameter and option to the automa of the current page gPag. A page that no
+    ''' module serves (init, UL0, BLUETOOTH) gets nothing.
+    ''' </summary>
+    Public Sub app_LanciaAutoma(ByVal intMode As AUTOMA, ByVal intParam As Integer, ByVal intOption As Integer)
+        Select Case gPag
+            Case PAG.STBY : wStby_Automa(intMode, intParam, intOption)
+            Case PAG.MENUMAIN, PAG.MENUSETUP, PAG.MENUFUNCTIONS, PAG.MENUUPDATE, PAG.MENURRR, PAG.MENUREPORTS, _
+                 PAG.MENUDBASE, PAG.MENUSERVICE, PAG.MENUTARATURE, PAG.MENUPRODUCTION, PAG.MENUDBPERSONALE, _
+                 PAG.MENUTESTFINALI, PAG.MENUBLUETOOTH, PAG.MENUETHERNET, PAG.MENUDEVELOPMENT, PAG.MENUWIFI, _
+                 PAG.MENUNETWORKINFO
+                wMenu_Automa(intMode, intParam, intOption)
+            Case PAG.RECUPERO : wwRecovery_Automa(intMode, intParam, intOption)
+            Case PAG.VUOTO : wwVacuum_Automa(intMode, intParam, intOption)
+            Case PAG.CARICA : wwCharge_Automa(intMode, intParam, intOption)
+            Case PAG.AUTOMATICA : wwAutomatic_Automa(intMode, intParam, intOption)
+            Case PAG.FLUSHING : wwFlushing_Automa(intMode, intParam, intOption)
+            Case PAG.DIAGNOSI : wwDiagnosi_Automa(intMode, intParam, intOption)
+            Case PAG.INSTALL : wwInstall_Automa(intMode, intParam, intOption)
+            Case PAG.PRODUCTIONTEST1 : wwProductionTest1_Automa(intMode, intParam, intOption)
+            Case PAG.PRODUCTIONTEST2 : wwProductionTest2_Automa(intMode, intParam, intOption)
+            Case PAG.PRODUCTIONTEST3 : wwProductionTest3_Automa(intMode, intParam, intOption)
+            Case PAG.R00 : wRecupero_Automa(intMode, intParam, intOption)
+            Case PAG.V00 : wVacuum_Automa(intMode, intParam, intOption)
+            Case PAG.C00 : wCarica_Automa(intMode, intParam, intOption)
+            Case PAG.A00 : wAutomatica_Automa(intMode, intParam, intOption)
+            Case PAG.F00 : wFlush_Automa(intMode, intParam, intOption)
+            Case PAG.SCA : wScaricoOlio_Automa(intMode, intParam, intOption)
+            Case PAG.AIR : wAirPurge_Automa(intMode, intParam, intOption)
+            Case PAG.IUP : wIntroproc_Automa(intMode, intParam, intOption)
+            Case PAG.ESI : wEsiti_Automa(intMode, intParam, intOption)
+            Case PAG.HF0 : wHoseFlush_Automa(intMode, intParam, intOption)
+            Case PAG.U10 : wTestPressioni_Automa(intMode, intParam, intOption)
+            Case PAG.U22 : uDiagnosi_Automa(intMode, intParam, intOption)
+            Case PAG.U30 : wTankRefill_Automa(intMode, intParam, intOption)
+            Case PAG.U50 : wTaratureVeloci_Automa(intMode, intParam, intOption)
+            Case PAG.U64 : uReports_Automa(intMode, intParam, intOption)
+            Case PAG.U80 : wChangeVacuumOil_Automa(intMode, intParam, intOption)
+            Case PAG.U90 : wReplaceFilter_Automa(intMode, intParam, intOption)
+            Case PAG.I10 : uLingue_Automa(intMode, intParam, intOption)
+            Case PAG.I20 : uDataOra_Automa(intMode, intParam, intOption)
+            Case PAG.I30 : uMetrica_Automa(intMode, intParam, intOption)
+            Case PAG.I50 : uAnagrafica_Automa(intMode, intParam, intOption)
+            Case PAG.I60 : uAbilitazioni_Automa(intMode, intParam, intOption)
+            Case PAG.I70 : uSerialN_Automa(intMode, intParam, intOption)
+            Case PAG.I80 : uLanConfig_Automa(intMode, intParam, intOption)
+            Case PAG.D11 : wDbase_Automa(intMode, intParam, intOption)
+            Case PAG.D21, PAG.D22, PAG.D23 : uDbaseP_Automa(intMode, intParam, intOption)
+            Case PAG.S50 : wTestElio_Automa(intMode, intParam, intOption)
+            Case PAG.S60 : uStazione_Automa(intMode, intParam, intOption)
+            Case PAG.S70 : wScaricoOlioManuale_Automa(intMode, intParam, intOption)
+            Case PAG.CF0 : wCollaudi_Automa(intMode, intParam, intOption)
+            Case PAG.T10, PAG.T20, PAG.T30, PAG.T40 : wTaratureTXX_Automa(intMode, intParam, intOption)
+            Case PAG.T50, PAG.T60 : wTaratureTemperatura_Automa(intMode, intParam, intOption)
+            Case PAG.TT0 : wSetTankTare_Automa(intMode, intParam, intOption)
+            Case PAG.CC0 : wCalibrationCheck_Automa(intMode, intParam, intOption)
+            Case PAG.VERSION : uVersioni_Automa(intMode, intParam, intOption)
+            Case PAG.COUNTERS : uContatori_Automa(intMode, intParam, intOption)
+            Case PAG.GESTIONEREFRIGERANTE : uGestioneRefrigerante_Automa(intMode, intParam, intOption)
+            Case PAG.KEYPAD : uKeypad_Automa(intMode, intParam, intOption)
+            Case PAG.DISPLAY : uDisplay_Automa(intMode, intParam, intOption)
+            Case PAG.BRAND : uBrand_Automa(intMode, intParam, intOption)
+            Case PAG.INTEST : wTestIn_Automa(intMode, intParam, intOption)
+            Case PAG.OUTTEST : wTestOut_Automa(intMode, intParam, intOption)
+            Case PAG.SERVICEDISPLAY : wServiceDisplay_Automa(intMode, intParam, intOption)
+            Case PAG.BOARDTEST : wBoardTest_Automa(intMode, intParam, intOption)
+            Case PAG.SNAPSHOT : wSnapshot_Automa(intMode, intParam, intOption)
+            Case PAG.MANUALAIRPURGE : wManualAirPurge_Automa(intMode, intParam, intOption)
+            Case PAG.INSTALLVALIDATION : wInstallValidation_Automa(intMode, intParam, intOption)
+            Case PAG.CHP : wCompressorHpCycleTest_Automa(intMode, intParam, intOption)
+            Case PAG.PRINTERTEST : wPrinterTest_Automa(intMode, intParam, intOption)
+            Case PAG.WIFI : uWiFi_Automa(intMode, intParam, intOption)
+            Case PAG.WIFI_INFO, PAG.WIFI_SIGNAL_STRENGHT : uWiFiInfo_Automa(intMode, intParam, intOption)
+            Case PAG.ASANET : uAsanet_Automa(intMode, intParam, intOption)
+            Case PAG.PELVEBEX : uPelveBex_Automa(intMode, intParam, intOption)
+            Case PAG.PELVEBEX_CFG : uPelveBexConfig_Automa(intMode, intParam, intOption)
+        End Select
+    End Sub
 
     ''' <summary>
     ''' riceve impulsi da tasto pressed dalla tastiera
@@ -489,6 +625,7 @@ Module modApp
     Public Enum EVNT
         VAIA = -1
         UDMPRESSIONI
+        UDMMOLTIPLICATORE = UDMPRESSIONI
     End Enum
 
 
@@ -706,8 +843,25 @@ Module modApp
         VALUESFORECOLOR
         MENUFORECOLOR
         BUTTONBACKCOLOR
+        LBLTITLE
+        UNIONE
 
         last
+    End Enum
+    Public Const unione As GINIKEY = GINIKEY.UNIONE
+    ' Other names the pages give GINIKEY members.
+    Public Enum INI
+        GARAGENAME = GINIKEY.NAME
+        GARAGEADDR = GINIKEY.ADDRESS
+        GARAGECITTA = GINIKEY.CITY
+        GARAGETEL = GINIKEY.TEL
+        GARAGEFAX = GINIKEY.FAX
+        GARAGEWEB = GINIKEY.MAIL
+        CODICE_SEZ_STR_S = GINIKEY.SUBSCRIPTION
+        APP_FILELIB = GINIKEY.CHECKSUM
+    End Enum
+    Public Enum INIFILE
+        METRICA = GINIKEY.UDM
     End Enum
 
     Public gauIni() As UDT_INI
@@ -1305,6 +1459,17 @@ Module modApp
         ' gcolApplication must already hold its final value when app_IniSetup runs, because its
         ' components are copied here as text.
         gauIni(i).ValDef = gcolApplication.R & "," & gcolApplication.G & "," & gcolApplication.B
+
+        ' The brand title uBrand stores, and the key-release pulse frmMain sends when "1".
+        i = GINIKEY.LBLTITLE
+        gauIni(i).Sez = sez
+        gauIni(i).Key = i.ToString.Substring(0, 1) & i.ToString.Remove(0, 1).ToLower
+        gauIni(i).ValDef = ""
+
+        i = GINIKEY.UNIONE
+        gauIni(i).Sez = sez
+        gauIni(i).Key = i.ToString.Substring(0, 1) & i.ToString.Remove(0, 1).ToLower
+        gauIni(i).ValDef = "0"
 
     End Sub
 
@@ -3070,6 +3235,10 @@ Module modApp
 
     End Sub
 
+
+    Public Sub DoEvents()
+        Application.DoEvents()
+    End Sub
 
     Public Sub app_ReadADC(ByVal idADC As Integer)
         Dim resAst As Integer = 0

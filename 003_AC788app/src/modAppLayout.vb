@@ -77,6 +77,11 @@ Module modAppLayout
         DESMINI
         INPUTUSER
         LBLM
+        ' Other names the callers give: the framed-label layouts (the overload that lays out a
+        ' clsLblMobile) and a plain value label.
+        BTNOVAL = LBLM
+        VERTVALTBND_H40 = LBLM
+        LBL = VAL
     End Enum
 
     Public Enum MSGBOXTYP
@@ -84,6 +89,9 @@ Module modAppLayout
         INFO
         ALARM
         INPUT
+        WAIT = INFO
+        CONFERMA = ALARM
+        AVVISO = INFO
     End Enum
     Public Enum INPUTBOXTYP
         ALFANUMERIC
@@ -160,6 +168,8 @@ Module modAppLayout
     Public Const NF_KEYPAD As String = "keypad.bmp"
 
     Public gstrNfBitmapLogo As String = NFR_LOGODEFAULT
+    ' The value a layout argument takes when the caller leaves it to the layout type.
+    Public Const app_DEFAULT As Integer = -1
     Public gblnOpenAllKeys As Boolean = False
     Public gblnScreenCapture As Boolean = False
     Public gblnInternalButton As Boolean
@@ -440,7 +450,7 @@ Module modAppLayout
     ''' val. AUTOINCREMENT adds val clipped to the range, so 95 + 10 with max 100 gives 100.
     ''' AUTOTERMINATE jumps to the maximum. VALUE logs an out-of-range val, then clips it.
     ''' </summary>
-    Public Sub app_ProgressBar(ByVal come As Boolean, Optional ByVal modo As PROGRESSTYP = PROGRESSTYP.SETUP, Optional ByVal val As Integer = 0, Optional ByVal max As Integer = 100)
+    Public Sub app_ProgressBar(Optional ByVal come As Boolean = False, Optional ByVal modo As PROGRESSTYP = PROGRESSTYP.SETUP, Optional ByVal val As Integer = 0, Optional ByVal max As Integer = 100)
         If Not come Then
             fMain.pgb.Visible = False
         Else
@@ -490,7 +500,7 @@ Module modAppLayout
     ''' -1, the box stays up for atempo ms while the thread sleeps, then it is hidden and
     ''' gblnMsgBoxView ends False.
     ''' </summary>
-    Public Sub app_MsgBox(ByVal come As Boolean, Optional ByVal quale As MSGBOXTYP = MSGBOXTYP.INFO, Optional ByVal msg As String = "", Optional ByVal atempo As Integer = -1, Optional ByVal blnHelp As Boolean = False, Optional ByVal strHelp As String = "")
+    Public Sub app_MsgBox(Optional ByVal come As Boolean = False, Optional ByVal quale As MSGBOXTYP = MSGBOXTYP.INFO, Optional ByVal msg As String = "", Optional ByVal atempo As Integer = -1, Optional ByVal blnHelp As Boolean = False, Optional ByVal strHelp As String = "")
         Dim i As Integer, j As Integer, k As Integer
         Dim w As Integer
         Dim lbltmp As Control
@@ -757,7 +767,7 @@ Module modAppLayout
     ''' Configures a pooled control for id by layout type; it is not added to any form here.
     ''' gCtl.Ctl(id).Text must be set first. w or h of -1 picks the type's default size.
     ''' </summary>
-    Public Sub app_LayoutAndSetCtl(ByVal id As Integer, ByVal tipo As CTLLAYOUTTYPE, ByVal x As Integer, ByVal y As Integer, Optional ByVal w As Integer = -1, Optional ByVal h As Integer = -1, Optional ByVal btnmap As BTNHORMAP = BTNHORMAP.last, Optional ByVal col As CODCOLOR = CODCOLOR.BLACK, Optional ByVal editmaxlen As Integer = -1)
+    Public Sub app_LayoutAndSetCtl(ByVal id As Integer, ByVal tipo As CTLLAYOUTTYPE, Optional ByVal x As Integer = -1, Optional ByVal y As Integer = -1, Optional ByVal w As Integer = -1, Optional ByVal h As Integer = -1, Optional ByVal btnmap As BTNHORMAP = BTNHORMAP.last, Optional ByVal col As CODCOLOR = CODCOLOR.BLACK, Optional ByVal editmaxlen As Integer = -1)
         Dim i As Integer
         Dim c As Color
         Dim sz As Single
@@ -1129,6 +1139,43 @@ Module modAppLayout
                 gGra.DrawString(modApp.gstrRelDll, gFnt, gBruBack, CSng(((modApp.App.intResX - sise.Width) / 2)), 47, sfnc)
 
         End Select
+    End Sub
+
+    ''' <summary>
+    ''' The sign of the screen on show: the page name (SetPag) or a phase code such as "C01".
+    ''' </summary>
+    Public gstrPageSign As String = ""
+    Public Sub app_PageSign(ByVal strSign As String)
+        gstrPageSign = strSign
+        io_DebugString("   #app SIGN: " & strSign)
+    End Sub
+
+    ''' <summary>
+    ''' Top-band texts of the standby page and of a running Asanet or IXTEVIO order: TESTO draws,
+    ''' FONDO fills the text's box with the background brush, FONDOTESTO does both.
+    ''' </summary>
+    Private Sub PaintTopText(ByVal come As GMODEDRAW, ByVal s As String, ByVal br As Brush, ByVal x As Single, ByVal y As Single)
+        If String.IsNullOrEmpty(s) Then Exit Sub
+        Dim sise As SizeF = gGra.MeasureString(s, gFnt)
+        If come <> GMODEDRAW.TESTO Then gGra.FillRectangle(gBruBack, x, y, sise.Width + 2, sise.Height)
+        If come <> GMODEDRAW.FONDO Then gGra.DrawString(s, gFnt, br, x, y, sfnc)
+    End Sub
+
+    Public Sub app_PaintDataOra(ByVal come As GMODEDRAW)
+        PaintTopText(come, modApp.gstrData, gBruBlack, GXDATA, GYDATAORA)
+        PaintTopText(come, modApp.gstrOra, gBruBlack, GXORA, GYDATAORA)
+    End Sub
+
+    Public Sub app_PaintAsanetService(ByVal come As GMODEDRAW, ByVal srv As uAsanet.AsanetServiceRunning)
+        PaintTopText(come, lng_Gets(IDS.Asanetwork_Service), gBruBlu, GX_ASANETWORK_ORDER, GY_ASANETWORK)
+        PaintTopText(come, srv.ordine, gBruBlack, GX_ASANETWORK_ORDER, GY_ORDER)
+        PaintTopText(come, srv.targa, gBruBlack, GX_TARGA, GY_TARGA)
+    End Sub
+
+    Public Sub app_PaintIXTEVIOService(ByVal come As GMODEDRAW)
+        PaintTopText(come, "IXTEVIO", gBruBlu, GX_IXTEVIO_TASK, GY_IXTEVIO)
+        PaintTopText(come, modApp.IXTEVIORunningService.targa, gBruBlack, GX_TARGA, GY_IXTEVIO_TARGA)
+        PaintTopText(come, modApp.IXTEVIORunningService.ordine, gBruBlack, GX_IXTEVIO_TASK, GY_IXTEVIO_JOB)
     End Sub
 
     ''' <summary>

@@ -93,6 +93,26 @@ Module modIo
         _ERROR
         _WARNING
         last        'ultimo valore possibile
+        EASYSTACK
+        _ERROR_HISTORY
+        ' The server's MSG_AC_EU_LOGIC codes: Asanet order list ready, Asanet service started,
+        ' IXTEVIO job requests.
+        OK = MSG_ASANET_SERVICES
+        SERVER_AUTOMA_END = MSG_ASANET_SELECT_ITEM_OK
+        DXPAUTOMATICA = MSG_IXTEVIO_AUTOMATIC
+        DXPRECUPERO = MSG_IXTEVIO_RECOVERY
+        DXPCARICA = MSG_IXTEVIO_CHARGE
+        DXPFLUSHING = MSG_IXTEVIO_FLUSH
+        DXPVUOTO = MSG_IXTEVIO_VACUUM
+        ' uDataOra's commands as app_OnKey delivers them: the Esc and OK button ids (6, 7) and the
+        ' arrow keys (passed raw).
+        btn_4_RESET = 4
+        btn_6_ESC = 6
+        btn_7_OK = 7
+        btn_10_ARROW_UP = Keys.Up
+        btn_11_ARROW_RIGHT = Keys.Right
+        btn_13_ARROW_LEFT = Keys.Left
+        btn_14_ARROW_DOWN = Keys.Down
     End Enum
 
 
@@ -197,6 +217,16 @@ Module modIo
 
         'ultimo valore possibile
         last
+        ' The names wVacuum gives these codes (the suffix is the value).
+        OILUNDERLEVEL5 = VACUUM_CHANGEOIL
+        OILUNDERLEVEL6 = VACUUM_DRAINOIL
+        HIGHPRESSURE7 = VACUUM_HIGHPRESSURE
+        ASKFORLEAK_TEST8 = VACUUM_LEAKREQUEST
+        LEAK_TEST_ENABLED9 = VACUUM_LEAKTIMEREQUEST
+        VACUUMPRESSNOTREACHED10 = VACUUM_VACUUMFAIL
+        LEAK_TEST_FAILED11 = VACUUM_LEAKFAIL
+        VUOTOTIMEOVER11 = VACUUM_LEAKFAIL
+        BUTTONPRESSAGAIN54 = PAUSE
     End Enum
 
     '#######################################
@@ -331,6 +361,12 @@ Module modIo
 
 
         last     'ultimo valore possibile
+        ' The warning/error codes and the result wCalibrationCheck reads under these names.
+        CALIBRATION_CHECK_APPOGGIARE_RIFERIMANTO = EWID.CALIBRATION_CHECK_BEGIN
+        CALIBRATION_CHECK_RIFERIMENTO_ERRATO = EWID.CALIBRATION_CHECK_ERROR
+        CALIBRATION_CHECK_COMPLETATA = EWID.CALIBRATION_CHECK_APPROVED
+        CALIBRATION_CHECK_RIFERIMENTO_RIFIUTATO = EWID.CALIBRATION_CHECK_REJECTED
+        COMPLETED_ABORT = PCID.ABORT
     End Enum
 
 
@@ -379,6 +415,37 @@ Module modIo
         RESET  'RESETTA LA CPU
         GETALLIODIG   'legge tutti gli IO digitali
         READADC 'legge gli ADC    
+        GW_GETINFOCPU       'like GETVERSION: the answer byte as text in s
+        BEEP                'these and the next ones carry no data
+        BEEP_ERR
+        CLOSE
+        STRINGTODISPLAY
+        MSGDISPLAY_ON
+        START_PROGRESSBAR
+        unioneOn
+        unioneOff
+        ABORTIOPROC         'i1, i2 (result flag, radio status); not given = 0
+        HOLES               'digital output i1 set to i2
+        TIGRE_RELE
+        U15_dig
+        ' Other names the callers (the app and the updater) give the codes above.
+        SERNUM = READEEPROMB            'the serial number: 11 EEPROM bytes from address 0
+        IOSERIAL_READ = READEEPROMB
+        READ_EEPROM = READEEPROMB
+        WRITE_EEPROM = WRITEEEPROMB
+        WRSN = WRITEEEPROMB
+        Rtc_Date_Time_Get = GETDATE
+        RDDATE = GETDATE
+        GET_DATE = GETDATE
+        Rtc_Time_Get = GETTIME
+        RDTIME = GETTIME
+        GET_TIME = GETTIME
+        WRDATE = SETDATE
+        WRTIME = SETTIME
+        UTY_HWVERSION = GETVERSION
+        SET_SN_DBL = GETVERSION
+        GW_EV_STATUS = GETALLIODIG
+        READ_ADC = READADC
     End Enum
 
     Public Enum NMWRITEFILE
@@ -592,6 +659,7 @@ Module modIo
         VALORE10
 
         last   '10
+        PRESSIONE_CALCOLATA_LEGGE = VALORE1    'manual air purge: the pressure the law gives
     End Enum
 
 #End Region
@@ -605,6 +673,18 @@ Module modIo
         ABORT_HP
 
         last
+    End Enum
+
+    ''' <summary>
+    ''' Codes of recovery and tank refill: the tank-full and tank-empty errors, and the results a
+    ''' PROCEDURECOMPLETE carries beyond PCID (refrigerant loss, Asanet abort).
+    ''' </summary>
+    Public Enum ERRORS
+        ERROR_RFFULL = EWID.TANKFULL
+        CAMERA_VACUM = EWID.TANKEMPTY
+        ERROR_ABORT_USER = PCID.ABORT
+        ERROR_RFLOSS = PCID.last
+        ERROR_ABORT_ASANET = PCID.last + 1
     End Enum
     
     Public Sub io_Init()
@@ -975,7 +1055,7 @@ Module modIo
     Private Function eac_GoProcedure(ByVal come As Integer, ByVal param As Integer) As Integer
     End Function
 
-    Public Function io_GoProcedure(ByVal quale As IOPROC, ByVal param As Integer) As Integer
+    Public Function io_GoProcedure(ByVal quale As IOPROC, Optional ByVal param As Integer = 0) As Integer
         Dim l As Integer
         Try
             ' quale goes to the library as its numeric IOPROC value, so the order of that enum
@@ -1027,6 +1107,17 @@ Module modIo
         ADCVAL    '
         VALUEDEF   'pu essere di più tipi
         last
+        ' Other names the callers give VALUE: the IOSETUPVAL values by index (tares, counters,
+        ' run times, filter weight).
+        APP = VALUE
+        SETUP = VALUE
+        cnt = VALUE
+        i = VALUE
+        INT = VALUE
+        VF = VALUE
+        AD_INT = VALUE
+        DEFAULT3 = VALUE
+        TOTEM = VALUE
     End Enum
 
     <DllImport("AC788lib.dll", EntryPoint:="eac_GetData")>
@@ -1050,7 +1141,7 @@ Module modIo
     Private Function eac_SetData(ByVal type As Integer, ByVal quale As Integer, ByVal f0 As Single, ByVal f1 As Single) As Integer
     End Function
 
-    Public Function io_SetData(ByVal type As TYPEDATA, ByVal quale As Integer, ByVal s0 As Single, ByVal s1 As Single) As Integer
+    Public Function io_SetData(ByVal type As TYPEDATA, ByVal quale As Integer, ByVal s0 As Single, Optional ByVal s1 As Single = -1) As Integer
         Dim l As Integer
         Try
             l = eac_SetData(type, quale, s0, s1)
@@ -1122,7 +1213,8 @@ Module modIo
         l = 0
         io_IoUtility = l
         Select Case quale
-            Case IOUTILITY.LCDON, IOUTILITY.LCDOFF, IOUTILITY.BUZZERON, IOUTILITY.BUZZEROFF
+            Case IOUTILITY.LCDON, IOUTILITY.LCDOFF, IOUTILITY.BUZZERON, IOUTILITY.BUZZEROFF, IOUTILITY.BEEP, IOUTILITY.BEEP_ERR, IOUTILITY.CLOSE, _
+                 IOUTILITY.STRINGTODISPLAY, IOUTILITY.MSGDISPLAY_ON, IOUTILITY.START_PROGRESSBAR, IOUTILITY.unioneOn, IOUTILITY.unioneOff
                 Try
                     l = eac_IoUtility(quale, 1, 1, 1, 1)
                 Catch ex As Exception
@@ -1238,13 +1330,22 @@ Module modIo
                     MessageBox.Show(gstrDbgLog)
                 End Try
 
-            Case IOUTILITY.GETVERSION
+            Case IOUTILITY.GETVERSION, IOUTILITY.GW_GETINFOCPU
                 Try
                     s = ""
                     l = eac_IoUtility(quale, _p1, 1, 1, 1)
                     ' The version byte is returned as decimal text in s; for example, 12 becomes
                     ' "12".
                     s = CStr(_p1)
+                Catch ex As Exception
+                    l = Err.Number
+                    gstrDbgLog = "EX! eac_IoUtility(" & quale.ToString & ") Error " & CStr(Err.Number) & vbCrLf & Err.Description
+                    io_DebugString(gstrDbgLog, True)
+                    MessageBox.Show(gstrDbgLog)
+                End Try
+            Case IOUTILITY.ABORTIOPROC, IOUTILITY.HOLES, IOUTILITY.TIGRE_RELE, IOUTILITY.U15_dig
+                Try
+                    l = eac_IoUtility(quale, 1, Math.Max(i1, 0), Math.Max(i2, 0), 1)
                 Catch ex As Exception
                     l = Err.Number
                     gstrDbgLog = "EX! eac_IoUtility(" & quale.ToString & ") Error " & CStr(Err.Number) & vbCrLf & Err.Description
@@ -1653,6 +1754,15 @@ Module modIo
             Case WF_MSGCODE.WF_TCPIPINFO_END
         End Select
     End Sub
+
+    ''' <summary>
+    ''' Starts the list the next scan fills (WF_DISCOVERY_START or WF_TCPIPINFO_START), as the
+    ''' library's own start message does.
+    ''' </summary>
+    Public Function WF_Callback(ByVal intVal As Integer) As Integer
+        WF_Callback(intVal, 0, "")
+        Return 0
+    End Function
 
     'legge la scheda e la rete wifi connessa
     Public Sub WiFi_GetConnectedSSID()

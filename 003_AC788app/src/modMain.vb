@@ -902,7 +902,7 @@ Module modMain
                             ' Only the first key group that yields any value is applied for a
                             ' file. General keys are tried first, then IOSETUPVAL keys only if
                             ' none were found, then ADCVAL keys only if still none.
-                            For j = 0 To GINIKEY.SEGITAR
+                            For j = 0 To GINIKEY.last - 1
 
                                 value = app_IniGetVal(CType(j, GINIKEY), supdDir(k))
 
@@ -925,7 +925,7 @@ Module modMain
 
                             If Not check Then
 
-                                For j = 0 To IOSETUPVAL.PARAMETRIVUOTI
+                                For j = 0 To IOSETUPVAL.last - 1
 
                                     value = app_IniGetValGeneral(CType(j, IOSETUPVAL).ToString, supdDir(k))
 

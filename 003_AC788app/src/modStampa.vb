@@ -361,7 +361,7 @@ Module modStampa
         Return strRet
     End Function
 
-    Public Function prn_Intestazione(ByVal blnLogo As Boolean) As Integer
+    Public Function prn_Intestazione(Optional ByVal blnLogo As Boolean = False) As Integer
         Dim Codice As Integer = 0
 
         '############# Storico

@@ -3,6 +3,17 @@
 ''' Each change is applied to the running values and saved to the ini file at once.
 ''' </summary>
 Module uAbilitazioni
+	' The oil-tare reread: the IOSETUPVAL value table, and the gauTare slots the tares 5..7 go to
+	' (the same slots SetTareConfiguration fills).
+	Private Enum io_GETDATA_TYPE
+		TARA_VALUE = TYPEDATA.VALUE
+	End Enum
+	Private Enum FREQ
+		OIL_IN = ADCVAL.B2_OLIOIN
+		DYE
+		WI
+	End Enum
+
 
 	'****************************************************************
 	'In questa pagina gestisce le icone del menù

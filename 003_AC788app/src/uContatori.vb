@@ -2,7 +2,7 @@ Imports System.IO
 Imports System.Text  'StringBuilder
 Imports System.Globalization 'NumberStyles
 ''' <summary>
-''' Screen that lists the setup values from fCompressorRunTime to bSleepDelay. On OK, the chosen one
+''' Screen that lists the setup values from fCompressorRunTime to the last one. On OK, the chosen one
 ''' is reset to its current value, sent back to the device and saved to AC788lib_values.ini.
 ''' </summary>
 Module uContatori
@@ -32,7 +32,7 @@ Module uContatori
         Public nf As String
     End Structure
     ''' <summary>
-    ''' Indexed directly by IOSETUPVAL, so every value from fCompressorRunTime to bSleepDelay must
+    ''' Indexed directly by IOSETUPVAL, so every value from fCompressorRunTime to the last one must
     ''' lie in 0..37.
     ''' </summary>
     Private auCounters(37) As UDT_COUNTERS
@@ -56,7 +56,7 @@ Module uContatori
         Dim sngVal As Single
         ' Steps through every integer between the two enum values, including any that have no
         ' named member.
-        For g As IOSETUPVAL = IOSETUPVAL.fCompressorRunTime To IOSETUPVAL.bSleepDelay
+        For g As IOSETUPVAL = IOSETUPVAL.fCompressorRunTime To IOSETUPVAL.last - 1
             auCounters(g).des = g.ToString
             Call io_GetData(TYPEDATA.SETUP, g, sngVal, intVal)
             auCounters(g).val = CStr(sngVal)
@@ -310,7 +310,7 @@ Module uContatori
         lstM.ItemsClear()
         '----------------
         Dim n As Integer = -1
-        For g As IOSETUPVAL = IOSETUPVAL.fCompressorRunTime To IOSETUPVAL.bSleepDelay
+        For g As IOSETUPVAL = IOSETUPVAL.fCompressorRunTime To IOSETUPVAL.last - 1
             n += 1
             ReDim Preserve aulstMdata(n)
             'formatta la descrizione (stringa del file enum, dim in MAIUSCOLO, il resto minuscolo

@@ -5,6 +5,11 @@ Imports System.Collections.Generic
 
 
 Module uDbase
+    ' The gastrCliente slots the vehicle database fills: charge, make (series) and model.
+    Private Const CARICA_GAS As Integer = IDCLI.CARICA
+    Private Const SERIE As Integer = IDCLI.MARCA
+    Private Const MODELLO As Integer = IDCLI.MODELLO
+
 
 #Region " FUNCTION "
 

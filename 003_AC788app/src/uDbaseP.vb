@@ -1,4 +1,11 @@
 Module uDbaseP
+    ' The gastrCliente slots under the names this page gives them.
+    Private Enum CLIDBP
+        MARCA = IDCLI.MARCA
+        MODELLO = IDCLI.MODELLO
+        CARICA = IDCLI.CARICA
+    End Enum
+
     ''' <summary>
     ''' This is the inclusive upper bound of the refrigerant charge, 20000 - 1 = 19999. The insert
     ''' check and the range message both use it.

@@ -17,7 +17,7 @@ Module uGestioneRefrigerante
     End Structure
     ''' <summary>
     ''' Holds four entries (indices 0 to 3), so the range from fRefrigerant_Recovered to
-    ''' fRECOVERY_HOURS must not span more than four values.
+    ''' fRefrigerant_Replenished must not span more than four values.
     ''' </summary>
     Dim auCountersRefrigerant(3) As UDT_COUNTERS
 
@@ -31,7 +31,7 @@ Module uGestioneRefrigerante
 
 
     ''' <summary>
-    ''' Reads every counter from fRefrigerant_Recovered to fRECOVERY_HOURS in enum order, so index k
+    ''' Reads every counter from fRefrigerant_Recovered to fRefrigerant_Replenished in enum order, so index k
     ''' matches the same counter used when building the list.
     ''' </summary>
     Private Sub SetupPage()
@@ -49,7 +49,7 @@ Module uGestioneRefrigerante
             auCountersRefrigerant(k).val = fic
             k += 1
             iIOSETUPVAL += 1
-        Loop While (iIOSETUPVAL <= IOSETUPVAL.fRECOVERY_HOURS)
+        Loop While (iIOSETUPVAL <= IOSETUPVAL.fRefrigerant_Replenished)
 
     End Sub
     Private Function CtlSetup() As Integer
@@ -243,7 +243,7 @@ Module uGestioneRefrigerante
                                         io_IniWriteValueString("AC788lib_values.ini", Nothing, iIOSETUPVAL.ToString, rets)
 
                                         iIOSETUPVAL += 1
-                                    Loop While (iIOSETUPVAL <= IOSETUPVAL.fRECOVERY_HOURS)
+                                    Loop While (iIOSETUPVAL <= IOSETUPVAL.fRefrigerant_Replenished)
 
                                     ' Reloads the values and rebuilds the list, so the screen
                                     ' shows the counters as read back after the reset.
@@ -350,7 +350,7 @@ Module uGestioneRefrigerante
             aulstMdata(intColLast).intdat = iIOSETUPVAL
 
             iIOSETUPVAL += 1
-        Loop While (iIOSETUPVAL <= IOSETUPVAL.fRECOVERY_HOURS)
+        Loop While (iIOSETUPVAL <= IOSETUPVAL.fRefrigerant_Replenished)
 
         'linko i dati all'array dell'OGGETTO
         lstM.ItemsAdd(aulstMdata)

@@ -104,16 +104,16 @@ Module uLanConfig
 
         ictl = CTL.LBLTITLE
         gCtl.Ctl(ictl).Text = lng_Gets(IDS.Ethernet_Configuration)
-        app_LayoutAndSetCtl(ictl, CTLLAYOUTTYPE.TITLE, 10, 35, , 25, CODCOLOR:=CODCOLOR.BLUE)
+        app_LayoutAndSetCtl(ictl, CTLLAYOUTTYPE.TITLE, 10, 35, , 25, col:=CODCOLOR.BLUE)
 
         '-----------
         ictl = CTL.BTNOK
         gCtl.Ctl(ictl).Text = lng_Gets(IDS.Ok)
-        app_LayoutAndSetCtl(ictl, CTLLAYOUTTYPE.BTNH, bH:=BTNHORMAP.OK)
+        app_LayoutAndSetCtl(ictl, CTLLAYOUTTYPE.BTNH, btnmap:=BTNHORMAP.OK)
         '-----------
         ictl = CTL.BTNESC
         gCtl.Ctl(ictl).Text = lng_Gets(IDS.Esc)
-        app_LayoutAndSetCtl(ictl, CTLLAYOUTTYPE.BTNH, bH:=BTNHORMAP.ESC)
+        app_LayoutAndSetCtl(ictl, CTLLAYOUTTYPE.BTNH, btnmap:=BTNHORMAP.ESC)
 
       
         ' ---> add controls to form

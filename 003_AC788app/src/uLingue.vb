@@ -103,19 +103,19 @@ Module uLingue
         ' TITOLO
         i = CTL.LBLTITLE
         gCtl.Ctl(i).Text = lng_Gets(IDS.Selezionare_lingua)
-        app_LayoutAndSetCtl(i, CTLLAYOUTTYPE.MSG, 10, 38, , 35, CODCOLOR:=CODCOLOR.BLUE)
+        app_LayoutAndSetCtl(i, CTLLAYOUTTYPE.MSG, 10, 38, , 35, col:=CODCOLOR.BLUE)
 
         ' bUTTONS INFERIORI
 
         ' ESC
         i = CTL.BTNESC
         gCtl.Ctl(i).Text = lng_Gets(IDS.Esc)
-        app_LayoutAndSetCtl(i, CTLLAYOUTTYPE.BTNH, bH:=BTNHORMAP.ESC)
+        app_LayoutAndSetCtl(i, CTLLAYOUTTYPE.BTNH, btnmap:=BTNHORMAP.ESC)
 
         ' OK
         i = CTL.BTNOK
         gCtl.Ctl(i).Text = lng_Gets(IDS.Ok)
-        app_LayoutAndSetCtl(i, CTLLAYOUTTYPE.BTNH, bH:=BTNHORMAP.OK)
+        app_LayoutAndSetCtl(i, CTLLAYOUTTYPE.BTNH, btnmap:=BTNHORMAP.OK)
 
         'SETUP listBOX'
         lstM = New clsLstMobile

@@ -208,10 +208,10 @@ Module uPelveBexConfig
                                 ' Clearing the flag makes CONNECT_TRY always attempt a connection
                                 ' with the new values.
                                 If gPelvebexConnected = True Then gPelvebexConnected = False
-                                gstrCowoconfig(0) = astrPelveBexConfig(0)
-                                gstrCowoconfig(1) = astrPelveBexConfig(1)
-                                gstrCowoconfig(2) = astrPelveBexConfig(2)
-                                gstrCowoconfig(3) = astrPelveBexConfig(3)
+                                gstrPelveBexConfig(0) = astrPelveBexConfig(0)
+                                gstrPelveBexConfig(1) = astrPelveBexConfig(1)
+                                gstrPelveBexConfig(2) = astrPelveBexConfig(2)
+                                gstrPelveBexConfig(3) = astrPelveBexConfig(3)
                                 intSts = STS.CONNECT_TRY
 
                         End Select
@@ -223,19 +223,19 @@ Module uPelveBexConfig
                     Else
                         ' All four fields must be non-empty. If any is empty, the screen returns
                         ' to input with the buttons re-enabled and shows no message.
-                        If gstrCowoconfig(0) <> "" And gstrCowoconfig(1) <> "" And _
-                                                       gstrCowoconfig(2) <> "" And gstrCowoconfig(3) <> "" Then
+                        If gstrPelveBexConfig(0) <> "" And gstrPelveBexConfig(1) <> "" And _
+                                                       gstrPelveBexConfig(2) <> "" And gstrPelveBexConfig(3) <> "" Then
                             Dim intRemPort As Integer = 0
                             ' A port that doesn't convert leaves intRemPort at 0, and the attempt
                             ' still goes ahead.
                             Try
-                                intRemPort = CType(gstrCowoconfig(1), Integer)
+                                intRemPort = CType(gstrPelveBexConfig(1), Integer)
                             Catch ex As Exception
                             End Try
                             app_MsgBox(True, MSGBOXTYP.INFO, lng_Gets(IDS.Wait))
                             ' Lets the wait box paint before the registration call runs.
                             Application.DoEvents()
-                            gPelvebex = New PelveBexServer("https", gstrCowoconfig(0), intRemPort, gstrCowoconfig(2), gstrCowoconfig(3))
+                            gPelvebex = New PelveBexServer("https", gstrPelveBexConfig(0), intRemPort, gstrPelveBexConfig(2), gstrPelveBexConfig(3))
                             ' intResult is set here before CONNECT_WAIT starts: 0 means
                             ' registered, 1 means failed.
                             intResult = PelveBex_RegisterServer()
@@ -275,7 +275,7 @@ Module uPelveBexConfig
                     app_IniWriteGeneral2("\NANDFlash\ac\PELVEBEX.cfg", "PELVEBEXInformation", "LAST_CONNECTION_STATUS", "TRUE")
                     app_SavePelveBexSettings(astrPelveBexConfig)
                     blnAgain = True : intSts = STS.done : intSCreenDone = app_GotoPag(gPagp) ' ripristino la schermata visualizzata prima di entrare in gobal setup
-                ' Nothing is saved on failure, but gstrCowoconfig already holds the entered values
+                ' Nothing is saved on failure, but gstrPelveBexConfig already holds the entered values
                 ' in memory.
                 Case STS.CONNECT_RESULT_NO
                     app_MsgBox(False, MSGBOXTYP.INFO, "") 'Rimuovo eventuale attesa

@@ -301,7 +301,7 @@ Module wBoardTest
             .magnify = True
         End With
 
-        For idAdc = modIo.ADCVAL.B1_REFRIGERANTE To modIo.ADCVAL.B5_ASPIR
+        For idAdc = modIo.ADCVAL.B1_REFRIGERANTE To modIo.ADCVAL.last - 1
             k += 1
             ReDim Preserve aulstMdata(k)
             With aulstMdata(k)

@@ -1,5 +1,19 @@
 Option Explicit On
 Module wCarica
+    ' The data slots of the charge entry phase (amounts in, limits from the library), as wAutomatica
+    ' numbers them: 0 refrigerant, 1 PAG oil, 2 dye, 3 hose side, 5 POE oil, 6-8 limits, 9 POE on.
+    Private Enum IOVAL
+        GetPesoDaCaricare = DATVAL.VALORE1
+        OilCaricatoInPeso = DATVAL.VALORE2
+        DyeCaricatoInPeso = DATVAL.VALORE3
+        GetPoe = DATVAL.VALORE4
+        OilCaricatoInPesoPoe = DATVAL.VALORE6
+        PesoDaCaricareKG = DATVAL.VALORE7
+        OilCaricatoInPeso_Lim = DATVAL.VALORE8
+        DyeCaricatoInPeso_Lim = DATVAL.VALORE9
+        GetPoeEnable = DATVAL.VALORE10
+    End Enum
+
 
     ''' <summary>
     ''' States of the charge page. wCarica_Automa runs one state per pass and chains straight to the

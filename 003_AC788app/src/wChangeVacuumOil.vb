@@ -3,6 +3,12 @@ Imports AC788app.modAppLayout
 Imports AC788app.modIo
 
 Module wChangeVacuumOil
+   ' The user's answers sent to the library (AD_USER_*).
+   Private Enum IOUSERCMD
+       OK = AD_USER_OK
+       ESC = AD_USER_ESC
+   End Enum
+
 
    Private intSts As STS
    Private str As String

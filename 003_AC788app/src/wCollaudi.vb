@@ -19,6 +19,9 @@ Module wCollaudi
         CIRCUIT
         CHARGE
         RECOVERY
+        [Loop] = CIRCUIT
+        Charging = CHARGE
+        Recycle = RECOVERY
     End Enum
     Private Enum CTL
         BTN0 = 0

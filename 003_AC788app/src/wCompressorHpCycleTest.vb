@@ -5,6 +5,14 @@ Imports System.Windows.Forms
 Imports System.Threading
 
 Module wCompressorHpCycleTest
+    ' The user's answers sent to the library: yes/no (AD_USER_OK/ESC), and after an abort the order to
+    ' switch the compressor off (the code after the AD_USER_* ones).
+    Private Enum AD_UserOPT
+        YES = AD_USER_OK
+        NO = AD_USER_ESC
+        DISABLECOMP = AD_USER_KEY_3 + 1
+    End Enum
+
 
     '#######################################################################################
     '#  MODULE constants#

@@ -1,6 +1,12 @@
 Option Explicit On
 
 Friend Module wEsiti
+    ' The codes the KEYPC automa gets for the bottom-row buttons: their ids, as app_OnKey maps Esc/Enter.
+    Private Enum BTNLOWERMAP
+        ESC = CTL.BTNESC
+        OK = CTL.BTNOK
+    End Enum
+
 
     Private intSts As STS
     Private WithEvents tmrEsiti As Timer

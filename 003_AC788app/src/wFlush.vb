@@ -104,7 +104,7 @@ Module wFlush
         ' \\\\\\\\\\\\\\ 000 TITLE
         i = CTL.LBLTITLE
         gCtl.Ctl(i).Text = lng_Gets(IDS.Flushing)
-        Call app_LayoutAndSetCtl(i, CTLLAYOUTTYPE.TITLE, 10, 42, height:=45)
+        Call app_LayoutAndSetCtl(i, CTLLAYOUTTYPE.TITLE, 10, 42, h:=45)
 
         '****************************************************
         intNumVoci = 5
@@ -133,7 +133,7 @@ Module wFlush
         ' \\\\\\\\\\\\\\ 000 val
         i = CTL.TXTVAL
         gCtl.Ctl(i).Text = ""
-        Call app_LayoutAndSetCtl(i, CTLLAYOUTTYPE.TXT, 170, 150, 90, idform:=3)
+        Call app_LayoutAndSetCtl(i, CTLLAYOUTTYPE.TXT, 170, 150, 90, editmaxlen:=3)
         CType(gCtl.Ctl(i).ctl, clsTxtMobile).IsNumeric = True
 
         ' \\\\\\\\\\\\\\ 000 udm
@@ -163,18 +163,18 @@ Module wFlush
         ' \\\\\\\\\\\\\\ 000 message
         i = CTL.LBLMSGVAL
         gCtl.Ctl(i).Text = ""
-        Call app_LayoutAndSetCtl(i, CTLLAYOUTTYPE.MSG, 10, 85, height:=115)
+        Call app_LayoutAndSetCtl(i, CTLLAYOUTTYPE.MSG, 10, 85, h:=115)
 
 
         ' \\\\\\\\\\\\\\ 02 - esc
         i = CTL.BTNESC
         gCtl.Ctl(i).Text = lng_Gets(IDS.Esc)
-        Call app_LayoutAndSetCtl(i, CTLLAYOUTTYPE.BTNH, btnhmap:=BTNHORMAP.ESC)
+        Call app_LayoutAndSetCtl(i, CTLLAYOUTTYPE.BTNH, btnmap:=BTNHORMAP.ESC)
 
         ' \\\\\\\\\\\\\\ 03 - start
         i = CTL.BTNOK
         gCtl.Ctl(i).Text = lng_Gets(IDS.Ok)
-        Call app_LayoutAndSetCtl(i, CTLLAYOUTTYPE.BTNH, btnhmap:=BTNHORMAP.OK)
+        Call app_LayoutAndSetCtl(i, CTLLAYOUTTYPE.BTNH, btnmap:=BTNHORMAP.OK)
 
         fMain.SuspendLayout()
         ' Controls start hidden so that no phase inherits a control left visible by the layout.
@@ -656,9 +656,8 @@ Module wFlush
                 Case 2
                     str = lng_Gets(IDS.Pressione_di_recupero_bassa) & vbLf & lng_Gets(IDS.Controllare_le_connessioni) _
                             & vbLf & lng_Gets(IDS.Recuperare_ugualmente) & "?"
-                    ' idbtn2 is set only for this warning. The others use the default button
-                    ' setting.
-                    Call app_MsgBox(True, MSGBOXTYP.INFO, str, idbtn2:=True)
+                    ' The Esc/Ok help line is shown only for this warning.
+                    Call app_MsgBox(True, MSGBOXTYP.INFO, str, blnHelp:=True)
                     intSts = STS.EWID_WAITUSER
                 Case 1
                     Call io_GetData(TYPEDATA.DEFAULT3, ADCVAL.P3_BOMBOLA, sngRefFiltered, int1)

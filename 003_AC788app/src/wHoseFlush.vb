@@ -1,4 +1,23 @@
 Module wHoseFlush
+    ' The button flags of a message's high word, and the warning/error codes and the result this page
+    ' reads under these names.
+    Private Enum BUTTONS
+        ESC = EWIDButton.EWID_BUTTON_ESC
+        OK = EWIDButton.EWID_BUTTON_OK
+    End Enum
+    Private Enum MSG
+        Sostituire_filtro = EWID.RECUPERO_REPLACE_FILTER
+        Impianto_scarico = EWID.RECUPERO_LOW_PRESSURE
+        Controllo_olio = EWID.DRAINOIL_OUTOIL
+        Error_cyl_max_weight = EWID.TANKFULL
+        Pausa = EWID.PAUSE
+        Connect_both_service_hoses = EWID.HOSEFLUSH_CONNECT_HOSES
+        No_Refrigerant_flow = EWID.HOSEFLUSH_SEP_PRESSURE_ERROR
+        Disconnect_both_service_hoses_from_storage_ports = EWID.HOSEFLUSH_OK
+        Connect_both_service_hoses_to_vehicle = EWID.HOSEFLUSH_CONNECT_HS_LS_TO_VEHICLE
+        Error_High_pressure = PCID.ABORT_HP
+    End Enum
+
     ''' <summary>
     ''' These are indices into gCtl.Ctl, and last is the count. Key codes from intMode 3 are these
     ''' same indices, so they can be compared with BTNOK and BTNESC.

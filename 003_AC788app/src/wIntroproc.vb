@@ -2,6 +2,16 @@ Option Strict Off
 Option Explicit On
 
 Friend Module wIntroproc
+    ' The codes the KEYPC automa gets here: the buttons' ids as app_OnKey maps Esc/Enter and the H1
+    ' button, F2 (the key under H1) and F8 (STOP).
+    Private Enum KEY
+        CTLESC = CTL.BTNESC
+        CTLOK = CTL.BTNOK
+        CTLDB = CTL.BTNDB
+        CTLH1 = Keys.F2
+        CTLPWR = Keys.F8
+    End Enum
+
 
     '|||||||||||||||||||
     '||||||||| CTL

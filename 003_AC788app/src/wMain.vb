@@ -3,6 +3,16 @@ Imports System.Threading
 Imports AC788app.modMain
 
 Module wMain
+    ' The start-up pressure warnings under the names this page gives them.
+    Private Enum IOERR
+        bombola_bassa = EWID.STARTUP_P3_BOMBOLA_LO
+        bombola_alta = EWID.STARTUP_P3_BOMBOLA_HI
+        LP_bassa = EWID.STARTUP_P1_LP_LO
+        LP_alta = EWID.STARTUP_P1_LP_HI
+        separatore_bassa = EWID.STARTUP_P2_SEP_LO
+        separatore_alta = EWID.STARTUP_P2_SEP_HI
+    End Enum
+
 
     Public intStsMain As STSMAIN
     Private blnEsci As Boolean

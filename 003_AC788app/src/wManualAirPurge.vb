@@ -67,7 +67,7 @@ Module wManualAirPurge
             app_LayoutAndSetCtl(y, CTLLAYOUTTYPE.TITLE, 10, 42)
 
             y = CTL.LBLPB
-            gCtl.Ctl(y).Text = app_ValVideo(DIMENSION.PRESSIONE, gauAdc(ADCVAL.STATIC_ADC_A3).s) 'press bombola (cassetto)
+            gCtl.Ctl(y).Text = app_ValVideo(DIMENSION.PRESSIONE, gauAdc(ADCVAL.P3_BOMBOLA).s) 'press bombola (cassetto)
             y = CTL.LBLPBDES
             gCtl.Ctl(y).Text = lng_Gets(IDS.Pressione_attuale)
 
@@ -75,7 +75,7 @@ Module wManualAirPurge
             gCtl.Ctl(y).Text = app_GetsUdm(DIMENSION.PRESSIONE)
 
             y = CTL.LBLTB
-            gCtl.Ctl(y).Text = app_ValVideo(DIMENSION.TEMPERATURA, gauAdc(ADCVAL.M_TEMPERATURA_GAS).s)
+            gCtl.Ctl(y).Text = app_ValVideo(DIMENSION.TEMPERATURA, gauAdc(ADCVAL.T3_BOMBOLA).s)
             y = CTL.LBLTBDES
             gCtl.Ctl(y).Text = lng_Gets(IDS.T3_Bombola)
             y = CTL.LBLTBUDM
@@ -232,10 +232,10 @@ Module wManualAirPurge
                     If intMsg = modIo.IOMSG.ORARIO1SEC Then
                         Dim strT As String
                         'press bombola (cassetto)
-                        strT = app_ValVideo(DIMENSION.PRESSIONE, gauAdc(ADCVAL.STATIC_ADC_A3).s)
+                        strT = app_ValVideo(DIMENSION.PRESSIONE, gauAdc(ADCVAL.P3_BOMBOLA).s)
                         gCtl.Ctl(CTL.LBLPB).ctl.Text = strT
                         'temperatura 
-                        strT = app_ValVideo(DIMENSION.TEMPERATURA, gauAdc(ADCVAL.M_TEMPERATURA_GAS).s)
+                        strT = app_ValVideo(DIMENSION.TEMPERATURA, gauAdc(ADCVAL.T3_BOMBOLA).s)
                         gCtl.Ctl(CTL.LBLTB).ctl.Text = strT
                         'pr CALCOLATA
                         strT = app_ValVideo(DIMENSION.PRESSIONE, gauDat(DATVAL.PRESSIONE_CALCOLATA_LEGGE).s, , , 1)

@@ -4,6 +4,15 @@ Imports System.Math
 Imports System.Threading.Thread
 
 Module wRecupero
+    ' The warnings this page reads and the user's answers it sends (AD_USER_*) under these names.
+    Private Enum ERRWARNMSG
+        USER_OK = AD_USER_OK
+        USER_ESCAPE = AD_USER_ESC
+        USER_VACCUM = AD_USER_VUOTO
+        ESAURIMENTO_DB = EWID.DRAINOIL_OUTOIL
+        PAUSA_RECUPERO = EWID.PAUSE
+    End Enum
+
     ''' <summary>
     ''' Reset at each start and updated from gauDat(0) during recovery, vacuum and final cleaning.
     ''' </summary>

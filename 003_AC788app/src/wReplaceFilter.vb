@@ -1,10 +1,27 @@
 Module wReplaceFilter
+    ' The filter weight in the IOSETUPVAL table, and the button flags of a message's high word.
+    Private Enum ADTOTEM
+        DTFILTER = IOSETUPVAL.fFilterWeight
+    End Enum
+    Private Enum OPCODEBUTTCVIEW
+        ESCVIEW = EWIDButton.EWID_BUTTON_ESC
+        OKVIEW = EWIDButton.EWID_BUTTON_OK
+    End Enum
+
 
     Private intSts As STS
     Private str As String
     Private i As Integer
 
     Private sngFilterWeight As Single
+
+    ' The names this page gives the AUTOMA modes.
+    Private Enum MODE
+        INIT = AUTOMA.INIT
+        AUTOMA1_START = AUTOMA.GOTOSTS
+        AUTOMA2_OK_ESC = AUTOMA.KEYPC
+        AUTOMA1_MSG = AUTOMA.IOMESSAGE
+    End Enum
 
     Private Enum STS
         init

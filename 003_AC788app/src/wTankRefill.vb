@@ -9,6 +9,20 @@ Imports System.Windows.Forms
 ''' while a state sets boo.
 ''' </summary>
 Module wTankRefill
+    ' The data slot of the amount (limit in, request out, refilled amount back), the warnings and the
+    ' abort results this page reads under these names.
+    Private Enum ADC
+        INPUT_RECUPERO_CONDENSA = DATVAL.VALORE1
+    End Enum
+    Private Enum WARNINGS
+        ATTENZIONE_BASSA_PRESSIONE = EWID.TANKNOPRESSURE
+        ATTENZIONE_ALTA_PRESSIONE = EWID.HP
+    End Enum
+    Private Enum PROCESSFINISH
+        abortProc2 = PCID.ABORT
+        abortProc3 = PCID.ABORT_HP
+    End Enum
+
     Private Enum CTL
         LBLTITLE
         LBLRFRECDES
@@ -44,6 +58,15 @@ Module wTankRefill
     Private FontLabel1, FontLabel2 As Font
 
     Private intSts As STS
+
+    ' The names this page gives the AUTOMA modes.
+    Private Enum MODE
+        DOEVENT = AUTOMA.none
+        INIT = AUTOMA.INIT
+        SETAUTOMA = AUTOMA.GOTOSTS
+        INTBTN = AUTOMA.KEYPC
+        MSGFROMIO = AUTOMA.IOMESSAGE
+    End Enum
 
     Private str As String
 

@@ -2,6 +2,11 @@
 ''' State machine for the scale autozero. Each key or io message re-enters wTaratureVeloci_Automa.
 ''' </summary>
 Module wTaratureVeloci
+    ' The speed calibration's parameter.
+    Private Enum TARATUREVELOCI
+        standard = 0
+    End Enum
+
 
     Dim strTitle As String = "(title)"
     Dim strMsgVal As String = "(msgval)"

@@ -7,6 +7,15 @@ Imports System.Windows.Forms
 ''' until a state has to wait for a button or for a message from the I/O layer.
 ''' </summary>
 Module wTestElio
+    ' The user's answers (AD_USER_*), which shifted by 16 are also the button flags of a message.
+    Private Enum UDT_DLLBTN
+        OK = AD_USER_OK
+        ESC = AD_USER_ESC
+    End Enum
+    Private Enum IORESPONSEPROC
+        ERR53 = EWID.HP
+    End Enum
+
     Private intSts As STS
 
     ''' <summary>

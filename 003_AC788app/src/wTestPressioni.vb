@@ -9,6 +9,12 @@ Imports System.Math
 ''' the state that the loop then runs.
 ''' </summary>
 Module wTestPressioni
+    ' The user's answers sent to the library (AD_USER_*).
+    Private Enum USERINPUT
+        click_ok = AD_USER_OK
+        click_esc = AD_USER_ESC
+    End Enum
+
     Private Enum STS
         init
             LAYOUT

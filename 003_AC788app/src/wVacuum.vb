@@ -1,4 +1,9 @@
 Module wVacuum
+    ' The data slot the library fills (time default, times, pressure, leak result).
+    Private Enum TDAT
+        DAT1 = DATVAL.VALORE1
+    End Enum
+
     ''' <summary>
     ''' The order sets both the gCtl.Ctl index and the key code of each control.
     ''' </summary>

@@ -1,0 +1,39 @@
+' The app's page routing: a key goes through app_OnKey (Esc -> MapidBtnHor(0), Enter -> MapidBtnHor(1),
+' '1'..'9' -> vertical slot 0..8) and app_LanciaAutoma to the automa of the current page gPag. No device
+' library is needed: the pages used here ask it nothing.
+Public Class AppPages
+    Shared Sub New()
+        AC788app.modApp.App.strName = "AC788app"                                     ' names the embedded key art
+        AC788app.modAppLayout.gColBackButton = AC788app.modAppLayout.gcolApplication ' key art used as loaded
+        AC788app.modApp.app_IniSetup()
+        AC788app.modMain.fMain = New AC788app.frmMain
+        AC788app.modAppLayout.gGra = AC788app.modMain.fMain.CreateGraphics()        ' as frmMain_Load makes it
+        AC788app.modAppLayout.app_CreateCtls()
+        AC788app.modAppLayout.app_InitCtls(0)                                        ' as standby leaves it
+    End Sub
+
+    ' Opens page p as app_StartPag does, coming from no page.
+    Private Shared Sub Open(p As AC788app.modApp.PAG)
+        AC788app.modApp.SetPag(AC788app.modApp.PAG.init)
+        AC788app.modApp.app_StartPag(AC788app.modApp.gPag, -1, p)
+        Assert.Equal(p, AC788app.modApp.gPag)
+    End Sub
+
+    <Fact>
+    Public Sub OnKey_MenuDigitOpensItsItemAndEscGoesBack()
+        Open(AC788app.modApp.PAG.MENUSETUP)
+        AC788app.modApp.app_OnKey(Asc("3"))                 ' third item: units of measure (uMetrica)
+        Assert.Equal(AC788app.modApp.PAG.I30, AC788app.modApp.gPag)
+        AC788app.modApp.app_OnKey(27)
+        Assert.Equal(AC788app.modApp.PAG.MENUSETUP, AC788app.modApp.gPag)
+    End Sub
+
+    <Fact>
+    Public Sub OnKey_EnterConfirmsTheVehicleData()
+        Open(AC788app.modApp.PAG.IUP)
+        AC788app.modAppLayout.gCtl.Ctl(1).ctl.Text = "Rossi"  ' the customer field of wIntroproc
+        AC788app.modApp.app_OnKey(13)
+        Assert.Equal("Rossi", AC788app.modDb.gastrCliente(0))
+        Assert.Equal(AC788app.modApp.PAG.init, AC788app.modApp.gPag)
+    End Sub
+End Class

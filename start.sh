@@ -17,6 +17,9 @@ cp -f "$here"/stubs/native/lib*.so "$unit/Windows/" 2>/dev/null || true
 # The unit's registry (Mono keeps it in files): the Ethernet adapter's key the network setup writes.
 mkdir -p "$unit/Windows/registry/LocalMachine/comm/fec1/parms/tcpip"
 cp -f "$(out stubs/Microsoft.WindowsCE.Forms)"/Microsoft.WindowsCE.Forms.dll "$unit/Windows/"
+# The app's data and art (blank placeholders) where the unit keeps them; what the user changed stays.
+cp -rn "$here"/003_AC788app/data/. "$unit/NANDFlash/ac/"
+mkdir -p "$unit/Program Files/ac" && mv -f "$unit/NANDFlash/ac/indignato.bmp" "$unit/Program Files/ac/"
 # The programs where the unit keeps them: the app and the server in the flash, the updater on the SD card.
 cp -f "$(out 001_SERVERAC788/src)"/SERVER_AC788.exe "$unit/NANDFlash/ac/"
 [ -f "$(out 003_AC788app/src)/AC788app.exe" ] && cp -f "$(out 003_AC788app/src)"/*.{exe,dll} "$unit/NANDFlash/ac/"

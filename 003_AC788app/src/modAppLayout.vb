@@ -425,6 +425,7 @@ Module modAppLayout
             bmp = ce_GetBitmap(strNfBitmap)
         End If
         If blnPaint Then
+            bmp = New Bitmap(bmp) ' an indexed GIF takes no SetPixel: paint a full-colour copy
             For x = 0 To bmp.Width - 1
                 For y = 0 To bmp.Height - 1
                     If bmp.GetPixel(x, y) = colForeFrom Then

@@ -369,7 +369,7 @@ Module modCe
             App.strVersion = App.intVersionMax & "." & App.intVersionMin & _
                              "." & App.intVersionBld & "." & App.intVersionRev
 
-            strNome = System.Reflection.Assembly.GetExecutingAssembly.GetName.CodeBase.ToString()
+            strNome = New Uri(System.Reflection.Assembly.GetExecutingAssembly.GetName.CodeBase).LocalPath
             ' The trailing backslash is needed because ce_AssemblyLastWriteTime appends the file
             ' name directly.
             App.strPath = System.IO.Path.GetDirectoryName(strNome) & "\"

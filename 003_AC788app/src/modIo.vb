@@ -1174,7 +1174,7 @@ Module modIo
     End Function
 
     <DllImport("AC788lib.dll", EntryPoint:="eac_GetString")>
-    Private Function eac_GetString(ByVal quale As Integer, ByVal s As String) As Integer
+    Private Function eac_GetString(ByVal quale As Integer, ByRef s As String) As Integer
     End Function
     'x valore
     Public Function io_GetString(ByVal quale As Integer, ByRef s As String) As String
@@ -1564,7 +1564,7 @@ Module modIo
 
 
     <DllImport("AC788lib.dll", EntryPoint:="eac_IniGetValueString")>
-    Private Function eac_IniGetValueString(ByVal strFile As String, ByVal strSection As String, ByVal strKey As String, ByVal strValue As String) As Boolean
+    Private Function eac_IniGetValueString(ByVal strFile As String, ByVal strSection As String, ByVal strKey As String, ByRef strValue As String) As Boolean
     End Function
 
 #Region "//################# GESTIONE DEL CELLULARE SAMSUNG---CODICE BLUETOOTH <BLUETOOTH_PIN>##########################"

@@ -415,7 +415,10 @@ Module modMain
             fSplash.lblMsg.Refresh()
 
             ' Buffer indices run 0 to 11 for ADC and 0 to 9 for data, so they must match the sizes
-            ' of gauAdc and gauDat. A failure is only logged.
+            ' of gauAdc and gauDat. A failure is only logged. The library keeps writing into them, so
+            ' the garbage collector must not move them.
+            GCHandle.Alloc(gauAdc, GCHandleType.Pinned)
+            GCHandle.Alloc(gauDat, GCHandleType.Pinned)
             For i = 0 To 11
                 result = io_SetMemoryAdcVal(gauAdc(i), i)
                 If result <> 0 Then

@@ -56,6 +56,8 @@ Module modMain
         Dim nHandleLib As IntPtr
         Dim faData As Single = Nothing
         Dim versione As System.Version = Nothing
+        ' The report PDF needs fonts that PDFsharp can't find by itself on this platform.
+        PdfSharp.Fonts.GlobalFontSettings.FontResolver = New PdfSharp.Snippets.Font.FailsafeFontResolver()
 
 #If Not TEST Then
 

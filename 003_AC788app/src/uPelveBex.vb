@@ -985,6 +985,7 @@ Module uPelveBex
                                     gvehicleData.plate = audtPelveBexJobCard(lstM.SelectedIndex).strTarga
                                     gvehicleData.km = CType(audtPelveBexJobCard(lstM.SelectedIndex).strMileage, Integer)
                                     gvehicleData.vin = audtPelveBexJobCard(lstM.SelectedIndex).strVin
+                                    gvehicleData.id = audtPelveBexJobCard(lstM.SelectedIndex).strVehicleId
                                     intResult = PelveBex_StartNewACTask()
 
                                     Select Case intResult

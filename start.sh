@@ -22,6 +22,8 @@ cp -f "$(out stubs/Microsoft.WindowsCE.Forms)"/Microsoft.WindowsCE.Forms.dll "$u
 # The app's data and art (blank placeholders) where the unit keeps them; what the user changed stays.
 cp -rn "$here"/003_AC788app/data/. "$unit/NANDFlash/ac/"
 mkdir -p "$unit/Program Files/ac" && mv -f "$unit/NANDFlash/ac/indignato.bmp" "$unit/Program Files/ac/"
+# The sample vehicle database also on the SD card, where UPDATE > database takes it from.
+cp -n "$here"/003_AC788app/data/dbecold.db "$unit/SDMemory/db/"
 # The programs where the unit keeps them: the app and the server in the flash, the updater on the SD card.
 cp -f "$(out 001_SERVERAC788/src)"/SERVER_AC788.exe "$unit/NANDFlash/ac/"
 [ -f "$(out 003_AC788app/src)/AC788app.exe" ] && cp -f "$(out 003_AC788app/src)"/*.{exe,dll} "$unit/NANDFlash/ac/"

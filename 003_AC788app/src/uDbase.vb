@@ -675,7 +675,7 @@ Module uDbase
                         Dim imageGraph As Graphics
                         Dim rect As Rectangle
                         stringphormat = New StringFormat
-                        pic = picLogoCopyright.Image
+                        pic = New Bitmap(picLogoCopyright.Image)
                         imageGraph = Graphics.FromImage(pic)
                         rect.X = 0
                         rect.Y = picLogoCopyright.Height / 2

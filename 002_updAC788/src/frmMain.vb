@@ -692,7 +692,8 @@ Public Class frmMain
                 AllMenuButtonDisabled()
                 fMain.lst.Items.Clear()
                 For I = 0 To aList.Length - 1
-                    fMain.lst.Items.Add(aList(I).Substring("SDMemory\r\".Length))
+                    ' TrimStart: Mono joins the folder and the name with a '/'.
+                    fMain.lst.Items.Add(aList(I).Substring("SDMemory\r\".Length).TrimStart("/"c))
                 Next
                 fMain.lst.SelectedIndex = 0
                 fMain.lst.Visible = True
@@ -974,10 +975,8 @@ Public Class frmMain
 
             Try
                 Dim DatOra As DateTime = New DateTime(intY, intMo, intD, intH, intMi, intS)
-                ' Today and TimeOfDay set the system date and time, and the date must be set
-                ' before the time.
-                Today = DatOra.Date
-                TimeOfDay = DatOra
+                ' Sets the system date and time.
+                app_SetSystemClock(DatOra)
             Catch
                 MessageBox.Show(lng_Gets(modLingue.IDS.Set_Date_Time_Error))
             End Try

@@ -5,7 +5,7 @@ Imports System.IO
 Imports System.Text
 Imports System.Drawing.Imaging
 
-Module modApp
+Partial Module modApp
 
 
     'PATH definitions-------------------------------------------------------------------------------
@@ -106,8 +106,6 @@ Module modApp
     Public gstrNfIni As String = PATH_APPLICATION & NF_INI_VALUES_APP
     Public gblnIde As Boolean               'if running from vb
 
-    Public astr() As String
-    Public ias As Integer = -1
     Public CurrentPassword As String = ""
 
     Public SkipInputBox As Boolean = False
@@ -141,12 +139,6 @@ Module modApp
     Public gstrOSUnit As String = ""
     Public gblnEVStatus As Integer = 0
     '----------------------------------------------------------------------------------------------
-
-    Public Const SRCCOPY As UInteger = &HCC0020UI
-
-    <DllImport("coredll.dll", EntryPoint:="BitBlt")> _
-    Public Function BitBlt(ByVal hdcDest As IntPtr, ByVal nXDest As Integer, ByVal nYDest As Integer, ByVal nWidth As Integer, ByVal nHeight As Integer, ByVal hdcSrc As IntPtr, ByVal nXSrc As Integer, ByVal nYSrc As Integer, ByVal dwRop As Integer) As Boolean
-    End Function
 
     <DllImport("coredll.dll", EntryPoint:="GetDC")> _
     Public Function GetDC(ByVal hWnd As IntPtr) As IntPtr
@@ -238,12 +230,17 @@ Module modApp
 
         Try
             dtRtc = New DateTime(intYear, intMonth, intDay, intHour, intMinute, intSecond)
-            Today = dtRtc.Date
-            TimeOfDay = dtRtc
+            app_SetSystemClock(dtRtc)
         Catch
             MessageBox.Show(lng_Gets(IDS.Set_Date_Time_Error))
         End Try
 
+    End Sub
+    ' Sets the system clock through the C library: the framework's Today and TimeOfDay setters are not
+    ' supported here. Where the machine refuses it (not root), it throws as those setters did.
+    Private Declare Function settimeofday Lib "libc" (ByVal tv() As Long, ByVal tz As IntPtr) As Integer
+    Sub app_SetSystemClock(ByVal dt As DateTime)
+        If settimeofday({New DateTimeOffset(dt).ToUnixTimeSeconds(), 0}, IntPtr.Zero) <> 0 Then Throw New UnauthorizedAccessException("settimeofday")
     End Sub
     '---------------------------------------------
     Sub app_BubbleSort(ByVal arrayDaOrdinare() As Object)
@@ -442,7 +439,7 @@ Module modApp
                         modMain.fMain.pb.Value = count
                         count += 1
                     Next
-                    IO.Directory.Delete(PATH_APPLICATION)
+                    IO.Directory.Delete(PATH_APPLICATION, True)     'with its subfolders (BMPS), else the restore stops here
                 End If
             End If
 

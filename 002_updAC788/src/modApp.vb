@@ -1,6 +1,6 @@
 Imports System.Runtime.InteropServices
 
-Module modApp
+Partial Module modApp
 
 
 #Region "PAINT"

@@ -67,6 +67,7 @@ Module modLingue
         RU
         RO
         last
+        IND         'the updater's last language (IND.dll), after the app's ones
     End Enum
 
     ''' <summary>

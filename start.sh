@@ -28,6 +28,16 @@ cp -n "$here"/003_AC788app/data/dbecold.db "$unit/SDMemory/db/"
 cp -f "$(out 001_SERVERAC788/src)"/SERVER_AC788.exe "$unit/NANDFlash/ac/"
 [ -f "$(out 003_AC788app/src)/AC788app.exe" ] && cp -f "$(out 003_AC788app/src)"/*.{exe,dll} "$unit/NANDFlash/ac/"
 [ -f "$(out 002_updAC788/src)/updAC788.exe" ] && cp -f "$(out 002_updAC788/src)"/*.{exe,dll} "$unit/SDMemory/"
+# The unit's launcher (the app starts it to update) and media player (the video item starts it from the
+# app's folder): stand-ins.
+cp -f "$(out stubs/launch)"/launch.exe "$unit/Windows/"
+cp -f "$(out stubs/player)"/player.exe "$unit/NANDFlash/ac/"
+# The WiFi module: its driver file, which the app looks for with a version in its folder at start (an MZ
+# file holding VS_FIXEDFILEINFO 1.0.0.0; the calls go to lib1234WFlib.so), and the networks it sees.
+{ printf 'MZ\0\0\275\4\357\376\0\0\1\0\0\0\1\0'; head -c 40 /dev/zero; } > "$unit/NANDFlash/ac/1234WFlib.dll"
+cp -n "$here/stubs/native/wifi.ini" "$unit/Windows/"
+# The Ethernet adapter's settings the network setup edits (the app never adds keys to it).
+[ -f "$unit/NANDFlash/ac/FEC1.cfg" ] || printf '[TYPE]\r\nAddressType = DHCP\r\n[IPInformation]\r\nIp = 127.0.0.1\r\nSubnet = 255.0.0.0\r\nGateway = 127.0.0.1\r\n' > "$unit/NANDFlash/ac/FEC1.cfg"
 
 # The PelveBex workshop server stand-in (another machine on the unit's network) with its data, an HTTPS
 # certificate made once per unit (Mono's HttpListener reads it from $XDG_CONFIG_HOME/.mono/httplistener;

@@ -1631,7 +1631,7 @@ Module modIo
     Public Function WF_Done() As Boolean
     End Function
     <DllImport("1234WFlib.dll", EntryPoint:="WF_GetCardConnectedSSID")>
-    Public Function WF_GetCardConnectedSSID(ByVal szWiFiCard As String, ByVal szSSID As String) As Integer
+    Public Function WF_GetCardConnectedSSID(<MarshalAs(UnmanagedType.LPWStr)> ByVal szWiFiCard As String, <MarshalAs(UnmanagedType.LPWStr)> ByVal szSSID As String) As Integer
     End Function
     <DllImport("1234WFlib.dll", EntryPoint:="WF_ScanSSID")>
     Public Function WF_ScanSSID() As Integer

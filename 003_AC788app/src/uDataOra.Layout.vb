@@ -2,6 +2,9 @@
 ' and starts the app's clock from now with no offset, then lays out the title, the hint (hours on
 ' Up/Down, minutes on Left/Right), both clocks and Esc/OK, as the other pages' CtlSetup do.
 Partial Module uDataOra
+    ' The clock is set through the C library: the framework's Today and TimeOfDay setters are not
+    ' supported on this platform.
+    Private Declare Function settimeofday Lib "libc" (ByVal tv() As Long, ByVal tz As IntPtr) As Integer
     Private Function CtlSetup() As Integer
         Dim yy, mo, dd, hh, mm, ss As Integer
 

@@ -83,8 +83,7 @@ Partial Module uDataOra
                             Case IOMSG.btn_4_RESET
                                 'here reset
                                 gOreSpan = 0 : gMinutiSpan = 0
-                                Today = dtRtc.Date
-                                TimeOfDay = dtRtc
+                                settimeofday({New DateTimeOffset(dtRtc).ToUnixTimeSeconds(), 0}, IntPtr.Zero)
                                 ' With both offsets 0, ini entry 5 is written as "0:0", without
                                 ' padding.
                                 gauIni(5).Val = gOreSpan & ":" & gMinutiSpan : app_IniWriteVal(5)
@@ -126,8 +125,7 @@ Partial Module uDataOra
                                 strData = String.Format("{0:00}-{1:00}-{2:00}", dtNew.Day, dtNew.Month, dtNew.Year)
                                 strOra = String.Format("{0:00}:{1:00}", dtNew.Hour, dtNew.Minute)
                                 ' impostazione data ora   sul tablet
-                                TimeOfDay = dtNew
-                                Today = dtNew.Date
+                                settimeofday({New DateTimeOffset(dtNew).ToUnixTimeSeconds(), 0}, IntPtr.Zero)
                                 gOreSpan = 0 : gMinutiSpan = 0
                                 gauIni(5).Val = gOreSpan & ":" & gMinutiSpan : app_IniWriteVal(5)
 

@@ -137,7 +137,7 @@ Module uLanConfig
         Static sgintSts As Integer = -2
         Dim blnExit As Boolean
         Dim i As Integer
-        Dim gPag As PAG = PAG.init
+        Static gPag As PAG = PAG.init ' kept across calls: done may run in a call nested by DoEvents (a queued IDLE message)
         Dim IntMsg, intPAram_ As Integer
         Dim iop As IOMSG
         IntMsg = -1
@@ -169,7 +169,7 @@ Module uLanConfig
                 Case STS.init
                     app_TogliControlli(fMain)
                     blnExit = True
-                    ' Init exits the loop, so the layout is built on the next call.
+                    ' Init goes on to the layout in the same call.
                     intSts = STS.LAYOUT
 
                 Case STS.LAYOUT
@@ -281,7 +281,7 @@ Module uLanConfig
 
             End Select
 
-            If blnExit Then Exit While
+            If Not blnExit Then Exit While
 
             IntMsg = -1
 

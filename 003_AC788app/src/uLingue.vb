@@ -343,7 +343,7 @@ Module uLingue
 
             End Select
 
-            If blnExit Then Exit While
+            If Not blnExit Then Exit While
 
             IntMsg = -1
 

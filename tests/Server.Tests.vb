@@ -220,7 +220,7 @@ ip link del $v; ip netns del $ns
                 File.WriteAllText("NANDFlash/ac/A1_2.STOP", "")
                 Dim r = Talk(4001, "AC788#R#SN", "SPXACSTATION#USB", Frame("ASALIST", "NANDFlash\ac\AsanetServices.txt", "A1/2;New"), "AC788#W#XX",
                              "AC788#W#SE#A1_2_x_AsanetResult.xml#OK")
-                Assert.Equal("AC788#R#SN#" & SN & "#OS1.0.0", r(0)) ' the serial alone, no error after it
+                Assert.Equal("AC788#R#SN#" & SN & "#" & File.ReadAllLines("Windows/osversion")(1).Replace(" ", ""), r(0)) ' the serial alone, no error after it
                 Assert.Equal({"SPXACSTATION#USB#AC788PRO#" & SN, "AC788#W#ASALIST#OK", "AC788#W#ERR", ""}, r.Skip(1))
                 Assert.Equal({"AsanetServices.txt"}, Files("NANDFlash/ac"))
                 Assert.Equal("A1/2;New", File.ReadAllText("NANDFlash/ac/AsanetServices.txt"))

@@ -32,9 +32,11 @@ cp -f "$(out 001_SERVERAC788/src)"/SERVER_AC788.exe "$unit/NANDFlash/ac/"
 # app's folder): stand-ins.
 cp -f "$(out stubs/launch)"/launch.exe "$unit/Windows/"
 cp -f "$(out stubs/player)"/player.exe "$unit/NANDFlash/ac/"
-# The WiFi module: its driver file, which the app looks for with a version in its folder at start (an MZ
-# file holding VS_FIXEDFILEINFO 1.0.0.0; the calls go to lib1234WFlib.so), and the networks it sees.
-{ printf 'MZ\0\0\275\4\357\376\0\0\1\0\0\0\1\0'; head -c 40 /dev/zero; } > "$unit/NANDFlash/ac/1234WFlib.dll"
+# The device and WiFi libraries' files, which the app looks for with a version in its folder at start (MZ
+# files holding VS_FIXEDFILEINFO 1.0.0.0; the calls go to lib<name>.so), and the networks the WiFi sees.
+for f in AC788lib 1234WFlib; do
+  { printf 'MZ\0\0\275\4\357\376\0\0\1\0\0\0\1\0'; head -c 40 /dev/zero; } > "$unit/NANDFlash/ac/$f.dll"
+done
 cp -n "$here/stubs/native/wifi.ini" "$unit/Windows/"
 # The Ethernet adapter's settings the network setup edits (the app never adds keys to it).
 [ -f "$unit/NANDFlash/ac/FEC1.cfg" ] || printf '[TYPE]\r\nAddressType = DHCP\r\n[IPInformation]\r\nIp = 127.0.0.1\r\nSubnet = 255.0.0.0\r\nGateway = 127.0.0.1\r\n' > "$unit/NANDFlash/ac/FEC1.cfg"

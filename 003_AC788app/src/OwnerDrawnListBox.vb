@@ -9,7 +9,7 @@ Public Class OwnerDrawnListBox
     ' While True, the derived paint redraws only the rows marked as modified over the last image.
     Protected blnSingleItem As Boolean
     Protected blnKeysEvent As Boolean
-    Private m_items As New ArrayList
+    Private m_items As New ItemList
     Private m_itemHeight As Integer = 1
     Private m_selectedIndex As Integer = -1
     Private m_vsShow As Boolean = True
@@ -20,6 +20,13 @@ Public Class OwnerDrawnListBox
         Controls.Add(vs)
         AddHandler vs.ValueChanged, AddressOf vs_ValueChanged
     End Sub
+
+    ' The items. A list its caller found empty may come as Nothing: it adds no item.
+    Private Class ItemList : Inherits ArrayList
+        Public Overrides Sub AddRange(ByVal c As ICollection)
+            If c IsNot Nothing Then MyBase.AddRange(c)
+        End Sub
+    End Class
 
     Public ReadOnly Property Items() As ArrayList
         Get

@@ -371,6 +371,7 @@ Module modAppLayout
         For i = 0 To gbtn.Length - 1
             gbtn(i) = New Button
             gbtn(i).Name = "gbtn" & CStr(i)
+            gbtn(i).Padding = New Padding(0, -6, 0, -6) ' Mono draws no text line taller than a control's inside (CE clips it): room for the captions of the 20 and 27 px keys
         Next i
         For i = 0 To gpic.Length - 1
             gpic(i) = New clsPicMobile
@@ -379,6 +380,7 @@ Module modAppLayout
         For i = 0 To glbl.Length - 1
             glbl(i) = New Label
             glbl(i).Name = "glbl" & CStr(i)
+            glbl(i).Padding = New Padding(0, 0, 0, -GLAY_CTLH) ' likewise: a line taller than the (top-aligned) label is drawn, clipped as on CE
         Next i
         For i = 0 To gtxt.Length - 1
             gtxt(i) = New clsTxtMobile
@@ -1076,7 +1078,7 @@ Module modAppLayout
         f.SuspendLayout()
         ' Focus moves to picLogo before the controls are removed.
         fMain.picLogo.Focus()
-        For Each ctl As Control In f.Controls
+        For Each ctl As Control In New ArrayList(f.Controls) ' a copy: removing from the collection itself skips every other control here
             i = CType(ctl.Tag, Integer)
             If i > -1 And i < gCtl.Ctl.Length Then
                 If gCtl.Ctl(i).evnSet Then

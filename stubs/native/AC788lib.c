@@ -9,6 +9,7 @@
  * app registered (eac_SetMemoryAdcVal/DatVal) before posting it, and takes the user's answers
  * (eac_SetValue AD_USER / AD_FLOATVALUEn) and the amounts the app writes into the data memory.
  * eac_Notify(KEYB, code) posts MSG_AC_EU_KEYB (WParam = code); eac_Notify(USER) is the STOP key.
+ * IDLE (no procedure) posts nothing but IOMSG IDLE every <param> ms when param > 0.
  *
  * Files (a bare name is in the app folder NANDFlash/ac of the unit; paths are taken from $CE_ROOT,
  * else the current folder, which start.sh makes the unit):
@@ -23,7 +24,8 @@
  *     before the filter warning)  ChargeDefault (kg)  FlushCycles (1..3)  ClockOffset (s, the RTC
  *     against the system clock)  SerialNumber (EEPROM 0..10)
  *     TimeScale: simulated seconds per real second (default 1; env AC788LIB_TIMESCALE overrides it,
- *     e.g. 60 makes a 2-minute vacuum last 2 s).
+ *     e.g. 60 makes a 2-minute vacuum last 2 s); ORARIO1SEC comes each simulated second, but at most
+ *     10 times a real second (a page takes each in a DoEvents of the one before).
  *  AC788lib_gz.ini      calibration: "<ADCVAL name> = gain;zero" (eac_GetData/SetData TYPEDATA.ADCVAL);
  *                       written only when a calibration changes, since the app checksums it.
  *  printer.txt          (unit folder) what eacPrnPrint prints, a form feed after each job.
@@ -117,6 +119,7 @@ static struct {
     float adc[NADC], dat[NDAT], adc_sent[NADC];
     int dat_dirty[NDAT], post_adc, ticks;
     double elapsed;                    /* simulated seconds of the current phase */
+    double clock;                      /* simulated time towards the next ORARIO1SEC */
     char text[128];                    /* eac_GetString: the current phase */
     unsigned dig;                      /* digital outputs */
     float setup[NSETUP], gain[NADC], zero[NADC];
@@ -496,7 +499,8 @@ enum { R_CANCEL = -1, R_ABORT = -2, R_HP = -3, R_QUIET = -4 };
 #define DO(x) do { int r_ = (x); if (r_ < 0) return r_; } while (0)
 
 /* One tick (TICK_MS) of the machine: R_CANCEL when another procedure was asked for, 1 when STOP
- * was pressed, else 0. Once a real second it posts ORARIO1SEC (LParam: seconds of the phase). */
+ * was pressed, else 0. Each simulated second (at most once a tick) it posts ORARIO1SEC (LParam:
+ * seconds of the phase). */
 static int tick_(int advance)
 {
     struct timespec t;
@@ -513,8 +517,12 @@ static int tick_(int advance)
     pthread_mutex_unlock(&g.mu);
     if (cancel) return R_CANCEL;
     if (advance) g.elapsed += TICK_MS / 1000.0 * S.scale;
-    if (++g.ticks % 10 == 0) send(M_SEC, (int)g.elapsed);
-    else if (g.ticks % 3 == 0) flush_dat();
+    ++g.ticks;
+    if ((g.clock += TICK_MS / 1000.0 * S.scale) > 1 - 1e-9) { /* each simulated second, at most once a tick: */
+        g.clock = g.clock > 2 ? 0 : g.clock - 1;             /* a page handles one in a DoEvents of the one before */
+        if (g.cur != P_IDLE) send(M_SEC, (int)g.elapsed);
+    }
+    if (g.ticks % 3 == 0) flush_dat();
     sensors();
     return stop;
 }
@@ -581,6 +589,14 @@ static void save_setups(const int *v, int n) { for (int i = 0; i < n; i++) save_
  *                               (ask(0, 0, 0): the answer to the phase itself),
  * wraps each in DO() (a STOP or another procedure ends the script), and returns PC_OK (or R_ABORT,
  * R_QUIET: no PROCEDURECOMPLETE). A new procedure is such a function and a line in PROCS. */
+
+static int p_idle(int param) /* no procedure: nothing is posted but IDLE every param ms (if > 0) */
+{
+    for (int ms = 0;;) {
+        DO(tick_(0));
+        if (param > 0 && (ms += TICK_MS) >= param) ms = 0, post(g.msg_value, M_IDLE, 0);
+    }
+}
 
 static int p_standby(int param)
 {
@@ -948,7 +964,7 @@ static void *worker(void *a)
             trace("procedure %d ends: %d", code, r);
             g.post_adc = 0;
             if (code != P_STANDBY) save_sim();
-        }
+        } else p_idle(param);
         g.cur = P_IDLE;
         pthread_mutex_lock(&g.mu);
     }

@@ -24,10 +24,17 @@ cp -rn "$here"/003_AC788app/data/. "$unit/NANDFlash/ac/"
 mkdir -p "$unit/Program Files/ac" && mv -f "$unit/NANDFlash/ac/indignato.bmp" "$unit/Program Files/ac/"
 # The sample vehicle database also on the SD card, where UPDATE > database takes it from.
 cp -n "$here"/003_AC788app/data/dbecold.db "$unit/SDMemory/db/"
-# The programs where the unit keeps them: the app and the server in the flash, the updater on the SD card.
-cp -f "$(out 001_SERVERAC788/src)"/SERVER_AC788.exe "$unit/NANDFlash/ac/"
-[ -f "$(out 003_AC788app/src)/AC788app.exe" ] && cp -f "$(out 003_AC788app/src)"/*.{exe,dll} "$unit/NANDFlash/ac/"
-[ -f "$(out 002_updAC788/src)/updAC788.exe" ] && cp -f "$(out 002_updAC788/src)"/*.{exe,dll} "$unit/SDMemory/"
+# The programs where the unit keeps them: the app and the server in the flash, the updater on the SD card;
+# a newer build only, and under the unit's name rules (the updater writes Ac788App.exe).
+install() {
+  local dir="${@: -1}" f n
+  for f in "${@:1:$#-1}"; do
+    n=$(find "$dir" -maxdepth 1 -iname "$(basename "$f")" -print -quit); cp -u "$f" "${n:-$dir/}"
+  done
+}
+install "$(out 001_SERVERAC788/src)"/SERVER_AC788.exe "$unit/NANDFlash/ac/"
+[ -f "$(out 003_AC788app/src)/AC788app.exe" ] && install "$(out 003_AC788app/src)"/*.{exe,dll} "$unit/NANDFlash/ac/"
+[ -f "$(out 002_updAC788/src)/updAC788.exe" ] && install "$(out 002_updAC788/src)"/*.{exe,dll} "$unit/SDMemory/"
 # The unit's launcher (the app starts it to update) and media player (the video item starts it from the
 # app's folder): stand-ins.
 cp -f "$(out stubs/launch)"/launch.exe "$unit/Windows/"

@@ -50,7 +50,8 @@ cp -n "$here/stubs/native/wifi.ini" "$unit/Windows/"
 
 # The PelveBex workshop server stand-in (another machine on the unit's network) with its data, an HTTPS
 # certificate made once per unit (Mono's HttpListener reads it from $XDG_CONFIG_HOME/.mono/httplistener;
-# cert-sync makes Mono trust it), and the unit's PELVEBEX.cfg pointing at it.
+# cert-sync makes Mono trust it, in a user store of the unit's own, $XDG_CONFIG_HOME/.mono, that no other
+# unit's runs on this machine touch), and the unit's PELVEBEX.cfg pointing at it.
 pbx="$unit/PelveBex" pbxhost=${PELVEBEX_HOST:-127.0.0.1} pbxport=${PELVEBEX_PORT:-8443}
 mkdir -p "$pbx/.mono/httplistener"
 [ -f "$(out stubs/PelveBexServer)/PelveBexServer.exe" ] && cp -f "$(out stubs/PelveBexServer)"/*.{exe,dll} "$pbx/"
@@ -62,6 +63,7 @@ if [ ! -f "$pbx/cert.pem" ]; then
 fi
 openssl x509 -in "$pbx/cert.pem" -outform DER -out "$pbx/.mono/httplistener/$pbxport.cer"
 openssl rsa -in "$pbx/key.pem" -outform PVK -pvk-none -out "$pbx/.mono/httplistener/$pbxport.pvk" 2>/dev/null
+export XDG_CONFIG_HOME="$unit"
 cert-sync --quiet --user "$pbx/cert.pem"
 [ -f "$unit/NANDFlash/ac/PELVEBEX.cfg" ] || printf '[PELVEBEXInformation]\r\nIp = %s\r\nTCPPort = %s\r\nUser = unit\r\nPassword = pelvebex\r\nLAST_CONNECTION_STATUS = FALSE\r\n' \
   "$pbxhost" "$pbxport" > "$unit/NANDFlash/ac/PELVEBEX.cfg"

@@ -704,7 +704,13 @@ Module modMain
             Application.DoEvents()
 
             'run window principale
-            Application.Run(fMain)
+            ' Mono drops the quit the closing main form posts (a nested DoEvents takes it, or its window is
+            ' gone when it is read) and a DoEvents can then wait for a next message: a timer ticks, and once
+            ' the main form is gone each tick posts the quit again, until Run's loop takes it.
+            Dim ctxMain As New ApplicationContext(fMain), tmrEnd As New System.Windows.Forms.Timer With {.Interval = 200, .Enabled = True}
+            AddHandler tmrEnd.Tick, Sub(o, e) If fMain.IsDisposed Then ctxMain.MainForm = Nothing : ctxMain.ExitThread()
+            Application.Run(ctxMain)
+            tmrEnd.Dispose()
 
         Else
 

@@ -850,7 +850,7 @@ pag_entry:
                                 ' Any shutdown code other than NORMAL, set here or elsewhere,
                                 ' closes the application on the next one-second tick.
                                 If gShutDown <> SHUTDOWN.NORMAL Then
-                                    CloseApp()
+                                    intStsMain = STSMAIN.done : CloseApp()
                                     Exit Sub
                                 End If
 

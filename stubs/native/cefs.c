@@ -132,7 +132,17 @@ static const char *map(const char *p, char *b)
     } else if (p[0] != '/') { /* relative, from a cwd inside CE_ROOT */
         if (!getcwd(c, sizeof c) || snprintf(t, sizeof t, "%s/%s", c, p) >= (int)sizeof t) return p;
     }
-    if (under(t)) return fold(t + rootlen, b);
+    if (under(t)) { /* from a cwd below the root (a WorkingDirectory), Mono makes NANDFlash\ac\x cwd/NANDFlash/ac/x:
+        * CE has no current folder, so when its first name is not in the cwd but is in the root, it is from the root */
+        if (getcwd(c, sizeof c) && (n = strlen(c)) > rootlen && under(c) && !strncmp(t, c, n) && t[n] == '/') {
+            struct stat st;
+            size_t k = rootlen + 1 + strcspn(t + n + 1, "/");
+            char sv;
+            snprintf(c, sizeof c, "%.*s", (int)(n + k - rootlen), t);
+            if (r_lstat(c, &st) && (fold(t + n, b), sv = b[k], b[k] = 0, !r_lstat(b, &st))) return b[k] = sv, b;
+        }
+        return fold(t + rootlen, b);
+    }
     if (!real_top(t) && (d = r_opendir(rootlen ? root : "/"))) {
         n = strcspn(t + 1, "/");
         while ((de = readdir(d)) && (strlen(de->d_name) != n || strncasecmp(de->d_name, t + 1, n))) ;

@@ -198,6 +198,45 @@ static intptr_t deliver(uint32_t hwnd, uint32_t msg, intptr_t w, intptr_t l, int
     return wt ? c.r : cb ? cb(hwnd, msg, w, l, sync) : 0;
 }
 
+/* A message posted to a window of this process is run by a thread of coredll's, one at a time in their
+ * order, which ends when none is left: the poster (the device library's thread) never calls into the
+ * runtime, which waits for such a thread when the program ends. */
+struct post { uint32_t hwnd, msg; intptr_t w, l; struct post *next; };
+static struct post *pq, **pqt = &pq;
+static int pq_on;
+
+static void *post_run(void *a)
+{
+    int ok;
+    pthread_mutex_lock(&mu);
+    for (struct post *p; (p = pq); free(p), pthread_mutex_lock(&mu)) {
+        if (!(pq = p->next)) pqt = &pq;
+        pthread_mutex_unlock(&mu);
+        deliver(p->hwnd, p->msg, p->w, p->l, 0, &ok);
+    }
+    pq_on = 0;
+    pthread_mutex_unlock(&mu);
+    return NULL;
+}
+
+static int post_local(uint32_t hwnd, uint32_t msg, intptr_t w, intptr_t l)
+{
+    int i = hwnd & 0xFF, ok;
+    struct post *p = NULL;
+    pthread_t t;
+    pthread_attr_t at;
+    pthread_mutex_lock(&mu);
+    if ((ok = hwnd_of(i) == hwnd && win[i].cb && (p = malloc(sizeof *p)))) {
+        *p = (struct post){ hwnd, msg, w, l, NULL };
+        *pqt = p;
+        pqt = &p->next;
+        if (!pq_on && !pthread_attr_init(&at) && !pthread_attr_setdetachstate(&at, PTHREAD_CREATE_DETACHED))
+            pq_on = !pthread_create(&t, &at, post_run, NULL);
+    }
+    pthread_mutex_unlock(&mu);
+    return ok;
+}
+
 /* A message from another process, in a thread of its own: a thread that called into the runtime must
  * end (the runtime waits for its threads when the program ends). */
 static void *serve(void *a)
@@ -459,13 +498,13 @@ static intptr_t message(intptr_t hwnd, uint32_t msg, intptr_t w, intptr_t l, int
         entry v[64];
         int n = entries(v, 64), k;
         for (int i = 0; i < n; i++)
-            if (PID(v[i].hwnd) != getpid() || (deliver(v[i].hwnd, msg, w, l, sync, &k), !k))
+            if (PID(v[i].hwnd) != getpid() || !(sync ? (deliver(v[i].hwnd, msg, w, l, sync, &k), k) : post_local(v[i].hwnd, msg, w, l)))
                 remote(v[i].hwnd, msg, w, l, sync, &k);
         *ok = 1;
         return 0;
     }
     if (ISMW(hwnd)) {
-        intptr_t r = PID(hwnd) == getpid() ? deliver(hwnd, msg, w, l, sync, ok) : 0;
+        intptr_t r = PID(hwnd) != getpid() ? 0 : sync ? deliver(hwnd, msg, w, l, sync, ok) : (*ok = post_local(hwnd, msg, w, l), 0);
         return *ok ? r : remote(hwnd, msg, w, l, sync, ok);
     }
     if (!(d = xlock())) return 0;

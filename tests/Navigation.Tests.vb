@@ -83,9 +83,9 @@ Public Class UnitApp
         Threading.Thread.Sleep(150)
     End Sub
 
-    ' True when a control showing exactly this text is on screen.
+    ' True when a control showing exactly this text, or this line among others, is on screen.
     Public Function Shown(text As String) As Boolean
-        Return XDo("search --onlyvisible --name ""^" & System.Text.RegularExpressions.Regex.Escape(text) & "$""")
+        Return XDo("search --onlyvisible --name ""(^|" & vbLf & ")" & System.Text.RegularExpressions.Regex.Escape(text) & "(" & vbCr & "|" & vbLf & "|$)""")
     End Function
 
     Public Function Until(cond As Func(Of Boolean), Optional seconds As Integer = 30) As Boolean

@@ -9,7 +9,7 @@ Module modStampa
     Private Declare Function eacPrnInit Lib "AC788lib.dll" Alias "eacPrnInit" () As Boolean
     Declare Function eacPrnClose Lib "AC788lib.dll" Alias "eacPrnClose" () As Boolean
     Declare Function eacPrnAddLine Lib "AC788lib.dll" Alias "eacPrnAddLine" (ByVal FormatLine As UInt16, _
-        ByVal strLine As String) As Integer
+        <Runtime.InteropServices.MarshalAs(Runtime.InteropServices.UnmanagedType.LPWStr)> ByVal strLine As String) As Integer
     Declare Function eacPrnPrint Lib "AC788lib.dll" Alias "eacPrnPrint" () As Integer
     Declare Function eacPrnStatus Lib "AC788lib.dll" Alias "eacPrnStatus" () As Integer
     Declare Function eacPrnPrinterId Lib "AC788lib.dll" Alias "eacPrnPrinterId" () As Integer

@@ -233,7 +233,7 @@ Module uBrand
                                     If nuovalingua > 0 Then
                                         strini = App.strPath & strini
                                         If File.Exists(strini) Then
-                                            For Index = GINIKEY.LOGO To GINIKEY.last
+                                            For Index = GINIKEY.LOGO To GINIKEY.last - 1
                                                 ValIni = app_IniGetVal(Index, strini)
                                                 gauIni(Index).Val = ValIni
                                                 app_IniWriteVal(Index)
@@ -248,7 +248,7 @@ Module uBrand
                                         End If
                                     Else
                                         blnCambioStato = True
-                                        For Index = GINIKEY.LOGO To GINIKEY.last
+                                        For Index = GINIKEY.LOGO To GINIKEY.last - 1
                                             ValIni = ""
                                             gauIni(Index).Val = ValIni
                                             app_IniWriteVal(Index)

@@ -10,6 +10,10 @@
  * (eac_SetValue AD_USER / AD_FLOATVALUEn) and the amounts the app writes into the data memory.
  * eac_Notify(KEYB, code) posts MSG_AC_EU_KEYB (WParam = code); eac_Notify(USER) is the STOP key.
  * IDLE (no procedure) posts nothing but IOMSG IDLE every <param> ms when param > 0.
+ * A reading is the sensor's signal x (the physical quantity plus its drift) through the channel's
+ * calibration: gain * x + zero; the memory's int holds the signal as ADC counts (x * 100 + 256).
+ * The calibrations (TARATURE, TARATUREVELOCI, TARATURETEMPERATURA) set gain and zero from
+ * references and rewrite AC788lib_gz.ini before their PROCEDURECOMPLETE.
  *
  * Files (a bare name is in the app folder NANDFlash/ac of the unit; paths are taken from $CE_ROOT,
  * else the current folder, which start.sh makes the unit):
@@ -22,7 +26,12 @@
  *     SeparatorOil (g waiting for the oil drain)  OilIn OilOut Dye (g in the bottles)  OilOutMax
  *     Ambient (C)  RecoveryRate ChargeRate (kg/s)  OilRate DyeRate (g/s)  FilterWarn (kg filtered
  *     before the filter warning)  ChargeDefault (kg)  FlushCycles (1..3)  ClockOffset (s, the RTC
- *     against the system clock)  SerialNumber (EEPROM 0..10)
+ *     against the system clock)  SerialNumber (EEPROM 0..10)  ScaleDrift (g, the scales' zero
+ *     drift; the tank scale's in kg / 1000)  TempDrift (C, the temperature probes')  TankWeight (kg,
+ *     the empty tank on its scale)  Source (kg in the cylinder a tank refill takes from)
+ *     FilterType (the first 4 hex digits of a filter serial this unit takes, as a number: 1928 =
+ *     0788)  FilterSerial (the last 6 of the fitted filter's, as a number: a filter is new only
+ *     when its serial differs)
  *     TimeScale: simulated seconds per real second (default 1; env AC788LIB_TIMESCALE overrides it,
  *     e.g. 60 makes a 2-minute vacuum last 2 s); ORARIO1SEC comes each simulated second, but at most
  *     10 times a real second (a page takes each in a DoEvents of the one before).
@@ -60,10 +69,18 @@ enum { F_CHKFILTER = 1, F_CHKPRESSURE, F_CALL_VACUUM, F_CLEARING, F_RECUPERO, F_
        F_CARICA_IN_KG = 29, F_CARICA_OLIO, F_CARICA_OLIO_CHARGE, F_CARICA_TRACC = 33,
        F_CARICA_TRACC_CHARGE, F_CARICA_REFRIG = 36, F_CARICA_AIRPURGE, F_CARICA_ISV, F_CARICA_HOSE_COMP,
        F_FLUSH_HELP = 50, F_FLUSH_CHECK_PRESSURE, F_AUTO_ENTER = 65, F_AUTO_START,
-       F_HOSEFLUSH = 79, F_HOSEFLUSH_TIME };
+       F_HOSE_EQUAL = 40, F_HOSE_CLEAR, F_FILTER_CLEAR = 44, F_FILTER_SERIAL, F_TREFILL_INPUT,
+       F_TREFILL_RUN, F_TREFILL_CLEARING, F_TREFILL_PRESSURE, F_VOIL_TIME = 52, F_VOIL_START,
+       F_VOIL_CLEARING, F_VOIL_DRAIN, F_VOIL_FILLPUMP, F_PT_MSG1, F_PT_MSG2, F_PT_MSG3, F_PT_TEST,
+       F_HE_MSG1, F_HE_TEST, F_HE_HP, F_DRAIN_MANUAL, F_CT_VAC_ENTER = 68, F_CT_VAC, F_CT_LEAK,
+       F_CT_CIRCUIT, F_CT_CHARGE, F_TARE_START, F_TARE_INPUT, F_CC_START = 77,
+       F_HOSEFLUSH = 79, F_HOSEFLUSH_TIME, F_CHP_START };
 enum { E_FILTER = 1, E_LOW_PRESSURE, E_OIL_BOTTLE, E_DRAINOIL, E_VAC_OIL, E_VAC_HIGHPRESSURE = 7,
        E_VAC_LEAKREQUEST, E_VAC_FAIL = 10, E_VAC_LEAKFAIL, E_REFRIG_LOW, E_OIL_LOW = 14,
-       E_DYE_LOW = 18, E_FLUSH_FULL = 28, E_FLUSH_NO_REFRIG, E_TANKFULL = 46, E_HP = 53, E_PAUSE };
+       E_DYE_LOW = 18, E_FLUSH_FULL = 28, E_FLUSH_NO_REFRIG, E_HOSE_HS = 24, E_HOSE_LS,
+       E_HOSE_END = 27, E_FILTER_LIFE = 30, E_FILTER_REPLACE, E_FILTER_SERIAL, E_TARE_AUTO = 40,
+       E_TARE_EMPTY, E_TANKFULL = 46, E_SOURCE_EMPTY = 48, E_CC_BEGIN, E_CC_ERROR, E_CC_APPROVED,
+       E_CC_REJECTED, E_HP, E_PAUSE, E_CHP_TIMEOUT = 60 };
 #define B_OK 0x10000
 #define B_ESC 0x20000
 enum { PC_OK = 1, PC_ABORT, PC_ABORT_HP };
@@ -85,7 +102,7 @@ static const char *SETUP[] = { "fCompressorRunTime", "fVacuumRunTime", "fVacuumO
     "fCompressorHpCycleTestCounter", "bWIFIMenu", "bCOREMenu", "bTecDoc" };
 enum { S_COMPTIME, S_VACTIME, S_VACOILTIME, S_FILTER, S_TANKTARE, S_OILINTARE, S_OILOUTTARE, S_DYETARE,
        S_CHG_OILPAG, S_CHG_OILPOE, S_CHG_REFR, S_CHG_DYE, S_TIMEVACUUM, S_TIMEMAXOIL, S_TIMELEAK,
-       S_FLUSH_REFR = 19, S_REFR_LIMIT = 22, S_RECOVERED = 29, S_FILTERED, S_CHARGED, NSETUP = 38 };
+       S_FLUSH_REFR = 19, S_PUMPCAP = 21, S_REFR_LIMIT = 22, S_RECOVERED = 29, S_FILTERED, S_CHARGED, S_REPLENISHED, NSETUP = 38 };
 static const float SETUP_DEF[NSETUP] = { [S_TIMEVACUUM] = 20, [S_TIMEMAXOIL] = 6000, [S_FLUSH_REFR] = 0.5f,
     [21] = 600, [S_REFR_LIMIT] = 10 };
 enum { C_B1, C_B2, C_B3, C_B4, C_P1, C_P2, C_P3, C_T1 = 9, C_T3 = 11, NADC = 12, NDAT = 10 };
@@ -113,6 +130,9 @@ static struct {
     unsigned ans_seq, phase_seq;       /* AD_USER answers; their count when the phase began */
     int answer, stops;                 /* last AD_USER, STOP presses not yet taken */
     float fval[5];                     /* AD_FLOATVALUE1..4 */
+    unsigned fval_seq, fval_seen;      /* AD_FLOATVALUEn given; their count when the procedure began */
+    unsigned watch;                    /* SERVICE: the channels whose readings are posted */
+    int halt;                          /* ABORTIOPROC: the running flow stopped */
     ioval *adcp[NADC], *datp[NDAT];    /* the app's memory */
     uintptr_t hdr[2][2];               /* the words before each registered array, to tell it moved */
     int stale[2];
@@ -133,7 +153,8 @@ static struct {
 static struct {
     double tank, tank_max, tank_reserve, tank_air, vehicle, vehicle_oil, sep_oil, oil_in, oil_out,
         oil_out_max, dye, ambient, rec_rate, chg_rate, oil_rate, dye_rate, filter_warn, charge_default,
-        flush_cycles, clock_offset, scale;
+        flush_cycles, clock_offset, scale, scale_drift, temp_drift, tank_weight, source, filter_type,
+        filter_serial;
     int vehicle_leak, evacuated;
     char serial[40];
 } S;
@@ -145,7 +166,9 @@ static const struct { const char *key; double *v; double def; } SIMKEYS[] = {
     { "RecoveryRate", &S.rec_rate, 0.01 }, { "ChargeRate", &S.chg_rate, 0.02 }, { "OilRate", &S.oil_rate, 1 },
     { "DyeRate", &S.dye_rate, 0.5 }, { "FilterWarn", &S.filter_warn, 150 },
     { "ChargeDefault", &S.charge_default, 0.5 }, { "FlushCycles", &S.flush_cycles, 3 },
-    { "ClockOffset", &S.clock_offset, 0 }, { "TimeScale", &S.scale, 1 } };
+    { "ClockOffset", &S.clock_offset, 0 }, { "TimeScale", &S.scale, 1 }, { "ScaleDrift", &S.scale_drift, 0 },
+    { "TempDrift", &S.temp_drift, 0 }, { "TankWeight", &S.tank_weight, 0 }, { "Source", &S.source, 10 },
+    { "FilterType", &S.filter_type, 1928 }, { "FilterSerial", &S.filter_serial, 0 } };
 #define NSIM (sizeof SIMKEYS / sizeof *SIMKEYS)
 static pthread_mutex_t fmu = PTHREAD_MUTEX_INITIALIZER;  /* the ini files */
 
@@ -415,6 +438,7 @@ static void post(uint32_t msg, int w, int l)
     trace("post %s %d %d", msg == g.msg_keyb ? "KEYB" : "VALUE", w, l);
     if (g.post) g.post(0xFFFF, msg, w, l);
 }
+static void outputs(unsigned d) { if (d != g.dig) trace("outputs %#x", d); g.dig = d; }
 
 /* Under Mono an array moved by the collector leaves its old place, which no longer holds the words
  * that stood before its first element at registration: then the pointers are dropped. */
@@ -446,10 +470,12 @@ static int set_memory(ioval *p, int id, int k)
     }
     return 0;
 }
+static float adc_x[NADC];  /* the sensors' signals */
+static int counts(int i) { return (int)fmax(1, fmin(65535, lround(adc_x[i] * 100) + 256)); }
 static void set_adc(int i, float v)
 {
     g.adc[i] = v;
-    if (g.adcp[i] && mem_ok(0)) g.adcp[i]->a = 0, g.adcp[i]->s = v;
+    if (g.adcp[i] && mem_ok(0)) g.adcp[i]->a = counts(i), g.adcp[i]->s = v;
 }
 static void set_dat(int i, float v)
 {
@@ -472,10 +498,11 @@ static double vehicle_pressure(void)
     if (S.vehicle > 0.05) return psat(S.ambient) * (S.vehicle > 0.3 ? 1 : S.vehicle / 0.3);
     return S.evacuated ? -0.98 : 0;
 }
+static double drift(int i) { return i == C_B1 ? S.scale_drift / 1000 : i <= C_B4 ? S.scale_drift : i == C_T1 || i == C_T3 ? S.temp_drift : 0; }
 static void sensors(void)
 {
     float v[NADC] = { 0 };
-    v[C_B1] = g.setup[S_TANKTARE] + S.tank;
+    v[C_B1] = S.tank_weight + S.tank;
     v[C_B2] = g.setup[S_OILINTARE] + S.oil_in;
     v[C_B3] = g.setup[S_OILOUTTARE] + S.oil_out;
     v[C_B4] = g.setup[S_DYETARE] + S.dye;
@@ -484,7 +511,8 @@ static void sensors(void)
     v[C_P3] = S.tank > 0.2 ? psat(S.ambient) + S.tank_air : S.tank_air;
     v[C_T1] = v[C_T3] = S.ambient;
     for (int i = 0; i < NADC; i++) {
-        set_adc(i, v[i]);
+        adc_x[i] = v[i] + drift(i);
+        set_adc(i, adc_x[i] * g.gain[i] + g.zero[i]);
         if (g.post_adc && fabsf(v[i] - g.adc_sent[i]) >= (i <= C_B1 ? 0.005f : 0.05f) && g.ticks % 10 == 0)
             g.adc_sent[i] = v[i], post(g.msg_value, M_ADC, i);
     }
@@ -555,7 +583,7 @@ static int tick(void)
 static void phase(int fsid, const char *text)
 {
     flush_dat();
-    snprintf(g.text, sizeof g.text, "F%02d %s", fsid, text);
+    snprintf(g.text, sizeof g.text, "F%02d %s", fsid & 0xFFFF, text); /* fsid | B_OK|B_ESC: buttons shown */
     g.elapsed = 0;
     trace("phase %s", g.text);
     pthread_mutex_lock(&g.mu);
@@ -598,6 +626,7 @@ static int p_idle(int param) /* no procedure: nothing is posted but IDLE every p
     }
 }
 
+static int step_purge(double dt) { S.tank_air = fmax(0.05, S.tank_air - 0.02 * dt); return 0; }
 static int p_standby(int param)
 {
     g.autom.on = 0;
@@ -606,10 +635,24 @@ static int p_standby(int param)
     for (;;) DO(tick());
 }
 
-static int p_service(int param) /* start-up sensor check */
+/* Service (IOPRM): 0 the readings of the channels the page picks (AD_FLOATVALUE1 = channel, again:
+ * off) each second; 3 the manual air purge (output 14 opens the tank's purge valve; slot 0 the
+ * pressure the law allows, the refrigerant's at the tank's temperature); else the start-up check. */
+static int p_service(int param)
 {
     static const struct { int ch; float lo, hi; int elo, ehi; } chk[] = {
         { C_P3, -1, 25, 34, 35 }, { C_P1, -1, 20, 36, 37 }, { C_P2, -1, 20, 38, 39 } };
+    g.watch = 0; /* eac_SetValue toggles it */
+    for (int sec = 0; param == 0 || param == 3; ) {
+        double t = g.elapsed;
+        if (tick_(1) < 0) return R_CANCEL;
+        if (param == 3) {
+            if (g.dig & 1u << 14) step_purge(g.elapsed - t);
+            val(0, psat(g.adc[C_T3]));
+        }
+        for (int i = 0; (int)g.elapsed != sec && i < NADC; i++) if (g.watch & 1u << i) post(g.msg_value, M_ADC, i);
+        sec = (int)g.elapsed;
+    }
     sensors();
     for (size_t i = 0; i < sizeof chk / sizeof *chk; i++) {
         float v = g.adc[chk[i].ch];
@@ -912,7 +955,6 @@ static int p_hoseflush(int param)
     return PC_OK;
 }
 
-static int step_purge(double dt) { S.tank_air = fmax(0.05, S.tank_air - 0.02 * dt); return 0; }
 static int p_airpurge(int param) /* the air (non-condensable gas) out of the tank */
 {
     phase(F_AIRPURGE_DELAY, "air purge: wait");
@@ -920,6 +962,327 @@ static int p_airpurge(int param) /* the air (non-condensable gas) out of the tan
     phase(F_AIRPURGE, "air purge");
     DO(run(20, step_purge, 1));
     return PC_OK;
+}
+
+
+/* ---- the service, production and development procedures ---- */
+
+#define ANSWER(x) do { int a_ = (x); if (a_ != 1) return a_ < 0 ? a_ : R_ABORT; } while (0) /* OK goes on */
+/* The next AD_FLOATVALUE1 the page gives (an Esc, AD_USER 2, or STOP aborts). */
+static int wait_value(void)
+{
+    unsigned seq = g.ans_seq;
+    for (int r;;) {
+        if ((r = tick_(0)) < 0) return r;
+        if (r || (g.ans_seq != seq && g.answer == 2)) return R_ABORT;
+        if (g.fval_seq != g.fval_seen) { g.fval_seen = g.fval_seq; return 1; }
+    }
+}
+/* Waits for the user's answers, calling on(answer) for each and step(dt) each tick, until one
+ * of them returns nonzero (its result). */
+static int answers(int (*on)(int answer), int (*step)(double dt))
+{
+    unsigned seq = g.ans_seq;
+    for (int r;;) {
+        double t = g.elapsed;
+        DO(r = tick());
+        if (step && (r = step(g.elapsed - t))) return r;
+        if (g.ans_seq != seq && (seq = g.ans_seq, r = on(g.answer))) return r;
+    }
+}
+
+/* Scale calibration (param: the scale's channel): two reference weights (AD_FLOATVALUE1, kg for
+ * the tank, g for the others) placed on it in turn give its gain and zero. */
+static int p_tarature(int ch)
+{
+    double ref[2], x[2];
+    if (ch < C_B1 || ch > C_B4) return R_ABORT;
+    for (int k = 0; k < 2; k++) {
+        DO(wait_value());
+        ref[k] = g.fval[1], x[k] = ref[k] + drift(ch);
+    }
+    if (fabs(x[1] - x[0]) < 1e-6) return R_ABORT; /* one weight twice: nothing to reckon from */
+    g.gain[ch] = (ref[1] - ref[0]) / (x[1] - x[0]), g.zero[ch] = ref[0] - g.gain[ch] * x[0];
+    save_gz();
+    return PC_OK;
+}
+/* Scale autozero: with the oil and dye bottles off (OK), those scales read 0. */
+static int p_taratureveloci(int param)
+{
+    ANSWER(ask(0, 0, 0));
+    DO(run(5, NULL, 0));
+    for (int ch = C_B2; ch <= C_B4; ch++) g.zero[ch] = -g.gain[ch] * drift(ch);
+    save_gz();
+    return PC_OK;
+}
+/* Temperature calibration (param: the probe's channel): the reference probe's reading
+ * (AD_FLOATVALUE1) gives the zero; the corrected reading is shown for OK. A correction beyond
+ * 10 C is refused. */
+static int p_taraturetemperatura(int ch)
+{
+    double x = S.ambient + drift(ch), zero;
+    if (ch != C_T1 && ch != C_T3) return R_ABORT;
+    DO(wait_value());
+    if (fabs(g.fval[1] - (g.gain[ch] * x + g.zero[ch])) > 10) {
+        send(M_ERROR, 0);
+        return R_ABORT;
+    }
+    zero = g.fval[1] - g.gain[ch] * x;
+    val(0, g.gain[ch] * x + zero);
+    phase(F_RECUPERO, "temperature calibration: confirm"); /* the page waits for phase 5 */
+    ANSWER(ask(0, 0, 0));
+    g.zero[ch] = zero;
+    save_gz();
+    return PC_OK;
+}
+
+/* Pressure test: the hoses on the vehicle, its A/C run while the user reads the pressures, then
+ * the hoses equalised and cleared into the unit. */
+static int p_testpressioni(int param)
+{
+    static const int steps[] = { E_HOSE_HS, F_HOSE_EQUAL, E_HOSE_LS, F_HOSE_CLEAR, E_HOSE_END };
+    phase(F_PT_MSG1 | B_OK | B_ESC, "pressure test: connect");
+    ANSWER(ask(0, 0, 0));
+    phase(F_PT_TEST, "pressure test: hoses filling");
+    DO(run(20, NULL, 0));
+    phase(F_PT_MSG2 | B_OK | B_ESC, "pressure test: the vehicle's A/C on");
+    ANSWER(ask(0, 0, 0));
+    phase(F_PT_MSG3 | B_OK | B_ESC, "pressure test: HP valve closed");
+    ANSWER(ask(0, 0, 0));
+    for (int i = 0; i < 5; i++) {
+        if (i % 2 == 0) ANSWER(ask(M_WARNING, steps[i], B_OK));
+        else {
+            phase(steps[i], "pressure test: hoses");
+            DO(run(10, NULL, 0));
+        }
+    }
+    S.tank += fmin(0.05, S.vehicle), S.vehicle -= fmin(0.05, S.vehicle); /* the hoses' refrigerant */
+    return PC_OK;
+}
+
+/* Tank refill from a cylinder (Source): the user's amount (data slot 0, kg; offered: what the
+ * tank takes); slot 0 then the amount refilled. */
+static int step_refill(double dt)
+{
+    double d = fmin(fmin(S.chg_rate * dt, want.ref - done_ref), S.source);
+    S.source -= d, S.tank += d, done_ref += d;
+    val(0, done_ref);
+    return done_ref >= want.ref - 1e-6 || S.source <= 1e-6;
+}
+static int p_tankrefill(int param)
+{
+    int r;
+    set_dat(0, fmax(0, S.tank_max - S.tank));
+    phase(F_TREFILL_INPUT, "tank refill: amount");
+    ANSWER(ask(0, 0, 0));
+    want.ref = get_dat(0), done_ref = 0;
+    phase(F_TREFILL_PRESSURE, "tank refill: source pressure");
+    DO(run(3, NULL, 0));
+    while (S.source < 0.05) { /* OK: try again (another cylinder) */
+        ANSWER(ask(M_WARNING, E_SOURCE_EMPTY, B_OK | B_ESC));
+        S.source = ini_num(VALUES, "SIM", "Source", 0);
+    }
+    phase(F_TREFILL_RUN, "tank refill");
+    val(0, 0);
+    r = run(1e9, step_refill, 0);
+    g.setup[S_REPLENISHED] += done_ref;
+    save_setup(S_REPLENISHED);
+    DO(r);
+    ANSWER(ask(M_WARNING, E_HP, B_OK)); /* close the cylinder's valve */
+    phase(F_TREFILL_CLEARING, "tank refill: hoses");
+    DO(run(10, NULL, 0));
+    return PC_OK;
+}
+
+/* Vacuum pump oil change: the pump warmed up, cleared, drained and filled (slot 1: the oil to
+ * add, ml); its oil time starts again. */
+static int p_changevacuumoil(int param)
+{
+    phase(F_VOIL_TIME | B_OK | B_ESC, "vacuum pump oil: time");
+    ANSWER(ask(0, 0, 0));
+    phase(F_VOIL_START, "vacuum pump oil: warm-up");
+    val(0, 0);
+    DO(run(60, step_time0, 0));
+    phase(F_VOIL_CLEARING, "vacuum pump oil: clearing");
+    DO(run(10, NULL, 0));
+    set_dat(1, g.setup[S_PUMPCAP]);
+    phase(F_VOIL_DRAIN | B_OK, "vacuum pump oil: drain");
+    ANSWER(ask(0, 0, 0));
+    phase(F_VOIL_FILLPUMP | B_OK, "vacuum pump oil: fill");
+    ANSWER(ask(0, 0, 0));
+    g.setup[S_VACOILTIME] = 0;
+    save_setup(S_VACOILTIME);
+    return PC_OK;
+}
+
+/* Filter change: the filter cleared, replaced, and the new one's serial (data slots 0 and 1: its
+ * 4 and 6 hex digits) checked: the unit's type and not the fitted filter (error 32, asked again). */
+static int p_replacefilter(int param)
+{
+    ANSWER(ask(M_WARNING, E_FILTER_LIFE, B_OK | B_ESC));
+    phase(F_FILTER_CLEAR, "filter: clearing");
+    DO(run(20, NULL, 0));
+    ANSWER(ask(M_WARNING, E_FILTER_REPLACE, B_OK));
+    for (;;) {
+        phase(F_FILTER_SERIAL | B_OK | B_ESC, "filter: serial");
+        ANSWER(ask(0, 0, 0));
+        if (lround(get_dat(0)) == lround(S.filter_type) && lround(get_dat(1)) != lround(S.filter_serial)) break;
+        ANSWER(ask(M_ERROR, E_FILTER_SERIAL, B_OK));
+    }
+    S.filter_serial = lround(get_dat(1));
+    g.setup[S_FILTER] = 0;
+    save_setup(S_FILTER);
+    return PC_OK;
+}
+
+/* Manual oil drain: OK opens (4) and closes (5) the separator's drain into the oil-out bottle,
+ * Esc ends. */
+static int drain_open;
+static int drain_step(double dt)
+{
+    double d = drain_open ? fmin(S.oil_rate * dt, S.sep_oil) : 0;
+    S.sep_oil -= d, S.oil_out += d;
+    return 0;
+}
+static int drain_on(int a) { drain_open = a == 4 ? 1 : a == 5 ? 0 : drain_open; return a == 2 ? PC_OK : 0; }
+static int p_scaricooliomanuale(int param)
+{
+    drain_open = 0;
+    phase(F_DRAIN_MANUAL | B_OK | B_ESC, "manual oil drain");
+    return answers(drain_on, drain_step);
+}
+
+/* Helium test: the valves opened (OK), then OK switches the compressor on and off; it stops at the
+ * test pressure (15 bar); Esc ends. */
+static double he_bar;
+static int he_step(double dt)
+{
+    if (!(g.dig & 1u << 18) || (he_bar += 0.5 * dt) < 15) return 0;
+    outputs(g.dig & ~(1u << 18));
+    phase(F_HE_HP | B_OK | B_ESC, "helium test: test pressure");
+    return 0;
+}
+static int he_on(int a)
+{
+    if (a == 1 && he_bar < 15) outputs(g.dig ^ 1u << 18);
+    return a == 2 ? (outputs(g.dig & ~(1u << 18)), PC_OK) : 0;
+}
+static int p_testelio(int param)
+{
+    he_bar = 0;
+    phase(F_HE_MSG1 | B_OK | B_ESC, "helium test: valves");
+    ANSWER(ask(0, 0, 0));
+    phase(F_HE_TEST | B_OK | B_ESC, "helium test");
+    return answers(he_on, he_step);
+}
+
+/* Final tests (param: GIDTRIAL): vacuum of the user's minutes and leak test; circuit (OK opens
+ * EV3, EV16, EV14, Esc closes them, 6-8 one each; Esc with all closed ends); charge of
+ * ChargeDefault kg (Esc ends it). */
+static const unsigned ct_valves[] = { 1u << 2, 1u << 15, 1u << 13 };
+static int ct_on(int a)
+{
+    unsigned all = ct_valves[0] | ct_valves[1] | ct_valves[2];
+    if (a == 2 && !(g.dig & all)) return PC_OK;
+    outputs(a == 1 ? g.dig | all : a == 2 ? g.dig & ~all : a >= 6 && a <= 8 ? g.dig ^ ct_valves[a - 6] : g.dig);
+    return 0;
+}
+static int p_collaudo(int trial)
+{
+    if (trial == 1) {
+        phase(F_CT_CIRCUIT, "final test: circuit");
+        return answers(ct_on, NULL);
+    }
+    if (trial == 2) {
+        want.ref = S.charge_default, done_ref = 0;
+        phase(F_CT_CHARGE, "final test: charge");
+        val(0, 0);
+        DO(run(1e9, step_charge, 1));
+        return PC_OK;
+    }
+    if (vehicle_pressure() > 0.5) {
+        set_dat(0, vehicle_pressure());
+        DO(ask(M_ERROR, E_VAC_HIGHPRESSURE, B_ESC));
+        return R_ABORT;
+    }
+    set_dat(0, g.setup[S_TIMEVACUUM]);
+    phase(F_CT_VAC_ENTER, "final test: vacuum time");
+    ANSWER(ask(0, 0, 0));
+    phase(F_CT_VAC, "final test: vacuum");
+    val(0, 0);
+    DO(run(g.fval[1] * 60, step_time0, 0));
+    S.evacuated = 1;
+    phase(F_CT_LEAK, "final test: leak test");
+    val(0, 0);
+    DO(run(fmax(1, g.setup[S_TIMELEAK]) * 60, step_time0, 0));
+    if (!S.vehicle_leak) return PC_OK;
+    S.evacuated = 0;
+    DO(ask(M_ERROR, E_VAC_LEAKFAIL, B_OK));
+    return R_ABORT;
+}
+
+/* Tank tare: automatic (OK: the empty tank weighed) or entered (data slot 0, kg). */
+static int p_settank_tare(int param)
+{
+    int r;
+    phase(F_TARE_START, "tank tare");
+    DO(run(2, NULL, 0));
+    if ((r = ask(M_WARNING, E_TARE_AUTO, B_OK | B_ESC)) == 1) {
+        ANSWER(ask(M_WARNING, E_TARE_EMPTY, B_OK));
+        g.setup[S_TANKTARE] = g.adc[C_B1];
+    } else {
+        DO(r);
+        set_dat(0, g.setup[S_TANKTARE]);
+        phase(F_TARE_INPUT, "tank tare: value");
+        ANSWER(ask(0, 0, 0));
+        g.setup[S_TANKTARE] = get_dat(0);
+    }
+    save_setup(S_TANKTARE);
+    return PC_OK;
+}
+
+/* Calibration check: the unit's 5 kg check weight on the tank scale (OK) must read within 50 g. */
+static int p_calibration_check(int param)
+{
+    int ok;
+    phase(F_CC_START, "calibration check");
+    DO(run(2, NULL, 0));
+    ANSWER(ask(M_WARNING, E_CC_BEGIN, B_OK | B_ESC));
+    DO(run(5, NULL, 0));
+    ok = fabs(g.gain[C_B1] * 5 - 5) <= 0.05;
+    DO(ask(ok ? M_WARNING : M_ERROR, ok ? E_CC_APPROVED : E_CC_REJECTED, B_OK));
+    return ok ? PC_OK : R_ABORT;
+}
+
+/* Compressor HP cycle test: each cycle pushes refrigerant from the tank into the test bottle until
+ * it reaches 18 bar (slots 0 pushed kg, 1 the bottle's, 2 the separator's, 3 the tank's pressure),
+ * then gives it back and completes; it then waits in its result state: AD_USER 6 runs another
+ * cycle, 9 switches the compressor off and ends. ABORTIOPROC stops a cycle. */
+static double chp_kg;
+static int chp_step(double dt)
+{
+    double bar = chp_kg * 6;
+    if (g.halt) return 1;
+    chp_kg += 0.02 * dt;
+    val(0, chp_kg), val(1, bar), val(2, bar + 1), val(3, g.adc[C_P3]);
+    return bar >= 18;
+}
+static int chp_on(int a) { return a == 6 || a == 9 ? a : 0; }
+static int p_chptest(int param)
+{
+    for (int r = 6; r == 6; ) {
+        g.halt = 0, chp_kg = 0;
+        phase(F_CHP_START, "compressor HP cycle");
+        outputs(g.dig | 1u << 18);
+        if (S.tank - S.tank_reserve < 0.5) send(M_ERROR, E_CHP_TIMEOUT | B_OK);
+        else DO(run(600, chp_step, 0));
+        g.setup[S_COMPTIME] += g.elapsed / 60;
+        save_setup(S_COMPTIME);
+        if (!g.halt) send(M_COMPLETE, PC_OK);
+        DO(r = answers(chp_on, NULL));
+    }
+    outputs(g.dig & ~(1u << 18));
+    return R_QUIET;
 }
 
 static const struct proc PROCS[] = {
@@ -934,6 +1297,19 @@ static const struct proc PROCS[] = {
     { P_FLUSH,       p_flush,       0,                PC_ABORT,       0 },
     { P_AUTOMATIC,   p_automatic,   0,                PC_ABORT,       0 },
     { P_HOSEFLUSH,   p_hoseflush,   E_PAUSE,          PC_ABORT,       0 },
+    { P_TARATURE,    p_tarature,    0,                PC_ABORT,       0 },
+    { P_TARATUREVELOCI, p_taratureveloci, 0,          PC_ABORT,       0 },
+    { P_TARATURETEMPERATURA, p_taraturetemperatura, 0, PC_ABORT,      0 },
+    { P_TESTPRESSIONI, p_testpressioni, 0,            PC_ABORT,       1 },
+    { P_TANKREFILL,  p_tankrefill,  0,                PC_ABORT,       0 },
+    { P_CHANGEVACUUMOIL, p_changevacuumoil, 0,        PC_ABORT,       0 },
+    { P_REPLACEFILTER, p_replacefilter, 0,            PC_ABORT,       0 },
+    { P_SCARICOOLIOMANUALE, p_scaricooliomanuale, 0,  PC_ABORT,       0 },
+    { P_TESTELIO,    p_testelio,    0,                PC_ABORT,       0 },
+    { P_COLLAUDO,    p_collaudo,    0,                PC_ABORT,       0 },
+    { P_SETTANK_TARE, p_settank_tare, 0,              PC_ABORT,       0 },
+    { P_CALIBRATION_CHECK, p_calibration_check, 0,    PC_ABORT,       0 },
+    { P_CHPTEST,     p_chptest,     0,                PC_ABORT,       0 },
 };
 
 /* The worker: runs each procedure asked for, then posts its PROCEDURECOMPLETE (a procedure
@@ -957,12 +1333,15 @@ static void *worker(void *a)
             snprintf(g.text, sizeof g.text, "procedure %d", code);
             g.elapsed = 0;
             send(M_START, 0);
-            r = p ? p->fn(param) : R_ABORT; /* a procedure this stand-in does not run ends at once */
+            /* the page takes PROCEDURESTART (a tick) before the procedure's first message; a
+             * procedure this stand-in does not run ends at once */
+            r = tick_(0) < 0 ? R_CANCEL : p ? p->fn(param) : R_ABORT;
             if (r == R_ABORT) r = cur_proc->abort_code, g.autom.on = 0;
             if (r == R_HP) r = PC_ABORT_HP;
             if (r > 0) send(M_COMPLETE, r);
             trace("procedure %d ends: %d", code, r);
             g.post_adc = 0;
+            outputs(0); /* the machine at rest */
             if (code != P_STANDBY) save_sim();
         } else p_idle(param);
         g.cur = P_IDLE;
@@ -1034,6 +1413,7 @@ int32_t eac_GoProcedure(int32_t come, int32_t param)
     start_worker();
     pthread_mutex_lock(&g.mu);
     g.req_proc = come, g.req_param = param, g.req_seq++, g.stops = 0;
+    g.phase_seq = g.ans_seq, g.fval_seen = g.fval_seq, g.halt = 0; /* what comes after counts */
     pthread_cond_broadcast(&g.cv);
     pthread_mutex_unlock(&g.mu);
     return 0;
@@ -1045,7 +1425,7 @@ int32_t eac_Notify(int32_t what, int32_t p1, int32_t p2, int32_t p3)
     trace("Notify %d %d %d %d", what, p1, p2, p3);
     switch (what) {
     case N_KEYB: post(g.msg_keyb, p1, 0); break;
-    case N_IODIG: g.dig = p1 == 0 ? (p3 ? g.dig | (unsigned)p2 : g.dig & ~(unsigned)p2) : (unsigned)p2; break;
+    case N_IODIG: outputs(p1 == 0 ? (p3 ? g.dig | (unsigned)p2 : g.dig & ~(unsigned)p2) : (unsigned)p2); break;
     case N_USER:
         pthread_mutex_lock(&g.mu);
         if (g.cur != P_IDLE && g.cur != P_STANDBY) g.stops++;
@@ -1066,7 +1446,8 @@ int32_t eac_SetValue(int32_t which, float v)
     trace("SetValue %d %g", which, v);
     pthread_mutex_lock(&g.mu);
     if (which == A_ADUSER) g.answer = (int)v, g.ans_seq++;
-    else if (which > 0 && which < 5) g.fval[which] = v;
+    else if (which > 0 && which < 5) g.fval[which] = v, g.fval_seq++;
+    if (which == 1 && g.cur == P_SERVICE && v >= 0 && v < NADC) g.watch ^= 1u << (int)v; /* its channels */
     pthread_cond_broadcast(&g.cv);
     pthread_mutex_unlock(&g.mu);
     return which >= 0 && which < 5 ? 0 : 1;
@@ -1205,7 +1586,7 @@ int32_t eac_IoUtility(int32_t which, uint8_t *p0, uint16_t *p1, uint16_t *p2, ui
     static int eeprom_on;
     init();
     if (!eeprom_on) eeprom_on = 1, eeprom_load();
-    trace("IoUtility %d", which);
+    if (which != U_ABORTIOPROC || g.cur != P_IDLE) trace("IoUtility %d", which);
     switch (which) {
     case U_BUZZEROFF: case U_BUZZERON: g.buzzer = which == U_BUZZERON; return 0;
     case U_LCDOFF: case U_LCDON: g.lcd = which == U_LCDON; return 0;
@@ -1216,27 +1597,23 @@ int32_t eac_IoUtility(int32_t which, uint8_t *p0, uint16_t *p1, uint16_t *p2, ui
     case U_SETDATE: rtc(&t); t.tm_year = *p1 - 1900, t.tm_mon = *p2 - 1, t.tm_mday = *p3, t.tm_isdst = -1; rtc_set(&t); return 0;
     case U_SETTIME: rtc(&t); t.tm_hour = *p1, t.tm_min = *p2, t.tm_sec = *p3, t.tm_isdst = -1; rtc_set(&t); return 0;
     case U_ADCCALIBRATION: /* raw reading of channel p0: p2 counts, p3 zero */
-        if (*p0 < NADC) *p2 = (uint16_t)fmax(0, fmin(65535, (g.adc[*p0] - g.zero[*p0]) / g.gain[*p0] * 100)), *p3 = 0;
+        if (*p0 < NADC) *p2 = (uint16_t)counts(*p0), *p3 = 0;
         return 0;
-    case U_OUTIODIG: g.dig = *p2 ? g.dig | *p1 : g.dig & ~(unsigned)*p1; return 0;
+    case U_OUTIODIG: outputs(*p2 ? g.dig | *p1 : g.dig & ~(unsigned)*p1); return 0;
     case U_GETVERSION: case U_GW_GETINFOCPU: *p0 = 1; return 0;
     case U_BEEP: case U_BEEP_ERR: case U_STRINGTODISPLAY: case U_MSGDISPLAY_ON: case U_START_PROGRESSBAR: return 0;
     case U_CLOSE: return 0;
     case U_UNIONEON: case U_UNIONEOFF: g.lcd = which == U_UNIONEON; return 0;
-    case U_ABORTIOPROC: /* ends the running procedure as aborted */
-        pthread_mutex_lock(&g.mu);
-        if (g.cur != P_IDLE && g.cur != P_STANDBY) g.stops += 2;
-        pthread_cond_broadcast(&g.cv);
-        pthread_mutex_unlock(&g.mu);
+    case U_ABORTIOPROC: /* stops the running procedure's flow: it waits in its result state */
+        g.halt = g.cur != P_IDLE;
         return 0;
     case U_HOLES: case U_TIGRE_RELE: case U_U15_DIG: /* digital output p1 set to p2 */
-        if (*p1 < 32) g.dig = *p2 ? g.dig | 1u << *p1 : g.dig & ~(1u << *p1);
+        if (*p1 < 32) outputs(*p2 ? g.dig | 1u << *p1 : g.dig & ~(1u << *p1));
         return 0;
     case U_RESET: return 0;
     case U_GETALLIODIG: return (int32_t)g.dig;
     case U_READADC:
-        if (*p1 >= NADC) return 0;
-        return (int32_t)fmax(1, fmin(65535, (g.adc[*p1] - g.zero[*p1]) / g.gain[*p1] * 100 + 256));
+        return *p1 < NADC ? counts(*p1) : 0;
     }
     return 1;
 }
@@ -1245,10 +1622,18 @@ int32_t eac_IoUtility(int32_t which, uint8_t *p0, uint16_t *p1, uint16_t *p2, ui
 
 int32_t eacPrnInit(void) { return 1; }
 int32_t eacPrnClose(void) { return 1; }
-int32_t eacPrnAddLine(uint16_t format, const char *line)
+int32_t eacPrnAddLine(uint16_t format, const uint16_t *text) /* declared Unicode (as on CE) */
 {
-    char b[1200];
-    if (!line) line = "";
+    char b[1200], line[1000];
+    size_t n = 0;
+    for (unsigned c; text && (c = *text) && n + 4 < sizeof line; text++) { /* as UTF-8 */
+        if (c >= 0xD800 && c < 0xDC00 && text[1] >= 0xDC00 && text[1] < 0xE000) c = 0x10000 + ((c - 0xD800) << 10) + (*++text - 0xDC00);
+        if (c < 0x80) line[n++] = c;
+        else if (c < 0x800) line[n++] = 0xC0 | c >> 6, line[n++] = 0x80 | (c & 63);
+        else if (c < 0x10000) line[n++] = 0xE0 | c >> 12, line[n++] = 0x80 | (c >> 6 & 63), line[n++] = 0x80 | (c & 63);
+        else line[n++] = 0xF0 | c >> 18, line[n++] = 0x80 | (c >> 12 & 63), line[n++] = 0x80 | (c >> 6 & 63), line[n++] = 0x80 | (c & 63);
+    }
+    line[n] = 0;
     if (format & 64) snprintf(b, sizeof b, "[image %s]", line);          /* a bitmap */
     else if (format & 128) snprintf(b, sizeof b, "%.*s", atoi(line) > 0 ? atoi(line) - 1 : 0, "\n\n\n\n\n\n\n\n\n"); /* feed */
     else snprintf(b, sizeof b, "%s", line);

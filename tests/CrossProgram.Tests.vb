@@ -15,6 +15,8 @@ Public Class CrossProgram
         ' Listeners of the server tests (in this process) would share the ports.
         SERVER_AC788.AsynchronousSocketListener.listener?.Close()
         SERVER_AC788.AsynchronousSocketListenerAsanet.listenerAsanet?.Close()
+        ' The main form the page tests made in this process is not the app the server looks for by its title.
+        If AC788app.modMain.fMain IsNot Nothing Then AC788app.modMain.fMain.Text = "pages under test" : Windows.Forms.Application.DoEvents()
         UnitApp.Sim("RecoveryRate", "0.05") : UnitApp.Sim("Vehicle", "0.4") : UnitApp.Sim("VehicleOil", "8") : UnitApp.Sim("SeparatorOil", "0")
     End Sub
 
@@ -55,6 +57,7 @@ Public Class CrossProgram
             p.Kill() : p.WaitForExit(10000)
         Next
         app.Dispose()
+        If AC788app.modMain.fMain IsNot Nothing Then AC788app.modMain.fMain.Text = "AC788PRO"
     End Sub
 
     ' A peer of the server: one connection; what the server sends is gathered and taken in its order.

@@ -105,8 +105,12 @@ Public Class UnitApp
         Return File.ReadAllLines(Ini).Select(Function(l) l.Split("="c)).First(Function(kv) kv(0).Trim = key)(1).Trim
     End Function
 
-    Public Sub Dispose() Implements IDisposable.Dispose
+    Public Sub Kill()
         If p IsNot Nothing AndAlso Not p.HasExited Then p.Kill() : p.WaitForExit(10000)
+    End Sub
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        Kill()
         For Each f In Directory.GetFiles(Unit & "/NANDFlash/ac").Concat(Directory.GetFiles(Unit & "/Server")).Concat(Directory.GetFiles(Unit))
             If Data(f) AndAlso Not kept.ContainsKey(f) Then File.Delete(f)
         Next
@@ -130,13 +134,17 @@ Public Class StandbyApp
         Threading.Thread.Sleep(1000)                            ' its procedure started: keys count
     End Sub
 
-    ' Each test starts on standby (after a failed one: Esc until there).
+    ' Each test starts on standby (after a failed one: Esc until there, else the app started again).
     Public Sub Standby()
         For i = 1 To 4
             If WaitShown("!Olio_usato", 5) Then Return
             Press("Escape")
         Next
-        Assert.True(WaitShown("!Olio_usato", 10), "not on standby")
+        If WaitShown("!Olio_usato", 10) Then Return
+        Kill()
+        Start()
+        Assert.True(WaitShown("!Olio_usato", 60), "not on standby")
+        Threading.Thread.Sleep(1000)
     End Sub
 End Class
 

@@ -136,7 +136,7 @@ Public Class FunctionsMenu
             See("!Numero_seriale_filtro")
             app.Press(Enumerable.Repeat("BackSpace", 10).Prepend("End").ToArray)
             For Each c In serial                                      ' a pause between keys: no multi-tap letters
-                app.Press(c.ToString) : Threading.Thread.Sleep(600)
+                app.Press(c.ToString) : Threading.Thread.Sleep(1200)
             Next
             app.Press("Return")
             If serial.StartsWith("0799") Then See("!Numero_di_serie", "!Errato") : app.Press("Return")

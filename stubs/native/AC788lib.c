@@ -73,14 +73,13 @@ enum { F_CHKFILTER = 1, F_CHKPRESSURE, F_CALL_VACUUM, F_CLEARING, F_RECUPERO, F_
        F_TREFILL_RUN, F_TREFILL_CLEARING, F_TREFILL_PRESSURE, F_VOIL_TIME = 52, F_VOIL_START,
        F_VOIL_CLEARING, F_VOIL_DRAIN, F_VOIL_FILLPUMP, F_PT_MSG1, F_PT_MSG2, F_PT_MSG3, F_PT_TEST,
        F_HE_MSG1, F_HE_TEST, F_HE_HP, F_DRAIN_MANUAL, F_CT_VAC_ENTER = 68, F_CT_VAC, F_CT_LEAK,
-       F_CT_CIRCUIT, F_CT_CHARGE, F_TARE_START, F_TARE_INPUT, F_CC_START = 77,
+       F_CT_CIRCUIT, F_CT_CHARGE, F_TARE_START, F_TARE_INPUT,
        F_HOSEFLUSH = 79, F_HOSEFLUSH_TIME, F_CHP_START };
 enum { E_FILTER = 1, E_LOW_PRESSURE, E_OIL_BOTTLE, E_DRAINOIL, E_VAC_OIL, E_VAC_HIGHPRESSURE = 7,
        E_VAC_LEAKREQUEST, E_VAC_FAIL = 10, E_VAC_LEAKFAIL, E_REFRIG_LOW, E_OIL_LOW = 14,
        E_DYE_LOW = 18, E_FLUSH_FULL = 28, E_FLUSH_NO_REFRIG, E_HOSE_HS = 24, E_HOSE_LS,
        E_HOSE_END = 27, E_FILTER_LIFE = 30, E_FILTER_REPLACE, E_FILTER_SERIAL, E_TARE_AUTO = 40,
-       E_TARE_EMPTY, E_TANKFULL = 46, E_SOURCE_EMPTY = 48, E_CC_BEGIN, E_CC_ERROR, E_CC_APPROVED,
-       E_CC_REJECTED, E_HP, E_PAUSE, E_CHP_TIMEOUT = 60 };
+       E_TARE_EMPTY, E_TANKFULL = 46, E_SOURCE_EMPTY = 48, E_HP = 53, E_PAUSE, E_CHP_TIMEOUT = 60 };
 #define B_OK 0x10000
 #define B_ESC 0x20000
 enum { PC_OK = 1, PC_ABORT, PC_ABORT_HP };
@@ -1241,19 +1240,6 @@ static int p_settank_tare(int param)
     return PC_OK;
 }
 
-/* Calibration check: the unit's 5 kg check weight on the tank scale (OK) must read within 50 g. */
-static int p_calibration_check(int param)
-{
-    int ok;
-    phase(F_CC_START, "calibration check");
-    DO(run(2, NULL, 0));
-    ANSWER(ask(M_WARNING, E_CC_BEGIN, B_OK | B_ESC));
-    DO(run(5, NULL, 0));
-    ok = fabs(g.gain[C_B1] * 5 - 5) <= 0.05;
-    DO(ask(ok ? M_WARNING : M_ERROR, ok ? E_CC_APPROVED : E_CC_REJECTED, B_OK));
-    return ok ? PC_OK : R_ABORT;
-}
-
 /* Compressor HP cycle test: each cycle pushes refrigerant from the tank into the test bottle until
  * it reaches 18 bar (slots 0 pushed kg, 1 the bottle's, 2 the separator's, 3 the tank's pressure),
  * then gives it back and completes; it then waits in its result state: AD_USER 6 runs another
@@ -1308,7 +1294,6 @@ static const struct proc PROCS[] = {
     { P_TESTELIO,    p_testelio,    0,                PC_ABORT,       0 },
     { P_COLLAUDO,    p_collaudo,    0,                PC_ABORT,       0 },
     { P_SETTANK_TARE, p_settank_tare, 0,              PC_ABORT,       0 },
-    { P_CALIBRATION_CHECK, p_calibration_check, 0,    PC_ABORT,       0 },
     { P_CHPTEST,     p_chptest,     0,                PC_ABORT,       0 },
 };
 

@@ -20,6 +20,7 @@ Public Class Procedures
     Private Sub Begin(key As String)
         app.Press(key)
         Assert.True(app.WaitShown("!Cliente", 15), "no vehicle data page")
+        Threading.Thread.Sleep(1000)                              ' the page set up: it takes keys
         app.Press("Return")
     End Sub
 
@@ -116,6 +117,7 @@ Public Class Procedures
         SERVER_AC788.modApp.guiIdMsg_Ac_Eu_Logic = CUInt(SERVER_AC788.modApp.ce_RegisterWindowMessage("MSG_AC_EU_LOGIC"))
         SERVER_AC788.modApp.app_SendEventToApp(SERVER_AC788.modApp.MSG_IXTEVIO_VACUUM)   ' as the server hands a job over
         Assert.True(app.WaitShown("!Cliente", 15), "no vehicle data page")
+        Threading.Thread.Sleep(1000)                              ' the page set up: it takes keys
         app.Press("Return")
         Assert.True(app.WaitShown("!Inserire_il_tempo_di_vuoto", 30))
         app.Press("1", "Delete", "Return")

@@ -134,12 +134,14 @@ Public Class FunctionsMenu
         See("!Sostituire_filtro!") : app.Press("Return")
         For Each serial In {"0799" & number.ToString("X6"), "0788" & number.ToString("X6")}  ' another type, then this unit's
             See("!Numero_seriale_filtro")
+            Assert.True(app.Until(Function() Not app.Shown("!Errato"), 15))
+            Threading.Thread.Sleep(1000)                              ' the page set up: it takes keys
             app.Press(Enumerable.Repeat("BackSpace", 10).Prepend("End").ToArray)
             For Each c In serial                                      ' a pause between keys: no multi-tap letters
                 app.Press(c.ToString) : Threading.Thread.Sleep(1200)
             Next
             app.Press("Return")
-            If serial.StartsWith("0799") Then See("!Numero_di_serie", "!Errato") : app.Press("Return")
+            If serial.StartsWith("0799") Then See("!Numero_di_serie", "!Errato") : Threading.Thread.Sleep(3500) : app.Press("Return")   ' the alarm set up
         Next
         See("!Procedura_completata") : app.Press("Return")
         Assert.Equal(number, CInt(UnitApp.SimValue("FilterSerial")))

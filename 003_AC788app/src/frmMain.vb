@@ -375,6 +375,13 @@ Partial Public Class frmMain
         clr = bmp.GetPixel(e.X, e.Y)
     End Sub
 
+    ' Mono's form clicks a focused button on Enter, and its key release then reaches the pages as
+    ' well: Enter went twice. On CE a button takes no Enter; the key release is the only one.
+    Protected Overrides Function ProcessDialogKey(ByVal keyData As Keys) As Boolean
+        If keyData = Keys.Enter AndAlso TypeOf ActiveControl Is Button Then Return False
+        Return MyBase.ProcessDialogKey(keyData)
+    End Function
+
     Private Sub frmMain_KeyUp(ByVal sender As Object, ByVal e As System.Windows.Forms.KeyEventArgs) Handles MyBase.KeyUp
         Dim key As Integer
 

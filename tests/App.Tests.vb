@@ -6,6 +6,7 @@ Public Class AppPages
         AC788app.modApp.App.strName = "AC788app"                                     ' names the embedded key art
         AC788app.modAppLayout.gColBackButton = AC788app.modAppLayout.gcolApplication ' key art used as loaded
         AC788app.modApp.app_IniSetup()
+        AC788app.modMain.fMain?.Dispose()                                             ' one main form (titled as the app's)
         AC788app.modMain.fMain = New AC788app.frmMain
         AC788app.modAppLayout.gGra = AC788app.modMain.fMain.CreateGraphics()        ' as frmMain_Load makes it
         AC788app.modAppLayout.app_CreateCtls()

@@ -484,6 +484,7 @@ Module uWiFi
                                         Else
                                             blnExit = True
                                             intBlink = 0
+                                            io_GoProcedure(IOPROC.IDLE, 1000)
                                             intSts = STS.POSTCONNECT    ' Wait for IDLE msg
                                         End If
                                     End If
@@ -526,6 +527,7 @@ Module uWiFi
                             End If
                         End If
 
+                        io_GoProcedure(IOPROC.IDLE)
                         ' intTimes 1 triggers the post-connect rescans handled in WIFILIST.
                         intTimes = 1
                         intTOScanWiFi = 0

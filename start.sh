@@ -12,13 +12,13 @@ cfg=${CONFIGURATION:-Debug}
 out() { echo "$here/$1/bin/$cfg/net48"; }
 
 mkdir -p "$unit"/NANDFlash/ac "$unit"/SDMemory/{i,u,r,db,Reports} "$unit"/Server "$unit"/Windows
-# CE system folder: the OS version file (2nd line: the OS build date d/m/yyyy, which the app reads),
-# the native stand-ins and the Compact Framework stand-in.
-[ -f "$unit/Windows/osversion" ] || printf 'WinCE 6.00\r\n16/11/2015\r\n' > "$unit/Windows/osversion"
-cp -f "$here"/stubs/native/lib*.so "$unit/Windows/" 2>/dev/null || true
+# CE system folder: the OS version file (2nd and 3rd lines: the OS build date d/m/yyyy and time hh.mm.ss,
+# which the app reads), the native stand-ins and the Compact Framework stand-in.
+[ -f "$unit/Windows/osversion" ] || printf 'WinCE 6.00\r\n16/11/2015\r\n10.30.00\r\n' > "$unit/Windows/osversion"
+cp --remove-destination "$here"/stubs/native/lib*.so "$unit/Windows/" 2>/dev/null || true
 # The unit's registry (Mono keeps it in files): the Ethernet adapter's key the network setup writes.
 mkdir -p "$unit/Windows/registry/LocalMachine/comm/fec1/parms/tcpip"
-cp -f "$(out stubs/Microsoft.WindowsCE.Forms)"/Microsoft.WindowsCE.Forms.dll "$unit/Windows/"
+cp --remove-destination "$(out stubs/Microsoft.WindowsCE.Forms)"/Microsoft.WindowsCE.Forms.dll "$unit/Windows/"
 # The app's data and art (blank placeholders) where the unit keeps them; what the user changed stays.
 cp -rn "$here"/003_AC788app/data/. "$unit/NANDFlash/ac/"
 mkdir -p "$unit/Program Files/ac" && mv -f "$unit/NANDFlash/ac/indignato.bmp" "$unit/Program Files/ac/"
@@ -37,8 +37,8 @@ install "$(out 001_SERVERAC788/src)"/SERVER_AC788.exe "$unit/NANDFlash/ac/"
 [ -f "$(out 002_updAC788/src)/updAC788.exe" ] && install "$(out 002_updAC788/src)"/*.{exe,dll} "$unit/SDMemory/"
 # The unit's launcher (the app starts it to update) and media player (the video item starts it from the
 # app's folder): stand-ins.
-cp -f "$(out stubs/launch)"/launch.exe "$unit/Windows/"
-cp -f "$(out stubs/player)"/player.exe "$unit/NANDFlash/ac/"
+cp --remove-destination "$(out stubs/launch)"/launch.exe "$unit/Windows/"
+cp --remove-destination "$(out stubs/player)"/player.exe "$unit/NANDFlash/ac/"
 # The device and WiFi libraries' files, which the app looks for with a version in its folder at start (MZ
 # files holding VS_FIXEDFILEINFO 1.0.0.0; the calls go to lib<name>.so), and the networks the WiFi sees.
 for f in AC788lib 1234WFlib; do
@@ -54,7 +54,7 @@ cp -n "$here/stubs/native/wifi.ini" "$unit/Windows/"
 # unit's runs on this machine touch), and the unit's PELVEBEX.cfg pointing at it.
 pbx="$unit/PelveBex" pbxhost=${PELVEBEX_HOST:-127.0.0.1} pbxport=${PELVEBEX_PORT:-8443}
 mkdir -p "$pbx/.mono/httplistener"
-[ -f "$(out stubs/PelveBexServer)/PelveBexServer.exe" ] && cp -f "$(out stubs/PelveBexServer)"/*.{exe,dll} "$pbx/"
+[ -f "$(out stubs/PelveBexServer)/PelveBexServer.exe" ] && cp --remove-destination "$(out stubs/PelveBexServer)"/*.{exe,dll} "$pbx/"
 [ -f "$pbx/pelvebex.json" ] || cp "$here/stubs/PelveBexServer/pelvebex.json" "$pbx/"
 if [ ! -f "$pbx/cert.pem" ]; then
   san="DNS:$pbxhost"; [[ $pbxhost =~ ^[0-9.]+$ ]] && san="IP:$pbxhost,$san"

@@ -165,6 +165,8 @@ Public Class SetupJobs
         Dim r = List().Items.Cast(Of AC788app.UDT_LSTCOLITEM)().ToDictionary(Function(x) x.des, Function(x) x.dat)
         Assert.Equal("1.0.0.0", r(Txt(AC788app.modLingue.IDS.Applicazione)))         ' AC788app.exe's file version
         Assert.Equal(File.Exists("SDMemory/updAC788.exe"), r.ContainsKey("Installer"))
+        Dim os = File.ReadAllLines("Windows/osversion")                              ' the OS build date and time
+        Assert.Equal(os(1) & " " & os(2).Substring(0, 5).Replace(".", ":"), r("OS TS " & os(0)))
         Keys(13)
         AC788app.modApp.gstrSerialNumber_display = "AC788000042"
         Open(AC788app.modApp.PAG.I70)

@@ -105,6 +105,10 @@ Public Class UnitApp
         Return File.ReadAllLines(Ini).Select(Function(l) l.Split("="c)).First(Function(kv) kv(0).Trim = key)(1).Trim
     End Function
 
+    Public Function Ends(seconds As Integer) As Boolean
+        Return p.WaitForExit(seconds * 1000)
+    End Function
+
     Public Sub Kill()
         If p IsNot Nothing AndAlso Not p.HasExited Then p.Kill() : p.WaitForExit(10000)
     End Sub
@@ -236,6 +240,18 @@ Public Class AppStart
             app.Press("Escape")                                     ' the clock as it is
             Assert.True(app.WaitShown("!Olio_usato", 20))
             Assert.False(app.Shown("!Data_Ora"))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub FirstStart_EscRefusesTheLicence_TheAppEnds()
+        Using app As New UnitApp()
+            app.Start(eula:=False)
+            Assert.True(app.WaitShown("!Olio_usato", 60))         ' standby, under the licence text
+            Threading.Thread.Sleep(1000)
+            app.Press("Escape")
+            Assert.True(app.Ends(20), "the app still runs")
+            Assert.Equal("", UnitApp.IniValue("Eula"))
         End Using
     End Sub
 

@@ -669,7 +669,7 @@ pag_entry:
                         blnEulaVisible = False
                         Select Case id
                             Case 18
-                                CloseApp()
+                                intStsMain = STSMAIN.done : CloseApp()
                             Case 19
                                 '* 10/11/2008 eulaok
                                 gauIni(3).Val = CStr(1)

@@ -282,13 +282,21 @@ Public Class SetupJobs
         Assert.Equal(AC788app.modApp.PAG.init, AC788app.modApp.gPag)
     End Sub
 
+    ' The Reports row of Enablings switched (OK), then the Reports item of the functions menu keyed.
+    Private Shared Sub ReportsEnabling(value As String)
+        Open(AC788app.modApp.PAG.I60)
+        List().SelectedIndex = Array.IndexOf(Rows(), Txt(AC788app.modLingue.IDS.Reports))
+        Keys(13)
+        Assert.Equal(value, Ini("NANDFlash/ac/AC788app.ini", "Enabling"))
+        Open(AC788app.modApp.PAG.MENUFUNCTIONS)
+        Keys(54)
+    End Sub
+
     Private Sub Reports(ParamArray lines As String())
-        AC788app.modApp.gauIni(AC788app.modApp.GINIKEY.ENABLING).Val = "1"
         Keep("NANDFlash/ac/AC788reports.csv", "SDMemory/Reports/AC788reports.csv")
         File.Delete("SDMemory/Reports/AC788reports.csv")
         File.WriteAllLines("NANDFlash/ac/AC788reports.csv", lines)
-        Open(AC788app.modApp.PAG.MENUFUNCTIONS)
-        Keys(54)                                                                     ' reports (Enabling = 1)
+        ReportsEnabling("1")
         Assert.Equal(AC788app.modApp.PAG.MENUREPORTS, AC788app.modApp.gPag)
     End Sub
 
@@ -314,6 +322,8 @@ Public Class SetupJobs
         Assert.Equal({"18/05/2024 11:00", "19/05/2024 09:15"}, {view(6), view(9)})
         Keys(27, 50, 13)                                                             ' back, delete, OK
         Assert.False(File.Exists("NANDFlash/ac/AC788reports.csv"))
+        ReportsEnabling("0")                                                        ' the item grey again
+        Assert.Equal(AC788app.modApp.PAG.MENUFUNCTIONS, AC788app.modApp.gPag)
     End Sub
 
     <Fact>

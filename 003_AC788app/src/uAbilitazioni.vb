@@ -273,6 +273,9 @@ Module uAbilitazioni
 
                   Case IDFLAG.REPORTS
 
+                    gauIni(8).Val = aulstMdata(idselect).dat
+                    app_IniWriteVal(8)
+
                   Case IDFLAG.BUZZER
 
                     gauIni(LAY_SPUNTAX).Val = aulstMdata(idselect).dat

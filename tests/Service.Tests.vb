@@ -347,6 +347,17 @@ Public Class ProductionMenu
     End Sub
 
     <Fact>
+    Public Sub FinalTests_RefrigerantInTheCircuit_TheAlarmOffersEsc()
+        UnitApp.Sim("Vehicle", "0.6")
+        Dim from = app.Log.Length
+        Menu(Production, "2", "1")
+        See("!Pressione_troppo_alta", "!Esc")
+        app.Press("Escape")                                           ' the library told, the procedure ends
+        Assert.NotEqual(-1, Traced(from, "SetValue 0 2" & vbLf))
+        See("!Procedura_annullata", "(!programma)") : app.Press("Return")
+    End Sub
+
+    <Fact>
     Public Sub Brand_TheLayoutFileChosen()
         Dim lay = UnitApp.Unit & "/NANDFlash/ac/ACME.lay"
         File.WriteAllText(lay, "[LAYOUT]" & vbCrLf & String.Join(vbCrLf, {"Logo = default.gif", "Printheader = ", "Background = 255,255,255", "Valuesbackcolor = 0,0,0",

@@ -416,16 +416,6 @@ Module wCollaudi
             intSts = STS.LAYOUTFINALE
         End If
 
-        If msg = IOMSG._ERROR Or msg = IOMSG._WARNING Then
-            intOptBtnsMask = intParam1 And &HFFFF0000
-
-            intParam1 = intParam1 And &HFFFF
-
-            'abilita/disabilita i pulsanti
-            gCtl.Ctl(CInt(CTL.BTNESC)).ctl.Visible = (intOptBtnsMask And &H20000) <> 0
-            gCtl.Ctl(CInt(CTL.BTNOK)).ctl.Visible = (intOptBtnsMask And &H10000) <> 0
-        End If
-
         Select Case msg
 
             Case IOMSG._ERROR

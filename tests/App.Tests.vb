@@ -37,4 +37,19 @@ Public Class AppPages
         Assert.Equal("Rossi", AC788app.modDb.gastrCliente(0))
         Assert.Equal(AC788app.modApp.PAG.init, AC788app.modApp.gPag)
     End Sub
+
+    ' A weight with three decimals: the hundredths cut, then 0 or 5 (in pounds for EN).
+    <Fact>
+    Public Sub ValVideo_WeightToTheHalfHundredthBelow_KgAndPounds()
+        Dim old = AC788app.modApp.gidMetrica
+        Dim shown = Function(v As Single) AC788app.modAppLayout.app_ValVideo(AC788app.modAppLayout.DIMENSION.PESOK05, v).Replace(",", ".")
+        Try
+            AC788app.modApp.gidMetrica = AC788app.modApp.GMETRICA.EU
+            Assert.Equal({"0.525", "1.230", "1.235", "0.500"}, {0.525F, 1.234F, 1.237F, 0.5F}.Select(shown))
+            AC788app.modApp.gidMetrica = AC788app.modApp.GMETRICA.EN
+            Assert.Equal("1.155", shown(0.525F))                                      ' 1.157 lb
+        Finally
+            AC788app.modApp.gidMetrica = old
+        End Try
+    End Sub
 End Class

@@ -1472,21 +1472,20 @@ Module modAppLayout
                     If sng < 0 Then sng = 0
                 End If
                 ' PESOK05 shows three decimals with the last digit forced to 0 or 5, taken from
-                ' the third decimal of the unrounded value. 1.234 gives l = 1234 and c = 4, so
-                ' "1.23" + "0" = "1.230". 1.237 gives c = 7, and F2 rounds up, so "1.24" + "5" =
-                ' "1.245".
+                ' the third decimal. 1.234 gives l = 1234 and c = 4, so "1.23" + "0" = "1.230";
+                ' 1.237 gives c = 7, so "1.23" + "5" = "1.235".
                 Select Case modApp.gidMetrica
                     Case modApp.GMETRICA.EU
                         l = CLng(sng * 1000)
                         c = CInt((l Mod 10))
-                        s = String.Format("{0:F2}", sng) & IIf(c < 5, "0", "5")
+                        s = String.Format("{0:F2}", (l \ 10) / 100) & IIf(c < 5, "0", "5")
                     Case modApp.GMETRICA.EN
 
                         ' EN converts kg to lb first, so the 0/5 digit refers to pounds.
                         sng = sng * 2.20458
                         l = CLng(sng * 1000)
                         c = l Mod 10
-                        s = String.Format("{0:F2}", sng) & IIf(c < 5, "0", "5")
+                        s = String.Format("{0:F2}", (l \ 10) / 100) & IIf(c < 5, "0", "5")
                 End Select
             Case DIMENSION.PESOK
                 If blnUsaTara Then

@@ -293,6 +293,7 @@ Public Class SetupJobs
     End Sub
 
     Private Sub Reports(ParamArray lines As String())
+        AC788app.modApp.gauIni(AC788app.modApp.GINIKEY.ENABLING).Val = "0"           ' off, as the app reads its ini
         Keep("NANDFlash/ac/AC788reports.csv", "SDMemory/Reports/AC788reports.csv")
         File.Delete("SDMemory/Reports/AC788reports.csv")
         File.WriteAllLines("NANDFlash/ac/AC788reports.csv", lines)

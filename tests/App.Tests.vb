@@ -3,14 +3,7 @@
 ' library is needed: the pages used here ask it nothing.
 Public Class AppPages
     Shared Sub New()
-        AC788app.modApp.App.strName = "AC788app"                                     ' names the embedded key art
-        AC788app.modAppLayout.gColBackButton = AC788app.modAppLayout.gcolApplication ' key art used as loaded
-        AC788app.modApp.app_IniSetup()
-        AC788app.modMain.fMain?.Dispose()                                             ' one main form (titled as the app's)
-        AC788app.modMain.fMain = New AC788app.frmMain
-        AC788app.modAppLayout.gGra = AC788app.modMain.fMain.CreateGraphics()        ' as frmMain_Load makes it
-        AC788app.modAppLayout.app_CreateCtls()
-        AC788app.modAppLayout.app_InitCtls(0)                                        ' as standby leaves it
+        InUnit.SetUpApp()
     End Sub
 
     ' Opens page p as app_StartPag does, coming from no page.

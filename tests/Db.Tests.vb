@@ -5,15 +5,7 @@ Public Class DbJobs
     Implements IDisposable
 
     Shared Sub New()
-        If AC788app.modMain.fMain Is Nothing Then                                    ' as AppPages sets the app up
-            AC788app.modApp.App.strName = "AC788app"
-            AC788app.modAppLayout.gColBackButton = AC788app.modAppLayout.gcolApplication
-            AC788app.modApp.app_IniSetup()
-            AC788app.modMain.fMain = New AC788app.frmMain
-            AC788app.modAppLayout.gGra = AC788app.modMain.fMain.CreateGraphics()
-            AC788app.modAppLayout.app_CreateCtls()
-            AC788app.modAppLayout.app_InitCtls(0)
-        End If
+        If AC788app.modMain.fMain Is Nothing Then SetUpApp()
     End Sub
 
     Public Sub New()

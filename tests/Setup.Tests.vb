@@ -11,15 +11,7 @@ Public Class SetupJobs
     Private ReadOnly vals As String()
 
     Shared Sub New()
-        If AC788app.modMain.fMain Is Nothing Then                                    ' as AppPages sets the app up
-            AC788app.modApp.App.strName = "AC788app"
-            AC788app.modAppLayout.gColBackButton = AC788app.modAppLayout.gcolApplication
-            AC788app.modApp.app_IniSetup()
-            AC788app.modMain.fMain = New AC788app.frmMain
-            AC788app.modAppLayout.gGra = AC788app.modMain.fMain.CreateGraphics()
-            AC788app.modAppLayout.app_CreateCtls()
-            AC788app.modAppLayout.app_InitCtls(0)
-        End If
+        If AC788app.modMain.fMain Is Nothing Then SetUpApp()
         AC788app.modIo.WF_SetCallBack(wf)                                            ' as modMain does at start
         If AC788app.modAppLayout.gBruBlack Is Nothing Then                           ' what frmMain_Load draws standby with
             AC788app.modAppLayout.gFnt = New Drawing.Font("Courier", 8) : AC788app.modAppLayout.gFntCN10 = New Drawing.Font("Courier New", 10, Drawing.FontStyle.Bold)

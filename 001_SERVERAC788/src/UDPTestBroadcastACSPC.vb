@@ -92,12 +92,14 @@ Class UDPTestBroadcastACSPC
                         Continue Do
                     End If
                 End If
+            Catch ex As SocketException
+                Continue Do
             Catch ex As Exception
                 If Not (srvListenBroadCast Is Nothing) Then
                     srvListenBroadCast.Close()
                 End If
+                Exit Do
             End Try
-            Exit Do
         Loop
     End Sub
 

@@ -62,7 +62,7 @@ Class UDPTestBroadcastAsanet
                         textBytes = System.Text.Encoding.ASCII.GetBytes(textPacket)
                         srvSendBroadCastAsanet.Send(textBytes, textBytes.Length, ep2)
 
-                        count_no_comunication = 0
+                        Interlocked.Exchange(count_no_comunication, 0)
                         System.Threading.Thread.Sleep(1000)
                         GC.Collect()
                         GC.WaitForPendingFinalizers()
@@ -71,6 +71,9 @@ Class UDPTestBroadcastAsanet
                         Continue Do
                     End If
                 End If
+                Continue Do
+            Catch ex As SocketException
+                Continue Do
             Catch ex As Exception
                 If Not (srvListenBroadCast Is Nothing) Then
                     srvListenBroadCast.Close()
@@ -90,16 +93,16 @@ Class UDPTestBroadcastAsanet
                 'It's timed out
                 If (AsynchronousSocketListenerAsanet.gHandlerAsanet.Connected) Then
                     AsynchronousSocketListenerAsanet.gHandlerAsanet.Shutdown(SocketShutdown.Both)
-                    AsynchronousSocketListenerAsanet.gHandlerAsanet.Close()
-                    AsynchronousSocketListenerAsanet.gHandlerAsanet = Nothing
-                    count_no_comunication = -1
                 End If
+                AsynchronousSocketListenerAsanet.gHandlerAsanet.Close()
+                AsynchronousSocketListenerAsanet.gHandlerAsanet = Nothing
+                count_no_comunication = -1
                 If (count_no_comunication = -1) Then
                     AsynchronousSocketListenerAsanet.LaunchListeningAsanet()
                     count_no_comunication = 0
                 End If
             Else
-                count_no_comunication = count_no_comunication + 1
+                Interlocked.Increment(count_no_comunication)
 
             End If
         End If

@@ -130,8 +130,10 @@ Class UDPTestBroadcastInterface
                 End If
 
 
+            Catch ex As SocketException
+                Continue Do
             Catch ex As Exception
-                ' Any exception closes the listener and ends the thread; nothing here restarts it.
+                ' Any other exception closes the listener and ends the thread; nothing here restarts it.
                 If srvListenBroadCast IsNot Nothing Then
                     srvListenBroadCast.Close()
                 End If
@@ -139,7 +141,6 @@ Class UDPTestBroadcastInterface
                 Exit Sub
             End Try
 
-            Exit Do
         Loop
 
     End Sub

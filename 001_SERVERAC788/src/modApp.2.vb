@@ -282,7 +282,11 @@ Partial Module modApp
         Dim hWnd As IntPtr
         Dim ProcessId As IntPtr
         hWnd = FindWindow(IntPtr.Zero, WindowName)
-        ThreadId = GetWindowThreadProcessId(hWnd, ProcessId)
+        Dim pidBuf As IntPtr = Marshal.AllocHGlobal(4)
+        Marshal.WriteInt32(pidBuf, 0)
+        ThreadId = GetWindowThreadProcessId(hWnd, pidBuf)
+        ProcessId = New IntPtr(Marshal.ReadInt32(pidBuf))
+        Marshal.FreeHGlobal(pidBuf)
         Process = OpenProcess(SYNCHRONIZE, 0, ProcessId)
         Dim Int_PostMessage As IntPtr
         Dim Int_WaitForSingleObject As IntPtr
@@ -458,7 +462,7 @@ Partial Module modApp
                 Handle, _
                 IOCTL_NDIS_REBIND_ADAPTER, _
                 strnameCard, _
-                Runtime.InteropServices.Marshal.SizeOf(strnameCard), _
+                (strnameCard.Length + 1) * 2, _
                 ReturnValue, _
                 0, _
                 iRes, _
@@ -538,36 +542,46 @@ Partial Module modApp
     Public Function CreateFileSigned(ByVal nfsource As String, ByVal nfdest As String, ByVal sign As String, Optional ByVal blnDeleteSource As Boolean = False) As Boolean
 
         Dim fs As System.IO.FileStream = System.IO.File.Open(nfsource, IO.FileMode.Open, IO.FileAccess.Read)
-        Dim tgt As System.IO.FileStream = System.IO.File.Open(nfdest, IO.FileMode.Create, IO.FileAccess.Write)
-        ' New Byte(n) has upper bound n, so the buffer is one byte longer than the file. Only
-        ' fs.Length bytes are read and written.
-        Dim buffer() As Byte = New Byte(fs.Length) {}
-        ' The sign is written as UTF-8 bytes ahead of the data, so "ABC" plus a 10-byte source
-        ' gives 13 bytes. CreateFileNotSigned strips sign.Length characters, so the two only undo
-        ' each other when every sign character is a single UTF-8 byte.
-        Dim signBytes As Byte() = New System.Text.UTF8Encoding(True).GetBytes(sign)
+        Dim tgt As System.IO.FileStream = Nothing
+        Try
+            tgt = System.IO.File.Open(nfdest, IO.FileMode.Create, IO.FileAccess.Write)
+            ' New Byte(n) has upper bound n, so the buffer is one byte longer than the file. Only
+            ' fs.Length bytes are read and written.
+            Dim buffer() As Byte = New Byte(fs.Length) {}
+            ' The sign is written as UTF-8 bytes ahead of the data, so "ABC" plus a 10-byte source
+            ' gives 13 bytes. CreateFileNotSigned strips sign.Length characters, so the two only undo
+            ' each other when every sign character is a single UTF-8 byte.
+            Dim signBytes As Byte() = New System.Text.UTF8Encoding(True).GetBytes(sign)
 
-        tgt.Write(signBytes, 0, signBytes.GetLength(0))
-        fs.Read(buffer, 0, CInt(fs.Length))
-        tgt.Write(buffer, 0, CInt(fs.Length))
-        fs.Close()
-        tgt.Close()
+            tgt.Write(signBytes, 0, signBytes.GetLength(0))
+            fs.Read(buffer, 0, CInt(fs.Length))
+            tgt.Write(buffer, 0, CInt(fs.Length))
+        Finally
+            fs.Close()
+            If tgt IsNot Nothing Then tgt.Close()
+        End Try
         If blnDeleteSource Then File.Delete(nfsource)
+        CreateFileSigned = True
     End Function
     Public Function CreateFileNotSigned(ByVal nfsource As String, ByVal nfdest As String, ByVal sign As String, Optional ByVal blnDeleteSource As Boolean = False) As Boolean
 
         Dim fs As System.IO.FileStream = System.IO.File.Open(nfsource, IO.FileMode.Open, IO.FileAccess.Read)
-        Dim tgt As System.IO.FileStream = System.IO.File.Open(nfdest, IO.FileMode.Create, IO.FileAccess.Write)
-        Dim buffer() As Byte = New Byte(fs.Length) {}
+        Dim tgt As System.IO.FileStream = Nothing
+        Try
+            tgt = System.IO.File.Open(nfdest, IO.FileMode.Create, IO.FileAccess.Write)
+            Dim buffer() As Byte = New Byte(fs.Length) {}
 
-        fs.Read(buffer, 0, CInt(fs.Length))
-        ' Only the length of sign is used and its content is never compared. With a 13-byte file
-        ' and sign "ABC", the 10 bytes from offset 3 are written. A source shorter than sign gives
-        ' a negative count and Write throws.
-        tgt.Write(buffer, sign.Length, CInt(fs.Length - sign.Length))
-        fs.Close()
-        tgt.Close()
+            fs.Read(buffer, 0, CInt(fs.Length))
+            ' Only the length of sign is used and its content is never compared. With a 13-byte file
+            ' and sign "ABC", the 10 bytes from offset 3 are written. A source shorter than sign gives
+            ' a negative count and Write throws.
+            tgt.Write(buffer, sign.Length, CInt(fs.Length - sign.Length))
+        Finally
+            fs.Close()
+            If tgt IsNot Nothing Then tgt.Close()
+        End Try
         If blnDeleteSource Then File.Delete(nfsource)
+        CreateFileNotSigned = True
     End Function
 
 #Region "VARIANO"
@@ -659,7 +673,7 @@ Partial Module modApp
 
     Public Function app_SearchXMLResult(ByVal strF As String, ByVal strSearch As String) As Int32
 
-        Dim nRow As Int32 = 0
+        Dim nRow As Int32 = 3
         Dim intRisult As Int32 = -1
 
         '-1 = no value
@@ -698,7 +712,7 @@ Partial Module modApp
                     End If
                 End If
             End If
-            nRow += 1
+            If nRow < 3 Then nRow += 1
         Loop
 
         srf.Close()
@@ -901,51 +915,60 @@ Partial Module modApp
         'start valure to convert from string to number
         intss = 0
 
+        Try
 
-        str = strdd.TrimEnd(CChar(" "))
-        If app_IsNumericString(str) Then
-            intcurr = CInt(str)
-            SetDateTime = CBool(IIf(intcurr > 0 And intcurr < 32, True, False))
-            If SetDateTime Then intdd = intcurr
-        End If
-        '                                           months
-        If SetDateTime Then
-            str = strmo.TrimEnd(CChar(" "))
-            If app_IsNumericString(str) Then
-                intcurr = CInt(str)
-                SetDateTime = CBool(IIf(intcurr > 0 And intcurr < 13, True, False))
-                If SetDateTime Then intmo = intcurr
-            End If
-        End If
-        '                                           years
-        If SetDateTime Then
-            str = stryy.TrimEnd(CChar(" "))
-            If app_IsNumericString(str) Then
-                intcurr = CInt(str)
-                ' Only years 2000 to 2049 are accepted.
-                SetDateTime = CBool(IIf(intcurr > 1999 And intcurr < 2050, True, False))
-                If SetDateTime Then intyy = intcurr
-            End If
 
-        End If
-        '                                           minutes
-        If SetDateTime Then
-            str = strmm.TrimEnd(CChar(" "))
+            str = strdd.TrimEnd(CChar(" "))
             If app_IsNumericString(str) Then
                 intcurr = CInt(str)
-                SetDateTime = CBool(IIf(intcurr >= 0 And intcurr < 60, True, False))
-                If SetDateTime Then intmm = intcurr
+                SetDateTime = CBool(IIf(intcurr > 0 And intcurr < 32, True, False))
+                If SetDateTime Then intdd = intcurr
             End If
-        End If
-        '                                           hours
-        If SetDateTime Then
-            str = strhh.TrimEnd(CChar(" "))
-            If app_IsNumericString(str) Then
-                intcurr = CInt(str)
-                SetDateTime = CBool(IIf(intcurr >= 0 And intcurr < 24, True, False))
-                If SetDateTime Then inthh = intcurr
+            '                                           months
+            If SetDateTime Then
+                str = strmo.TrimEnd(CChar(" "))
+                SetDateTime = False
+                If app_IsNumericString(str) Then
+                    intcurr = CInt(str)
+                    SetDateTime = CBool(IIf(intcurr > 0 And intcurr < 13, True, False))
+                    If SetDateTime Then intmo = intcurr
+                End If
             End If
-        End If
+            '                                           years
+            If SetDateTime Then
+                str = stryy.TrimEnd(CChar(" "))
+                SetDateTime = False
+                If app_IsNumericString(str) Then
+                    intcurr = CInt(str)
+                    ' Only years 2000 to 2049 are accepted.
+                    SetDateTime = CBool(IIf(intcurr > 1999 And intcurr < 2050, True, False))
+                    If SetDateTime Then intyy = intcurr
+                End If
+
+            End If
+            '                                           minutes
+            If SetDateTime Then
+                str = strmm.TrimEnd(CChar(" "))
+                SetDateTime = False
+                If app_IsNumericString(str) Then
+                    intcurr = CInt(str)
+                    SetDateTime = CBool(IIf(intcurr >= 0 And intcurr < 60, True, False))
+                    If SetDateTime Then intmm = intcurr
+                End If
+            End If
+            '                                           hours
+            If SetDateTime Then
+                str = strhh.TrimEnd(CChar(" "))
+                SetDateTime = False
+                If app_IsNumericString(str) Then
+                    intcurr = CInt(str)
+                    SetDateTime = CBool(IIf(intcurr >= 0 And intcurr < 24, True, False))
+                    If SetDateTime Then inthh = intcurr
+                End If
+            End If
+        Catch
+            SetDateTime = False
+        End Try
         '                                           check Date of Day and Fix
         If SetDateTime Then
             ' check validity

@@ -180,9 +180,11 @@ Public Class clsEditMobile
             idxPM += 1
             ReDim Preserve aPaintMode(idxPM)
             aPaintMode(idxPM) = paintMode
-            grControl = CreateGraphics()
-            DrawControl(grControl, paintMode)
-            grControl.Dispose()
+            If ctlReady Then
+                grControl = CreateGraphics()
+                DrawControl(grControl, paintMode)
+                grControl.Dispose()
+            End If
         End Set
     End Property
 
@@ -197,9 +199,11 @@ Public Class clsEditMobile
             idxPM += 1
             ReDim Preserve aPaintMode(idxPM)
             aPaintMode(idxPM) = paintMode
-            grControl = CreateGraphics()
-            DrawControl(grControl, paintMode)
-            grControl.Dispose()
+            If ctlReady Then
+                grControl = CreateGraphics()
+                DrawControl(grControl, paintMode)
+                grControl.Dispose()
+            End If
         End Set
     End Property
 
@@ -214,9 +218,11 @@ Public Class clsEditMobile
             idxPM += 1
             ReDim Preserve aPaintMode(idxPM)
             aPaintMode(idxPM) = paintMode
-            grControl = CreateGraphics()
-            DrawControl(grControl, paintMode)
-            grControl.Dispose()
+            If ctlReady Then
+                grControl = CreateGraphics()
+                DrawControl(grControl, paintMode)
+                grControl.Dispose()
+            End If
         End Set
     End Property
 
@@ -231,9 +237,11 @@ Public Class clsEditMobile
             idxPM += 1
             ReDim Preserve aPaintMode(idxPM)
             aPaintMode(idxPM) = paintMode
-            grControl = CreateGraphics()
-            DrawControl(grControl, paintMode)
-            grControl.Dispose()
+            If ctlReady Then
+                grControl = CreateGraphics()
+                DrawControl(grControl, paintMode)
+                grControl.Dispose()
+            End If
         End Set
     End Property
 
@@ -282,9 +290,11 @@ Public Class clsEditMobile
             idxPM += 1
             ReDim Preserve aPaintMode(idxPM)
             aPaintMode(idxPM) = paintMode
-            grControl = CreateGraphics()
-            DrawControl(grControl, paintMode)
-            grControl.Dispose()
+            If ctlReady Then
+                grControl = CreateGraphics()
+                DrawControl(grControl, paintMode)
+                grControl.Dispose()
+            End If
         End Set
     End Property
 #End Region
@@ -523,6 +533,7 @@ Public Class clsEditMobile
 
     Protected Overrides Sub OnResize(ByVal e As EventArgs)
         DebugString(eMODEDBG.EVENTIPROPRIETA, 0, "OnResize")
+        If bmpControl IsNot Nothing Then bmpControl.Dispose()
         bmpControl = New Bitmap(Me.ClientSize.Width, Me.ClientSize.Height)
         ' The layout work happens at the next paint, where OnPaint finds RESIZE in the queue.
         paintMode = MODEPAINT.RESIZE
@@ -756,12 +767,6 @@ Public Class clsEditMobile
         If Asc(eChar) = Keys.Tab Then
             Exit Sub
         End If
-        If Asc(eChar) = Keys.Up Then
-            Exit Sub
-        End If
-        If Asc(eChar) = Keys.Down Then
-            Exit Sub
-        End If
         Dim blnPaint As Boolean = True
         ' Keys.D0 to D9 are 48 to 57, the codes of '0' to '9'. In Mobile mode digits are typed
         ' through OnKeyDown, so KeyPress must not add them again.
@@ -883,6 +888,9 @@ Public Class clsEditMobile
     Protected Overrides Sub Dispose(ByVal disposing As Boolean)
         DebugString(eMODEDBG.EVENTIPROPRIETA, 0, "Dispose")
         tmr.Dispose()
+        If bmpControl IsNot Nothing Then bmpControl.Dispose()
+        If bmpM IsNot Nothing Then bmpM.Dispose()
+        If bmpC IsNot Nothing Then bmpC.Dispose()
         myKeys.Clear()
         MyBase.Dispose(disposing)
     End Sub
@@ -1069,12 +1077,16 @@ Public Class clsEditMobile
         m_CaretTop = yEdit
         m_CaretHeight = hEdit
         If Not blnSoloCaret Then
+            If bmpM IsNot Nothing Then bmpM.Dispose()
+            If bmpC IsNot Nothing Then bmpC.Dispose()
             bmpM = New Bitmap(m_CaretWidth, m_CaretHeight, Imaging.PixelFormat.Format24bppRgb)
             bmpC = New Bitmap(m_CaretWidth, m_CaretHeight, Imaging.PixelFormat.Format24bppRgb)
         End If
         gr = Graphics.FromImage(bmpC)
         rc = New Rectangle(0, 0, m_CaretWidth, m_CaretHeight)
-        gr.FillRectangle(New SolidBrush(BackColor), rc)
+        Using br As New SolidBrush(BackColor)
+            gr.FillRectangle(br, rc)
+        End Using
         If m_Overwrite Then
             rc.Width -= 1
             rc.Height -= 1
@@ -1531,7 +1543,9 @@ Public Class clsEditMobile
             '                              Painting 
             grBmpControl = Graphics.FromImage(bmpControl)
             Dim rcBmp As Rectangle = Me.ClientRectangle
-            grBmpControl.FillRectangle(IIf(Focused, New SolidBrush(BackColor), brColorLightGray), rcBmp)
+            Dim brBack As New SolidBrush(BackColor)
+            grBmpControl.FillRectangle(IIf(Focused, brBack, brColorLightGray), rcBmp)
+            brBack.Dispose()
             If m_blnFrame Then
                 DrawFrame(rcBmp)
             End If
@@ -1635,7 +1649,7 @@ Public Class clsEditMobile
                         nText -= 1
                     End If
                     If blnEditOutDx Then
-                        bText += 1
+                        If bText = 0 Then bText += 1
                         Call RicalcolaCaratteriInEdit(gr, nText, blnEditOutDx)
                         DebugString(eMODEDBG.SCROLLING, 0, "(" & iText & ");[" & bText & "," & nText & "];" & blnEditOutDx)
                     End If
@@ -1648,6 +1662,7 @@ Public Class clsEditMobile
 
             ' Draws only the visible cells, bText to bText + nText - 1.
             If uText.Length > 0 And nText > 0 Then 'all'inizializzazione
+                Dim brFore As New SolidBrush(ForeColor)
                 For i = bText To bText + nText - 1
                     Dim rid As Rectangle = New Rectangle(m_TextLeft + uText(i).x, uText(i).y, uText(i).w, uText(i).h)
                     Dim ch As Char = uText(i).ch
@@ -1657,14 +1672,14 @@ Public Class clsEditMobile
 
                     Select Case uText(i).type
                         Case eCHARTYPE.EDITABLE
-                            br = New SolidBrush(ForeColor)
+                            br = brFore
                         Case eCHARTYPE.LOCKED
                             br = brColorDimGray
                         ' Hidden characters are drawn as a filled circle sized from the asterisk
                         ' width rather than as text.
                         Case eCHARTYPE.CRIPTED
                             ch = CHARCRYPTED
-                            br = New SolidBrush(ForeColor)
+                            br = brFore
                         ' The pending multi-tap character is drawn white on black.
                         Case eCHARTYPE.SELECTED
                             br = brColorWhite
@@ -1686,6 +1701,7 @@ Public Class clsEditMobile
                         grBmpControl.FillEllipse(br, recc)
                     End If
                 Next i
+                brFore.Dispose()
             End If
             Call DrawStatus(rcBmp)
 

@@ -113,16 +113,18 @@ Public Class clsTxtMobile : Inherits System.Windows.Forms.TextBox
                             e.Handled = True
                         End If
                     Else
-                        Me.lastTimeLeft = Environment.TickCount
+                        ' At position 0 the first Left does not move the caret, so no double press starts.
+                        If (Me.SelectionStart > 0) Then Me.lastTimeLeft = Environment.TickCount Else Me.lastTimeLeft = 0
                     End If
                 Else
-                    Me.lastTimeLeft = Environment.TickCount
+                    If (Me.SelectionStart > 0) Then Me.lastTimeLeft = Environment.TickCount Else Me.lastTimeLeft = 0
                 End If
             Else
-                ' Any key other than Left or Right breaks a pending double press. Right leaves the
-                ' timer as it is.
+                ' Any key other than Left breaks a pending double press.
                 Me.lastTimeLeft = 0
             End If
+        Else
+            Me.lastTimeLeft = 0
         End If
     End Sub
 
@@ -137,7 +139,7 @@ Public Class clsTxtMobile : Inherits System.Windows.Forms.TextBox
         lngSelStart = Me.SelectionStart
         ' lastTime is set on KeyUp, so the window runs from the last release. The caret must be
         ' past position 0 because the character before it is replaced.
-        If ((Environment.TickCount - Me.lastTime <= DELTA_MAX) And (blnNumeric = False) And (lngSelStart > 0)) Then
+        If ((Environment.TickCount - Me.lastTime <= DELTA_MAX) And (blnNumeric = False) And (lngSelStart > 0) And (Me.lastKey = e.KeyChar) And (e.KeyChar >= "0") And (e.KeyChar <= "9")) Then
             If (e.KeyChar >= "0") And (e.KeyChar <= "9") Then
                 'Test if the tame key as been pressed
                 If (Me.lastKey = e.KeyChar) Then

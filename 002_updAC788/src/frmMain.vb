@@ -399,10 +399,7 @@ Public Class frmMain
 
                             Label1.Visible = True
                             fMain.Refresh()
-                            Label1.Text = "Installation completed succesfully!"
-                            Label1.Visible = True
-                            cmd0.Enabled = False
-                            cmd0.Visible = False
+                            If gblnOSUpdated Then Label1.Text = "Installation completed succesfully!"
                         Else
                             ' Negative results from app_Control_Packet_Versions map to messages:
                             ' -5 wrong packet, -1 hardware, -2 OS, -3 application, -4 OS and
@@ -822,8 +819,9 @@ Public Class frmMain
         'SOTTO LA LINEA DEL CAMPO LETTURA : PAINT DI 2 LINEE PER INTERCETTARE LO SPESSORE
         MyPen.Color = Color.Black
         ' The extra lines thicken the bottom and right edges.
-        e.Graphics.DrawLine(MyPen, rect.X + 2, rect.Y + rect.Height - 1, rect.Width - 1, rect.Y + rect.Height - 1)
+        e.Graphics.DrawLine(MyPen, rect.X + 2, rect.Y + rect.Height - 1, rect.X + rect.Width - 1, rect.Y + rect.Height - 1)
         e.Graphics.DrawLine(MyPen, rect.X + rect.Width - 1, rect.Y + 2, rect.X + rect.Width - 1, rect.Y + rect.Height - 1)
+        MyPen.Dispose()
         '==============================================================================================================
 
     End Sub
@@ -924,44 +922,52 @@ Public Class frmMain
 
         intS = 0
         bln = False
-        Dim strNum = txtmDD.Text.TrimEnd(" "c)
-        If app_IsNumericString(strNum) Then
-            Dim intAp = CInt(strNum)
-            bln = IIf((intAp > 0) And (intAp < 32), True, False)
-            If bln Then intD = intAp
-        End If
-        If bln Then
-            strNum = txtmMO.Text.TrimEnd(" "c)
+        Try
+            Dim strNum = txtmDD.Text.TrimEnd(" "c)
             If app_IsNumericString(strNum) Then
                 Dim intAp = CInt(strNum)
-                bln = IIf((intAp > 0) And (intAp < 13), True, False)
-                If bln Then intMo = intAp
+                bln = IIf((intAp > 0) And (intAp < 32), True, False)
+                If bln Then intD = intAp
             End If
-        End If
-        If bln Then
-            strNum = txtmYY.Text.TrimEnd(" "c)
-            If app_IsNumericString(strNum) Then
-                Dim intAp = CInt(strNum)
-                bln = IIf((intAp > 1999) And (intAp < 2050), True, False)
-                If bln Then intY = intAp
+            If bln Then
+                strNum = txtmMO.Text.TrimEnd(" "c)
+                bln = False
+                If app_IsNumericString(strNum) Then
+                    Dim intAp = CInt(strNum)
+                    bln = IIf((intAp > 0) And (intAp < 13), True, False)
+                    If bln Then intMo = intAp
+                End If
             End If
-        End If
-        If bln Then
-            strNum = txtmMM.Text.TrimEnd(" "c)
-            If app_IsNumericString(strNum) Then
-                Dim intAp = CInt(strNum)
-                bln = IIf((intAp >= 0) And (intAp < 60), True, False)
-                If bln Then intMi = intAp
+            If bln Then
+                strNum = txtmYY.Text.TrimEnd(" "c)
+                bln = False
+                If app_IsNumericString(strNum) Then
+                    Dim intAp = CInt(strNum)
+                    bln = IIf((intAp > 1999) And (intAp < 2050), True, False)
+                    If bln Then intY = intAp
+                End If
             End If
-        End If
-        If bln Then
-            strNum = txtmHH.Text.TrimEnd(" "c)
-            If app_IsNumericString(strNum) Then
-                Dim intAp = CInt(strNum)
-                bln = IIf((intAp >= 0) And (intAp < 24), True, False)
-                If bln Then intH = intAp
+            If bln Then
+                strNum = txtmMM.Text.TrimEnd(" "c)
+                bln = False
+                If app_IsNumericString(strNum) Then
+                    Dim intAp = CInt(strNum)
+                    bln = IIf((intAp >= 0) And (intAp < 60), True, False)
+                    If bln Then intMi = intAp
+                End If
             End If
-        End If
+            If bln Then
+                strNum = txtmHH.Text.TrimEnd(" "c)
+                bln = False
+                If app_IsNumericString(strNum) Then
+                    Dim intAp = CInt(strNum)
+                    bln = IIf((intAp >= 0) And (intAp < 24), True, False)
+                    If bln Then intH = intAp
+                End If
+            End If
+        Catch
+            bln = False
+        End Try
 
         If bln Then
             ' The device clock is written first and then read back into the same variables, so the
@@ -977,6 +983,8 @@ Public Class frmMain
                 Dim DatOra As DateTime = New DateTime(intY, intMo, intD, intH, intMi, intS)
                 ' Sets the system date and time.
                 app_SetSystemClock(DatOra)
+            Catch ex As ArgumentOutOfRangeException
+                bln = False
             Catch
                 MessageBox.Show(lng_Gets(modLingue.IDS.Set_Date_Time_Error))
             End Try

@@ -181,21 +181,25 @@ Partial Module modApp
         Dim fssource As System.IO.FileStream
         Dim fsdest As System.IO.FileStream
 
-        fssource = File.Open(nfsource, FileMode.Open, FileAccess.Read)
-        fsdest = File.Open(nfdest, FileMode.Create, FileAccess.Write)
-        ReDim nfbuffer(fssource.Length)
+        Try
+            fssource = File.Open(nfsource, FileMode.Open, FileAccess.Read)
+            fsdest = File.Open(nfdest, FileMode.Create, FileAccess.Write)
+            ReDim nfbuffer(fssource.Length)
 
-        Dim signbuffer() As Byte = New System.Text.UTF8Encoding(True).GetBytes(sign)
-        fsdest.Write(signbuffer, 0, signbuffer.GetLength(0))
+            Dim signbuffer() As Byte = New System.Text.UTF8Encoding(True).GetBytes(sign)
+            fsdest.Write(signbuffer, 0, signbuffer.GetLength(0))
 
-        fssource.Read(nfbuffer, 0, fssource.Length)
-        fsdest.Write(nfbuffer, 0, fssource.Length)
-        fssource.Close()
-        fsdest.Close()
+            fssource.Read(nfbuffer, 0, fssource.Length)
+            fsdest.Write(nfbuffer, 0, fssource.Length)
+        Finally
+            If fssource IsNot Nothing Then fssource.Close()
+            If fsdest IsNot Nothing Then fsdest.Close()
+        End Try
 
         If blnDeleteSource Then
             File.Delete(nfsource)
         End If
+        CreateFileSigned = True
 
     End Function
     Private Function CreateFileNotSigned(ByVal nfsource As String, ByVal nfdest As String, ByVal sign As String, Optional ByVal blnDeleteSource As Boolean = False) As Boolean
@@ -206,18 +210,22 @@ Partial Module modApp
         Dim fssource As System.IO.FileStream
         Dim fsdest As System.IO.FileStream
 
-        fssource = File.Open(nfsource, FileMode.Open, FileAccess.Read)
-        fsdest = File.Open(nfdest, FileMode.Create, FileAccess.Write)
-        ReDim nfbuffer(fssource.Length)
+        Try
+            fssource = File.Open(nfsource, FileMode.Open, FileAccess.Read)
+            fsdest = File.Open(nfdest, FileMode.Create, FileAccess.Write)
+            ReDim nfbuffer(fssource.Length)
 
-        fssource.Read(nfbuffer, 0, fssource.Length)
-        fsdest.Write(nfbuffer, sign.Length, fssource.Length - sign.Length)
-        fssource.Close()
-        fsdest.Close()
+            fssource.Read(nfbuffer, 0, fssource.Length)
+            fsdest.Write(nfbuffer, sign.Length, fssource.Length - sign.Length)
+        Finally
+            If fssource IsNot Nothing Then fssource.Close()
+            If fsdest IsNot Nothing Then fsdest.Close()
+        End Try
 
         If blnDeleteSource Then
             File.Delete(nfsource)
         End If
+        CreateFileNotSigned = True
 
     End Function
     '-----------------------------------------------------------
@@ -610,7 +618,11 @@ Partial Module modApp
         ReleaseDC(f.Handle, nativeWinHandle)
         g.ReleaseHdc(destDC)
         g.Dispose()
-        bmp.Save(strnf & ".jpg", ImageFormat.Jpeg)
+        Try
+            bmp.Save(strnf & ".jpg", ImageFormat.Jpeg)
+        Finally
+            bmp.Dispose()
+        End Try
         If blnmsgbox Then MessageBox.Show("saved image: " + vbCrLf + strnf)
 
     End Sub
@@ -665,14 +677,14 @@ Partial Module modApp
 
             '------------------- OS Ver -------------------------------------
             'determine the current OS version of the unit
-            If strOSUnit.IndexOf("/"c) > 0 Then
+            If strOSUnit IsNot Nothing AndAlso strOSUnit.IndexOf("/"c) > 0 Then
                 strOsFields = strOSUnit.Split(" ")
                 If strOsFields.Length > 1 Then
                     strVersion = strOsFields(1).Trim(" ").Split("/")
                 End If
             End If
 
-            If strVersion.Length > 2 Then
+            If strVersion IsNot Nothing AndAlso strVersion.Length > 2 Then
                 gstrCurrentOSFormatted = strVersion(2) + "/" + strVersion(1) + "/" + strVersion(0)
             End If
 
@@ -783,7 +795,7 @@ Partial Module modApp
                     strOS = OS.Split(";")   'strOS contains the OS versions allowed
                     If strOS.Length > 0 Then
                         For i = 0 To strOS.Length - 1
-                            If strOS(i) = strOSUnit.TrimEnd(" ") Then
+                            If strOSUnit IsNot Nothing AndAlso strOS(i) = strOSUnit.TrimEnd(" ") Then
                                 IsForeseenOS = True
                             End If
                         Next

@@ -174,8 +174,8 @@ Module modDb
         Dim UIntTmp As UInt32
 
         Dim ret As Integer = 0
+        Dim stream As FileStream = Nothing
         Try
-            Dim stream As FileStream
 
             stream = File.OpenRead(strF)
             ' The fixed header is 2 + 2 + 10 * 4 = 44 bytes; a shorter file returns -1 without
@@ -452,6 +452,8 @@ Module modDb
         Catch ex As Exception
             ' Returns 0 on success and the nonzero error number on failure.
             ret = Err.Number
+        Finally
+            If stream IsNot Nothing Then stream.Close()
         End Try
 
         Return ret
@@ -552,8 +554,9 @@ errdbscroll:
         Dim UIntTmp As UInt32
 
         Dim ret As Integer = 0
+        Dim stream As FileStream = Nothing
         Try
-            Dim stream As FileStream = File.OpenRead(strF)
+            stream = File.OpenRead(strF)
 
             'Tot Record
             UIntTmp = IIf(addrlevel = 0, uHead.ptrAreaSelezioneAuto + 2, addrlevel)
@@ -594,6 +597,7 @@ errdbscroll:
         Catch ex As Exception
             ret = Err.Number
             MessageBox.Show("app_ReadLevel() Error " & Err.Number & vbCrLf & Err.Description)
+            If stream IsNot Nothing Then stream.Close()
         End Try
 
         Return ret
@@ -663,8 +667,9 @@ errdbscroll:
         Dim UIntTmp As UInt32
 
         Dim ret As Integer = 0
+        Dim stream As FileStream = Nothing
         Try
-            Dim stream As FileStream = File.OpenRead(strF)
+            stream = File.OpenRead(strF)
 
             'Tot Record
             ReDim uList(quante - 1)
@@ -711,6 +716,7 @@ errdbscroll:
         Catch ex As Exception
             ret = Err.Number
             MessageBox.Show("app_ReadVoceList() Error " & Err.Number & vbCrLf & Err.Description)
+            If stream IsNot Nothing Then stream.Close()
         End Try
 
         Return ret
@@ -721,8 +727,9 @@ errdbscroll:
         Dim bytebuf() As Byte
 
         Dim ret As Integer = 0
+        Dim stream As FileStream = Nothing
         Try
-            Dim stream As FileStream = File.OpenRead(strF)
+            stream = File.OpenRead(strF)
 
             Dim Carica As UInt16
             Dim TotTraduzioni As UInt16
@@ -870,6 +877,7 @@ errdbscroll:
         Catch ex As Exception
             ret = Err.Number
             MessageBox.Show("app_ReadData() Error " & Err.Number & vbCrLf & Err.Description)
+            If stream IsNot Nothing Then stream.Close()
         End Try
 
         Return ret

@@ -109,7 +109,7 @@ Module modMain
             End If
         Next
         lng_Init("updater")
-        Call ce_FullScreenInit(App.intResX, App.intResX)
+        Call ce_FullScreenInit(App.intResX, App.intResY)
         Application.DoEvents()
         Call ce_FullScreen(True)
         fMain = New frmMain()

@@ -126,12 +126,13 @@ Public Class PelveBexReport
             If Me.header.logoFilename IsNot Nothing Then
                 Dim fext As String = System.IO.Path.GetExtension(Me.header.logoFilename).ToLower
                 Try
-                    Dim imag As XImage = XImage.FromFile(Me.header.logoFilename)
+                    Using imag As XImage = XImage.FromFile(Me.header.logoFilename)
                     If imag IsNot Nothing Then
                         ' Drawn at the image's own size, 90 points right of the box's left
                         ' edge, with nothing to keep it inside the box.
                         gfx.DrawImage(imag, garageRect.Left + 90.0, garageRect.Top)
                     End If
+                    End Using
                 Catch ex As Exception
                     ' A logo that cannot be loaded does not fail the report. Its error text is
                     ' printed in red where the logo would go.
@@ -202,9 +203,9 @@ Public Class PelveBexReport
             yStart += 16
             ' -- operator
             gfx.DrawString(lng_Gets(IDS.Operator_), font2, XBrushes.Black, 155, yStart)
-            ' vehicleData is read here without a check, so a Nothing vehicleData ends in
-            ' errMessage and False even though the vehicle block below tests for it.
-            If vehicleData.operator_ IsNot Nothing Then gfx.DrawString(vehicleData.operator_, font2, XBrushes.Black, 265, yStart)
+            ' A Nothing vehicleData leaves the operator value blank, as the vehicle block
+            ' below also tolerates it.
+            If vehicleData IsNot Nothing AndAlso vehicleData.operator_ IsNot Nothing Then gfx.DrawString(vehicleData.operator_, font2, XBrushes.Black, 265, yStart)
             yStart += 15.0
             gfx.DrawLine(boxRect, 15.0, yStart, rightMargin, yStart)
             yStart += 15.0

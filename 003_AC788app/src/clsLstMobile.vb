@@ -969,6 +969,7 @@ Public Class clsLstMobile
                 End If
             Else
                 puntoudtc.des = strval1
+                puntoudtc.itypeModify = True
             End If
         End If
         ' Setting itypeModify is what makes the triple painter redraw the third column. A

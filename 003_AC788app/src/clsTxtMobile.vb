@@ -59,7 +59,11 @@ Public Class clsPicMobile
             ' Source and target are both Width x Height, so the image is drawn 1:1 from its
             ' top-left. Only pixels exactly equal to ColorTransparent are skipped and show the
             ' parent's back colour.
-            e.Graphics.DrawImage(Image, rect, 0, 0, Width, Height, GraphicsUnit.Pixel, ia)
+            If Image IsNot Nothing Then
+                e.Graphics.DrawImage(Image, rect, 0, 0, Width, Height, GraphicsUnit.Pixel, ia)
+            End If
+            brush.Dispose()
+            ia.Dispose()
 
         End If
     End Sub
@@ -131,6 +135,7 @@ Partial Public Class clsTxtMobile
 
         'rechte pfeiltaste bei autotab
         If (e.KeyCode = Keys.Right) Then
+            lastTimeLeft = 0
             Exit Sub
         End If
 
@@ -153,10 +158,10 @@ Partial Public Class clsTxtMobile
                         Exit Sub
                     End If
                 Else
-                    lastTimeLeft = System.Environment.TickCount
+                    If SelectionStart > 0 Then lastTimeLeft = System.Environment.TickCount Else lastTimeLeft = 0
                 End If
             Else
-                lastTimeLeft = System.Environment.TickCount
+                If SelectionStart > 0 Then lastTimeLeft = System.Environment.TickCount Else lastTimeLeft = 0
             End If
             Exit Sub
         End If
@@ -177,7 +182,7 @@ Partial Public Class clsTxtMobile
 
         ' lastTime is set on KeyUp, so the window runs from the previous key release. At
         ' position 0 there is no character to replace.
-        If (System.Environment.TickCount - lastTime) <= DELTA_MAX And Not blnNumeric And currentPos > 0 Then
+        If (System.Environment.TickCount - lastTime) <= DELTA_MAX And Not blnNumeric And currentPos > 0 And lastKey = e.KeyChar And e.KeyChar >= "0" And e.KeyChar <= "9" Then
             If e.KeyChar >= "0" And e.KeyChar <= "9" Then
 
                 ' A repeated digit replaces the character before the cursor with the next one

@@ -341,22 +341,24 @@ Partial Public Class frmMain
         End If
 
         If gblnShipMode Then
-            Dim sf As New StringFormat
+            Using sf As New StringFormat, fnt As New Font("Courier", 30, FontStyle.Bold)
 
-            sf.Alignment = StringAlignment.Center
-            ' X = 160 is the middle of the 320-pixel client area, so Center alignment centres the
-            ' text on screen.
-            gGra.DrawString("Ship mode", New Font("Courier", 30, FontStyle.Bold), gBruWhite, 160, 157, sf)
+                sf.Alignment = StringAlignment.Center
+                ' X = 160 is the middle of the 320-pixel client area, so Center alignment centres the
+                ' text on screen.
+                gGra.DrawString("Ship mode", fnt, gBruWhite, 160, 157, sf)
+            End Using
         End If
 
         If gintProductionTest > 0 Then
-            Dim sf As New StringFormat
-            Dim rcDest As New Rectangle(1, 167, 316, 43)
+            Using sf As New StringFormat, fnt As New Font("Courier", 24, FontStyle.Bold)
+                Dim rcDest As New Rectangle(1, 167, 316, 43)
 
-            ' The band is cleared first so a previous test number does not show through.
-            gGra.FillRectangle(gBruBack, rcDest)
-            sf.Alignment = StringAlignment.Center
-            gGra.DrawString("Production Test #" & gintProductionTest, New Font("Courier", 24, FontStyle.Bold), gBruWhite, rcDest, sf)
+                ' The band is cleared first so a previous test number does not show through.
+                gGra.FillRectangle(gBruBack, rcDest)
+                sf.Alignment = StringAlignment.Center
+                gGra.DrawString("Production Test #" & gintProductionTest, fnt, gBruWhite, rcDest, sf)
+            End Using
         End If
     End Sub
 
@@ -467,7 +469,7 @@ Partial Public Class frmMain
 
         ' DrawRectangle covers Width+1 by Height+1 pixels. Shrinking by one keeps the right and
         ' bottom edges inside.
-        rc = e.ClipRectangle
+        rc = pnlMsgBox.ClientRectangle
         rc.Width -= 1
         rc.Height -= 1
         pn = New Pen(Color.Black)
@@ -486,7 +488,9 @@ Partial Public Class frmMain
             ' icon.
             iatt.SetColorKey(Color.FromArgb(252, 254, 252), Color.FromArgb(252, 254, 252))
             gra.DrawImage(uMsgBox.bmp, rcim2d, 0, 0, uMsgBox.bmp.Width, uMsgBox.bmp.Height, GraphicsUnit.Pixel, iatt)
+            iatt.Dispose()
         End If
+        pn.Dispose()
     End Sub
 
     Public Sub Init()
@@ -578,6 +582,7 @@ Partial Public Class frmMain
         gBruBlack.Dispose()
         gBruBack.Dispose()
         gBruWhite.Dispose()
+        gBruRed.Dispose()
 
         gGra.Dispose()
 

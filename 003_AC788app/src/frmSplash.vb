@@ -52,7 +52,7 @@ Public Class frmSplash
             sblnFirstTime = False
         End If
 
-        Dim rectBounds As Rectangle = e.ClipRectangle
+        Dim rectBounds As Rectangle = Me.ClientRectangle
 
         ' DrawRectangle covers Width+1 by Height+1 pixels, so shrink by one to keep the outline
         ' inside.
@@ -76,6 +76,7 @@ Public Class frmSplash
         rectBounds = New Rectangle(picLogo.Left - 1, picLogo.Top - 1, picLogo.Width + 2, picLogo.Height + 2)
         p.Color = Color.White
         g.DrawRectangle(p, rectBounds)
+        p.Dispose()
 
         ' Signals that the splash has been painted at least once.
         gblnOkSplash = True

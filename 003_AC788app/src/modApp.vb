@@ -1560,12 +1560,14 @@ Module modApp
         Dim ats() As String
         Try
             ats = strLng.Split(":"c)
+            gOreSpan = CInt(ats(0))
+            gMinutiSpan = CInt(ats(1))
         Catch ex As Exception
             strLng = "0:0"
             ats = strLng.Split(":"c)
+            gOreSpan = CInt(ats(0))
+            gMinutiSpan = CInt(ats(1))
         End Try
-        gOreSpan = CInt(ats(0))
-        gMinutiSpan = CInt(ats(1))
 
         'selezione test
         Dim it As Integer = 0
@@ -2119,7 +2121,7 @@ Module modApp
         ' the handle is closed either way.
         hDevice = CType(CreateFile("NDS0:", &HC0000000, 0, 0, OPEN_EXISTING, 0, 0), IntPtr)
         Try
-            DeviceIoControl(CInt(hDevice), IOCTL_NDIS_REBIND_ADAPTER, adapterName, SizeOf(adapterName), outBuffer, 0, bytesReturned, CInt(IntPtr.Zero))
+            DeviceIoControl(CInt(hDevice), IOCTL_NDIS_REBIND_ADAPTER, adapterName, (adapterName.Length + 1) * 2, outBuffer, 0, bytesReturned, CInt(IntPtr.Zero))
         Catch ex As Exception
         End Try
         CloseHandle(hDevice)
@@ -2420,7 +2422,7 @@ Module modApp
         ' The document is built in memory and written to ResultIXTEVIO.xml, replacing any earlier
         ' file. Any exception shows a message box instead of propagating.
         Try
-            Dim Declaration As XmlDeclaration = XmlResultDoc.CreateXmlDeclaration("1.0", "ISO-8859-1", String.Empty)
+            Dim Declaration As XmlDeclaration = XmlResultDoc.CreateXmlDeclaration("1.0", "UTF-8", String.Empty)
             XmlResultDoc.AppendChild(Declaration)
             ' The DOCTYPE line is written as an XML comment, so no DTD is referenced by the
             ' document.
@@ -2544,7 +2546,7 @@ Module modApp
                     XmlAdd_MEAS(XmlResultDoc, xSectAirSysRefr, xTmpElement, xvehinfo, "REFRIGERANT", lng_Gets(IDS.Refrigerant_charged), String.Format("{0:F3}", wCarica.gsngRefrigeranteCaricato), Nothing, Nothing, "Kg")
                     XmlAdd_MEAS(XmlResultDoc, xSectAirSysRefr, xTmpElement, xvehinfo, "OIL", lng_Gets(IDS.Olio_caricato), String.Format("{0:F6}", wCarica.gsngOlioCaricato / 1000000), Nothing, Nothing, "m3", _
                                 Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, String.Format("{0:F0}", wCarica.gsngOlioCaricato), "DISP", "ml")
-                    XmlAdd_MEAS(XmlResultDoc, xSectAirSysRefr, xTmpElement, xvehinfo, "CONTRAST_MEDIUM", lng_Gets(IDS.Tracciante), String.Format("{0:F0}", wCarica.gsngTraccianteCaricato / 1000000), Nothing, Nothing, "m3", _
+                    XmlAdd_MEAS(XmlResultDoc, xSectAirSysRefr, xTmpElement, xvehinfo, "CONTRAST_MEDIUM", lng_Gets(IDS.Tracciante), String.Format("{0:F5}", wCarica.gsngTraccianteCaricato / 1000000), Nothing, Nothing, "m3", _
                         Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, String.Format("{0:F0}", wCarica.gsngTraccianteCaricato), "DISP", "ml")
                     xRefrSummary = xSectAirSysRefr.AppendChild(XmlResultDoc.CreateElement("SUMMARY"))
                     XmlAdd_MEAS(XmlResultDoc, xRefrSummary, xTmpElement, xvehinfo, "CHARGE", lng_Gets(IDS.Esito_carica), "", "1")
@@ -2590,7 +2592,7 @@ Module modApp
                     XmlAdd_MEAS(XmlResultDoc, xSectAirSysRefr, xTmpElement, xvehinfo, "COUNT", lng_Gets(IDS.AC_Flushing_Cycles), "3")
                     XmlAdd_MEAS(XmlResultDoc, xSectAirSysRefr, xTmpElement, xvehinfo, "TIME", lng_Gets(IDS.Tempo_di_vuoto), _
                                    app_FormatXMLTime(wVacuum.gsngTempoVuoto), Nothing, Nothing, "TIME", Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, CStr(CInt(wVacuum.gsngTempoVuoto) * 60), "DISP", "s")
-                    XmlAdd_MEAS(XmlResultDoc, xSectAirSysRefr, xTmpElement, xvehinfo, "OIL", lng_Gets(IDS.Olio_caricato), String.Format("{0:F6}", wScaricoOlio.gsngOlioRecuperato / 1000000), Nothing, Nothing, "m3", _
+                    XmlAdd_MEAS(XmlResultDoc, xSectAirSysRefr, xTmpElement, xvehinfo, "OIL", lng_Gets(IDS.Olio_scaricato), String.Format("{0:F6}", wScaricoOlio.gsngOlioRecuperato / 1000000), Nothing, Nothing, "m3", _
                                 Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, String.Format("{0:F0}", wScaricoOlio.gsngOlioRecuperato), "DISP", "ml")
                     Dim xNodeFlushCycle As XmlNode = XmlAdd_STEP(XmlResultDoc, xSectAirSysRefr, "1", "NO", "1. " & lng_Gets(IDS.Flushing))
                     XmlAdd_MEAS(XmlResultDoc, xNodeFlushCycle, xTmpElement, xvehinfo, "REFRIGERANT", lng_Gets(IDS.Refrigerant_charged), String.Format("{0:F3}", wFlush.gsngRefrigeranteCaricatoFlush(0)), Nothing, Nothing, "Kg")
@@ -2825,6 +2827,7 @@ Module modApp
         IXTEVIORunningService.ordine = ""
         IXTEVIORunningService.targa = ""
         IXTEVIORunningService.marca = ""
+        IXTEVIORunningService.type = ""
         IXTEVIORunningService.km = ""
         IXTEVIORunningService.other_data = ""
         IXTEVIORunningService.ora_inizio_test = ""
@@ -2839,7 +2842,7 @@ Module modApp
         ' Same layout as the IXTEVIO writer, but with fixed German texts, model and refrigerant. There
         ' is no exception handling here, so errors reach the caller.
         Dim XmlResultDoc As New XmlDocument()
-        Dim Declaration As XmlDeclaration = XmlResultDoc.CreateXmlDeclaration("1.0", "ISO-8859-1", String.Empty)
+        Dim Declaration As XmlDeclaration = XmlResultDoc.CreateXmlDeclaration("1.0", "UTF-8", String.Empty)
         XmlResultDoc.AppendChild(Declaration)
         XmlResultDoc.AppendChild(XmlResultDoc.CreateComment("DOCTYPE RESULTS SYSTEM ""awnres.dtd"""))
 
@@ -2952,7 +2955,7 @@ Module modApp
                 XmlAdd_MEAS(XmlResultDoc, xSectAirSysRefr, xTmpElement, xvehinfo, "REFRIGERANT", "Neukältemittel", String.Format("{0:F3}", wCarica.gsngRefrigeranteCaricato), Nothing, Nothing, "Kg")
                 XmlAdd_MEAS(XmlResultDoc, xSectAirSysRefr, xTmpElement, xvehinfo, "OIL", "Neuöl", String.Format("{0:F6}", wCarica.gsngOlioCaricato / 1000000), Nothing, Nothing, "m3", _
                             Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, String.Format("{0:F0}", wCarica.gsngOlioCaricato), "DISP", "ml")
-                XmlAdd_MEAS(XmlResultDoc, xSectAirSysRefr, xTmpElement, xvehinfo, "CONTRAST_MEDIUM", "Zugesetztes Kontrastmittel", String.Format("{0:F0}", wCarica.gsngTraccianteCaricato / 1000000), Nothing, Nothing, "m3", _
+                XmlAdd_MEAS(XmlResultDoc, xSectAirSysRefr, xTmpElement, xvehinfo, "CONTRAST_MEDIUM", "Zugesetztes Kontrastmittel", String.Format("{0:F5}", wCarica.gsngTraccianteCaricato / 1000000), Nothing, Nothing, "m3", _
                             Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, String.Format("{0:F0}", wCarica.gsngTraccianteCaricato), "DISP", "ml")
                 xRefrSummary = xSectAirSysRefr.AppendChild(XmlResultDoc.CreateElement("SUMMARY"))
                 XmlAdd_MEAS(XmlResultDoc, xRefrSummary, xTmpElement, xvehinfo, "CHARGE", "Ergebnis Wiederbefüllung", "", "1")
@@ -3147,7 +3150,11 @@ Module modApp
 
         wndEnumHandle = FindWindow(IntPtr.Zero, WindowName)
 
-        wndThread = GetWindowThreadProcessId(wndEnumHandle, procID)
+        Dim pidBuf As IntPtr = Marshal.AllocHGlobal(4)
+        Marshal.WriteInt32(pidBuf, 0)
+        wndThread = GetWindowThreadProcessId(wndEnumHandle, pidBuf)
+        procID = New IntPtr(Marshal.ReadInt32(pidBuf))
+        Marshal.FreeHGlobal(pidBuf)
 
 
         ' Ottiene l' Handle del processo

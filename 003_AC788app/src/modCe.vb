@@ -136,6 +136,7 @@ Module modCe
         Dim shtPlatform, shtBuild As Short
 
         vrs = Nothing
+        osvinfo.dwOSVersionInfoSize = Marshal.SizeOf(osvinfo)
         blnrc = GetVersionEx(osvinfo)
         If blnrc = True Then
             shtMinor = osvinfo.dwMinorVersion
@@ -597,6 +598,7 @@ Module modCe
         If yy < 0 Then
             io_IoUtility(modIo.IOUTILITY.Rtc_Date_Time_Get, "1", yy, mo, dd)
             io_IoUtility(modIo.IOUTILITY.Rtc_Time_Get, "1", hh, mm, ss)
+            If mo > 80 Then mo -= 80                               ' Xscale
             gstrDbgLog = "RTC: " & yy.ToString.PadLeft(4, "0"c) & "/" & mo.ToString.PadLeft(2, "0"c) & "/" & dd.ToString.PadLeft(2, "0"c) & " " & _
                 hh.ToString.PadLeft(2, "0"c) & "." & mm.ToString.PadLeft(2, "0"c) & "." & ss.ToString.PadLeft(2, "0"c)
         End If
@@ -669,12 +671,12 @@ Module modCe
             gstrDbgLog += vbCrLf & ex.ToString & " " & ex.Message     ' Progress
             rc = 0                                                    ' Error
             ' This fallback uses the raw RTC fields without the span and replaces each
-            ' out-of-range field on its own. Hour 0 is also replaced, because the test is hh < 1.
+            ' out-of-range field on its own.
             If (yy < 2010 Or yy > 2050) Then yy = 2010
             If mo > 80 Then mo -= 80
             If (mo < 1 Or mo > 12) Then mo = 4
-            If (dd < 1 Or dd > 31) Then dd = 11
-            If (hh < 1 Or hh > 23) Then hh = 12
+            If (dd < 1 Or dd > Date.DaysInMonth(yy, mo)) Then dd = 11
+            If (hh < 0 Or hh > 23) Then hh = 12
             If (mm < 0 Or mm > 59) Then mm = 0
             If (ss < 0 Or ss > 59) Then ss = 0
             dtT = New Date(yy, mo, dd, hh, mm, ss)

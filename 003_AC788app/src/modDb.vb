@@ -145,9 +145,9 @@ Module modDb
         Dim t As Integer
         Dim aux As UInt32
         Dim id_lingua As Integer
+        Dim sr As System.IO.FileStream = Nothing
 
         Try
-            Dim sr As System.IO.FileStream
             sr = System.IO.File.OpenRead(strF)
             ' The fixed header is 44 bytes: two 2-byte fields and ten 4-byte pointers, all
             ' big-endian. Returns 0 on success, -1 if the file is shorter than that, or the error
@@ -278,6 +278,8 @@ Module modDb
             ReDim uList(0)
         Catch ex As Exception
             ris = Err.Number
+        Finally
+            If sr IsNot Nothing Then sr.Close()
         End Try
 
         Return ris
@@ -298,7 +300,7 @@ Module modDb
         Dim ris As Integer = -1
 
         Dim intErr As Integer
-        Dim stream As System.IO.FileStream
+        Dim stream As System.IO.FileStream = Nothing
         Dim i As Integer
         Dim addrlevel As UInt32
 
@@ -352,6 +354,8 @@ Module modDb
 
             stream.Close()
         Catch ex As Exception
+        Finally
+            If stream IsNot Nothing Then stream.Close()
         End Try
         Return ris
     End Function
@@ -712,7 +716,7 @@ Module modDb
                     ' txt(temp1): v = lo + (hi - lo) * (T - t0) / (t1 - t0). For example, with t0
                     ' 200, t1 300, lo 100, hi 140 and T 250, v is 120. rit4 is Int16, so the
                     ' product must stay within 32767 or the call ends in the Catch and returns -1.
-                    rit4 = (temp2(i + 1) - temp2(i)) * (TAmbient1 - txt(temp1 - 1))
+                    rit4 = (CInt(temp2(i + 1)) - temp2(i)) * (TAmbient1 - txt(temp1 - 1))
                     rit5 = txt(temp1) - txt(temp1 - 1)
                     v(j) = (rit4 / rit5) + temp2(i)
                     i = i + 1 : j = j + 1

@@ -880,7 +880,7 @@ Module modIo
                 ' 0, so the text is "12.500".
                 l = sngVal * 1000
                 resto = l Mod 10
-                word = CStr(String.Format("{0:F2}", sngVal) & IIf(resto < 5, "0", "5"))
+                word = CStr(String.Format("{0:F2}", (l \ 10) / 100) & IIf(resto < 5, "0", "5"))
             Case ADCVAL.B2_OLIOIN
                 If blnUsaTara Then
                     'mod.14/10/2015 abbiamo deciso di toglierela tara alla lettura per non dare fastidio all'utente finale
@@ -1386,6 +1386,7 @@ Module modIo
                 End Try
 
         End Select
+        Return l
     End Function
 
     'scrive un messaggio x il debug

@@ -926,12 +926,12 @@ Module modLingue
         End If
 
         ' Return codes: 0 means loaded, -1 means the library file is missing and -2 means
-        ' LoadLanguage returned the marker 1. In every case the code page below is still set.
+        ' LoadLanguage returned the marker 1 or Zero. In every case the code page below is still set.
         If IO.File.Exists(strModName) = False Then
             ris = -1
         Else
             resu = LoadLanguage(strModName)
-            If resu = New IntPtr(1) Then ris = -2
+            If resu = New IntPtr(1) OrElse resu = IntPtr.Zero Then ris = -2
         End If
 
         ' Default printer code page. The mPLUS2 branch keeps this value and programs the printer
@@ -996,7 +996,7 @@ Module modLingue
         Else
             lng_UnLoadLanguage()
             resu = LoadLanguage(strModName)
-            If resu = New IntPtr(1) Then
+            If resu = New IntPtr(1) OrElse resu = IntPtr.Zero Then
                 ris = -2
             End If
         End If

@@ -689,7 +689,7 @@ Module modMain
 
         End If
 
-        ce_FullScreenInit(App.intResX, App.intResX)
+        ce_FullScreenInit(App.intResX, App.intResY)
 
         Application.DoEvents()
         ce_FullScreen(True)

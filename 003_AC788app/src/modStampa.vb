@@ -446,11 +446,11 @@ Module modStampa
 
             Dim strTmp As String
             strTmp = lng_Gets(IDS.Firma_operatore)
-            ' Centres labels shorter than 23 chars in 24 columns. "/" is floating division, and
-            ' the result is converted to Integer for Space. Example: a 14-char label gets 5 spaces
+            ' Centres labels shorter than 23 chars in 24 columns. "\" is integer division, so an
+            ' odd remainder is dropped. Example: a 14-char label gets 5 spaces
             ' on each side, 24 in all.
             If strTmp.Length < 23 Then _
-                strTmp = Space((24 - strTmp.Length) / 2) + strTmp + Space((24 - strTmp.Length) / 2)
+                strTmp = Space((24 - strTmp.Length) \ 2) + strTmp + Space((24 - strTmp.Length) \ 2)
             prn_AddLine(8, strTmp)
 
             '##############Storico
@@ -460,7 +460,7 @@ Module modStampa
 
                 strTmp = gvehicleData.operator_
                 If strTmp.Length < 23 Then _
-                    strTmp = Space((24 - strTmp.Length) / 2) + strTmp + Space((24 - strTmp.Length) / 2)
+                    strTmp = Space((24 - strTmp.Length) \ 2) + strTmp + Space((24 - strTmp.Length) \ 2)
                 prn_AddLine(8, strTmp)
             End If
             '##############Storico

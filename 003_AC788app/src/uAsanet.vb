@@ -326,7 +326,7 @@ LBLstart:
                                     AsanetRunningService.marca = aulstMdata(lstM.SelectedIndex).des1.ToString()
                                     AsanetRunningService.km = aulstMdata(lstM.SelectedIndex).dat2.ToString()
                                     AsanetRunningService.other_data = aulstMdata(lstM.SelectedIndex).des2.ToString() ' concatenated data
-                                    AsanetRunningService.ora_inizio_test = Format(Now, "dd.MM.yyyy hh:mm")
+                                    AsanetRunningService.ora_inizio_test = Format(Now, "dd.MM.yyyy HH:mm")
                                     gblnAsanetProcedure = True
 
                                     ce_SendEventData(AsanetRunningService.ordine & ";" & "START")
@@ -434,8 +434,8 @@ LBLstart:
         'leggo file paradati e metto in lista
         res = app_ReadTextFileInLines(App.strPath & "AsanetServices.txt", list)
 
-        ' Only an unreadable or empty file returns False. A file whose lines all fail the field
-        ' check still returns True.
+        ' An unreadable or empty file returns False, and so does a file whose lines all fail the
+        ' field check.
         If res <= 0 Then
             Return False
         End If
@@ -510,6 +510,10 @@ LBLstart:
                 End If
             End If
         Next
+
+        If j = 0 Then
+            Return False
+        End If
 
         'differenza da to reset cursor
         idselect = 0
@@ -599,6 +603,7 @@ LBLstart:
         AsanetRunningService.ordine = ""
         AsanetRunningService.targa = ""
         AsanetRunningService.marca = ""
+        AsanetRunningService.type = ""
         AsanetRunningService.km = ""
         AsanetRunningService.other_data = ""
         AsanetRunningService.ora_inizio_test = ""

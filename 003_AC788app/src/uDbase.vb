@@ -684,11 +684,16 @@ Module uDbase
                         stringphormat.Alignment = StringAlignment.Center
                         stringphormat.LineAlignment = StringAlignment.Near
 
+                        Dim fntLogo As New Font("Arial", 8, FontStyle.Italic)
+                        Dim brsLogo As New SolidBrush(Color.Yellow)
                         imageGraph.DrawString(gauDbIds(gidDbSel).strDes & vbLf & "rel. " & CStr(uHead.VersioneDB \ 10) & "." & CStr(uHead.VersioneDB Mod 10), _
-                        New Font("Arial", 8, FontStyle.Italic), _
-                        New SolidBrush(Color.Yellow), _
+                        fntLogo, _
+                        brsLogo, _
                         rect, _
                         stringphormat)
+                        fntLogo.Dispose()
+                        brsLogo.Dispose()
+                        imageGraph.Dispose()
                         picLogoCopyright.Image = pic
                         picLogoCopyright.Visible = True
                         picLogoCopyright.BringToFront()
@@ -807,7 +812,7 @@ Module uDbase
 
                             End If
 
-                            If blnAddRow Then
+                            If blnAddRow OrElse intdbNextLvl = DBAUTO_NEXTLVL.DATA Then
                                 ' Uscita del ciclo
                                 Exit Do
                             End If
@@ -1389,6 +1394,8 @@ Module uDbase
                     lstcolDb.Dispose()
 
                     fMain.Controls.Remove(picLogoCopyright)
+                    If picLogoCopyright.Image IsNot Nothing Then picLogoCopyright.Image.Dispose()
+                    picLogoCopyright.Dispose()
 
                     gblnOpenAllKeys = False
 

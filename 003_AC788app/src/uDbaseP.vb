@@ -357,12 +357,12 @@ Module uDbaseP
                                             ' by ";" in FIELDDBP order:
                                             ' marca;modello;carica;olio;note. Stored records are
                                             ' read back with Split(";"), so a ";" typed into any
-                                            ' field becomes an extra separator.
-                                            str = astrRecord(0) & ";" & _
-                                            astrRecord(1) & ";" & _
-                                            astrRecord(2) & ";" & _
-                                            astrRecord(3) & ";" & _
-                                            astrRecord(4)
+                                            ' field is replaced by "," before the join.
+                                            str = astrRecord(0).Replace(";", ",") & ";" & _
+                                            astrRecord(1).Replace(";", ",") & ";" & _
+                                            astrRecord(2).Replace(";", ",") & ";" & _
+                                            astrRecord(3).Replace(";", ",") & ";" & _
+                                            astrRecord(4).Replace(";", ",")
                                             i = app_DBpInsertRecord(str)
                                         Else
                                             ' i still holds the id of the last field checked, and
@@ -411,6 +411,7 @@ Module uDbaseP
                     ' CtlSetup creates and adds a new ListBox on each layout, so the previous one
                     ' has to be removed here or it stays on the form.
                     fMain.Controls.Remove(lstLoghi)
+                    lstLoghi.Dispose()
                     If gblnMsgBoxView = True Then app_MsgBox(False, MSGBOXTYP.INFO, "", -1, False, "")
                     If gblnPrgBarView = True Then app_ProgressBar(False, PROGRESSTYP.SETUP, 0, 100)
                     ' After -1, every call falls into Case Else until intMode 1 or 2 sets a state

@@ -209,7 +209,8 @@ Module uGestioneRefrigerante
                     Select Case intReqUser
                         Case CTL.BTNESC
                             app_InputBox(False, INPUTBOXTYP.ALFANUMERIC, "")
-                            intSts = STS.LAYOUT
+                            gCtl.Ctl(CTL.BTNOK).ctl.Visible = True
+                            intSts = STS.USERINPUT
                             blnExitState = True
                         ' This branch also runs with no request, and nothing happens until the
                         ' typed text reaches the password length; with four digits, three typed

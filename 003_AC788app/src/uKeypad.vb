@@ -115,6 +115,7 @@ Module uKeypad
 
     Private Sub picKeypad_MouseDown(ByVal sender As Object, ByVal e As System.Windows.Forms.MouseEventArgs) Handles picKeypad.MouseDown
         Dim c As Color
+        If IsNothing(bmpKeypad) Then Exit Sub
         c = bmpKeypad.GetPixel(e.X, e.Y)
 
     End Sub
@@ -322,6 +323,11 @@ Module uKeypad
                     tmrKeypad.Enabled = False
                     tmrKeypad.Dispose()
 
+                    lblKey.Dispose()
+                    picKeypad.Dispose()
+                    If Not IsNothing(bmpKeypad) Then bmpKeypad.Dispose()
+                    bmpKeypad = Nothing
+
                     If gblnMsgBoxView Then app_MsgBox(False, MSGBOXTYP.INFO, "", -1, False, "")
                     If gblnPrgBarView Then app_ProgressBar(False, PROGRESSTYP.SETUP, 0, 100)
 
@@ -358,11 +364,11 @@ Module uKeypad
                 picKeypad.Image = bmpKeypad
                 picKeypad.Refresh()
 
-                tmrKeypad.Enabled = False
-                lblKey.Visible = False
-
             End If
         Next
+
+        tmrKeypad.Enabled = False
+        lblKey.Visible = False
 
 
     End Sub

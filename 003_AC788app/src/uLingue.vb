@@ -295,9 +295,13 @@ Module uLingue
                                     Else
 
                                         If app_VerifyAndProgramPrinter() <> 0 Then
-                                            ' On failure, the in-memory language goes back to the
+                                            ' On failure, the language goes back to the
                                             ' previous one.
                                             gidLngg = lngSrv
+                                            gauIni(0).Val = lngSrv.ToString
+                                            app_IniWriteVal(0)
+                                            lng_ChangeLanguage()
+                                            SetupPageLngg()
                                             ' exci dalla funzione
                                             blnExit = True
 
@@ -370,7 +374,7 @@ Module uLingue
         idselect = LNGG.IT
 
 
-        idselect = gidLngg
+        idselect = 0
         intcnt = -1
 
         For idLngg = LNGG.IT To 20

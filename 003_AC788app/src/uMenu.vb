@@ -984,6 +984,7 @@ AGAIN:
                 gblnOnChangePag = False
                 gblnAbortUser = False
                 gblnAbortProc = False
+                gblnAbortProcId = 0
                 intStsMenu = STSMENU.INPUT
             Case STSMENU.INPUT
                 If blnNoKey = -1 Then GoTo ENDLOOP
@@ -1251,13 +1252,19 @@ AGAIN:
                                     ReDim aulstVdata(astrFiles.Length - 1)
                                     For i = 0 To astrFiles.Length - 1
                                         strFile = IO.Path.GetFileNameWithoutExtension(astrFiles(i))
-                                        ' File names must split on "_" into at least four parts.
+                                        ' File names split on "_" into four parts; a shorter one is listed as it is.
                                         ' For example "a_b_c_d" shows "d", dates "c", and passes
                                         ' "c b" to the player.
                                         astrFields = strFile.Split("_")
-                                        aulstVdata(i).des = astrFields(3)
-                                        aulstVdata(i).dat = astrFields(2)
-                                        aulstVdata(i).des1 = astrFields(2) & " " & astrFields(1)
+                                        If astrFields.Length > 3 Then
+                                            aulstVdata(i).des = astrFields(3)
+                                            aulstVdata(i).dat = astrFields(2)
+                                            aulstVdata(i).des1 = astrFields(2) & " " & astrFields(1)
+                                        Else
+                                            aulstVdata(i).des = strFile
+                                            aulstVdata(i).dat = ""
+                                            aulstVdata(i).des1 = ""
+                                        End If
                                     Next i
                                     intVideo = aulstVdata.Length
                                 End If
@@ -1826,7 +1833,7 @@ AGAIN:
                                         ' With EU units the typed value is first converted to EN.
                                         ' The 5 to 15 check therefore always runs in EN units, and
                                         ' the shown range is converted to match.
-                                        str = "[" & CStr(app_ValConvert(5, DIMENSION.PESOK, GMETRICA.EU, GMETRICA.EN)) & " - " & CStr(app_ValConvert(15, DIMENSION.PESOK, GMETRICA.EU, GMETRICA.EN)) & "]"
+                                        str = "[" & CStr(app_ValConvert(5, DIMENSION.PESOK, GMETRICA.EN, GMETRICA.EU)) & " - " & CStr(app_ValConvert(15, DIMENSION.PESOK, GMETRICA.EN, GMETRICA.EU)) & "]"
                                         valinp = app_ValConvert(valinp, DIMENSION.PESOK, GMETRICA.EU, GMETRICA.EN)
                                     Else
                                         str = "[" & CStr(5.0!) & " - " & CStr(15.0!) & "]"

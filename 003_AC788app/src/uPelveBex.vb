@@ -304,7 +304,7 @@ Module uPelveBex
         gCtl.Ctl(CTL.LBLTITLE).ctl.Visible = True
 
         'se non gPelvebexConnected disabilita i pulsanti
-        If Not gPelvebex.IsConnected() Then
+        If gPelvebex Is Nothing OrElse Not gPelvebex.IsConnected() Then
             gCtl.Ctl(CTL.BTN0).ctl.Enabled = False
             gCtl.Ctl(CTL.BTN1).ctl.Enabled = False
         Else
@@ -1384,7 +1384,7 @@ Module uPelveBex
                         .strVin = selectTasks(i).vehicle.vin
                         ' The mileage comes from jobcard, so jobcard must be set whenever vehicle
                         ' is.
-                        .strMileage = selectTasks(i).jobcard.mileage.ToString
+                        If selectTasks(i).jobcard IsNot Nothing Then .strMileage = selectTasks(i).jobcard.mileage.ToString
                         .strTarga = selectTasks(i).vehicle.licensePlate
                         .strMarca = selectTasks(i).vehicle.make
                         .strModello = selectTasks(i).vehicle.model
@@ -1426,7 +1426,7 @@ Module uPelveBex
                 ' The creation date is shown only when the row has no make, model, model type or
                 ' customer surname. "--" is used when that date is empty.
                 If bBlankJobCard Then
-                    audtCoWotaskEl.strDate = selectTasksEl.jobcard.created.ToString
+                    If selectTasksEl.jobcard IsNot Nothing Then audtCoWotaskEl.strDate = selectTasksEl.jobcard.created.ToString
                     If String.IsNullOrEmpty(audtCoWotaskEl.strDate) Then
                         audtCoWotaskEl.strDate = "--"
                     End If
@@ -1480,6 +1480,15 @@ Module uPelveBex
         Next
 
 
+        'non visualizzare i Tasks con Stato FINISHED: tolti da tutte le liste parallele
+        For i = audtCoWotask.Count - 1 To 0 Step -1
+            If audtCoWotask(i).jobcard IsNot Nothing AndAlso audtCoWotask(i).jobcard.state.CompareTo("FINISHED") = 0 Then
+                audtCoWotask.RemoveAt(i)
+                selectTasks.RemoveAt(i)
+                If i < tecDocTypes.Count Then tecDocTypes.RemoveAt(i)
+            End If
+        Next
+
         'Carichiamo la MDATA per la prima scrmata
         ReDim aulstMdata(0)
         If (audtCoWotask IsNot Nothing) And audtCoWotask.Count > 0 Then
@@ -1489,7 +1498,7 @@ Module uPelveBex
             For i = 0 To audtCoWotask.Count - 1
 
                 'non visualizzare i Tasks con Stato FINISHED
-                If audtCoWotask(i).jobcard.state.CompareTo("FINISHED") = 0 Then
+                If audtCoWotask(i).jobcard IsNot Nothing AndAlso audtCoWotask(i).jobcard.state.CompareTo("FINISHED") = 0 Then
                     Continue For
                 End If
 
@@ -1840,7 +1849,7 @@ Module uPelveBex
                 End If
             End If
             If gPelvebex.FlagSendPatchMileage Then
-                If gvehicleData IsNot Nothing Then
+                If gvehicleData IsNot Nothing AndAlso startedTask.jobcard IsNot Nothing Then
                     taskModified = gPelvebex.EditMileageData(startedTask, gvehicleData.km)
                     If Not taskModified Then
                         MessageBox.Show(gPelvebex.GetErrorMessage(), "ProcedureCompleted", MessageBoxButtons.OK, MessageBoxIcon.Warning, MessageBoxDefaultButton.Button1)

@@ -121,7 +121,7 @@ stp:
 
                 ' blnFound only says the file had lines, so the list can still be empty when no
                 ' row carries a weight.
-                If blnFound = True Then
+                If blnFound = True AndAlso lstReports.Items.Count > 0 Then
                     lstReports.Visible = True
                     lstReports.Focus()
                     intSts = STS.USERINPUT
@@ -159,6 +159,7 @@ stp:
                 ' The list is built anew on every LAYOUT, so it must leave fMain here or copies
                 ' would pile up on later visits.
                 fMain.Controls.Remove(lstReports)
+                If lstReports IsNot Nothing Then lstReports.Dispose()
 
                 blnContinue = False
 

@@ -148,7 +148,7 @@ Module uVersioni
             auVersioni(CInt(intModuliTot + lngIdx)).des = uLingue.gastrLnggDes(lngIdx)
             ' The file name is the lower-cased LNGG member name, so LNGG.IT looks for "it.dll".
             ' Renaming a member changes the file looked for.
-            auVersioni(CInt(intModuliTot + lngIdx)).nf = App.strPath & "\" & (lngIdx).ToString.ToLower & ".dll"
+            auVersioni(CInt(intModuliTot + lngIdx)).nf = App.strPath & (lngIdx).ToString.ToLower & ".dll"
             auVersioni(CInt(intModuliTot + lngIdx)).val = gstrRelDll
         Next
     End Sub

@@ -199,6 +199,7 @@ Module uWiFi
                     intTimes = 0
                     intTOScanWiFi = 0
                     blnInputSSID = False
+                    strInputSSID = ""
 
                     gCtl.Ctl(CTL.LBLTITLE).ctl.Text = lng_Gets(IDS.WIFI_search_networks)
                     gCtl.Ctl(CTL.BTNOK).ctl.Enabled = True
@@ -412,6 +413,7 @@ Module uWiFi
                         If gCtl.Ctl(intCtlAction).ctl.Visible Then
                             Select Case intCtlAction
                                 Case CTL.BTNESC
+                                    strInputSSID = ""
                                     blnExit = True
                                     intSts = STS.done
                                     intOptionPagNext = app_GotoPag(gPagp)

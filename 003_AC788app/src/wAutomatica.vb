@@ -610,6 +610,7 @@ OUTSUB:     '
                                             uCarica(CTL.BTN1).sel = False
                                             uCarica(CTL.BTN6).sel = False
                                             uCarica(CTL.BTN5).sel = False
+                                            gblnPoeSelected = False
                                             intPos = CTL.TXTDYE
                                             gCtl.Ctl(intPos).ctl.Visible = False
                                             gCtl.Ctl(intPos + 1).ctl.Visible = False
@@ -824,6 +825,7 @@ OUTSUB:     '
                                         Case CTL.TXTOILEPOE
                                             intPos = CTL.BTN7
                                             intj = CTL.BTN6
+                                            gblnPoeSelected = False
                                     End Select
                                     uCarica(intj).sel = False
                                     gCtl.Ctl(intPos).ctl.ForeColor = Color.Black
@@ -957,16 +959,16 @@ OUTSUB:     '
                                         If uCarica(1).sel Then gauDat(2).s = uCarica(1).v
                                         ' With POE active, each selected oil quantity is raised by
                                         ' 0.1 before it is sent, for example 1.0 becomes 1.1. An
-                                        ' unselected oil goes out as -1. The raised value is kept
-                                        ' in uCarica until the next value phase resets it.
-                                        If gblnPoe And uCarica(5).sel Then uCarica(5).v += 0.1
+                                        ' unselected oil goes out as -1. Only the sent value is
+                                        ' raised, and uCarica keeps the entered value.
                                         gauDat(1).s = -1
 
                                         If uCarica(5).sel Then gauDat(1).s = uCarica(5).v
-                                        If gblnPoe And uCarica(6).sel Then uCarica(6).v += 0.1
+                                        If gblnPoe And uCarica(5).sel Then gauDat(1).s += 0.1
                                         gauDat(5).s = -1
 
                                         If uCarica(6).sel Then gauDat(5).s = uCarica(6).v
+                                        If gblnPoe And uCarica(6).sel Then gauDat(5).s += 0.1
 
                                         ' AD_USER 1 tells the controller the operator confirmed,
                                         ' and 2 means escape. The screen then only waits for the
@@ -1051,7 +1053,7 @@ OUTPROCFIN: '*** procedura finita
 
                     If intPhaseId > -1 Then
 
-                        If gblnDbAutoSelected Or gblnDbPersonalSelected Then
+                        If (gblnDbAutoSelected Or gblnDbPersonalSelected) And Not gblnAsanetProcedure And gblnAbortProcId <> 3 Then
                             Select Case intPhaseId
                                 Case CTL.btnOK
                                     ' OK with vehicle data selected clears that selection, and any

@@ -949,6 +949,7 @@ WaitFaseEnd:
                                                 uCarica(2).sel = False
                                                 uCarica(1).sel = False
                                                 uCarica(4).sel = False
+                                                gblnPoeSelected = False
 
                                                 ctl1 = CTL.TXTOIL
                                                 gCtl.Ctl(ctl1).ctl.Visible = False
@@ -1130,6 +1131,7 @@ WaitFaseEnd:
                                             Case Else
 
                                                 uCarica(ctlr).sel = False
+                                                If ctlr = 4 Then gblnPoeSelected = False
                                                 gCtl.Ctl(ctlBtn).ctl.ForeColor = Color.Black
                                                 gCtl.Ctl(ctlBtn).ctl.BackColor = gColBackground
                                                 gCtl.Ctl(ctl1).ctl.Visible = blnOkInput
@@ -1368,7 +1370,7 @@ WaitFaseEnd:
                     If keyBtn > -1 Then
                         ' Any key leaves. OK with vehicle data selected also clears that
                         ' selection, matching the "Ok = Si" prompt.
-                        If gblnDbAutoSelected Or gblnDbPersonalSelected Then
+                        If (gblnDbAutoSelected Or gblnDbPersonalSelected) And Not gblnAsanetProcedure And gblnAbortProcId <> 3 Then
 
                             Select Case keyBtn
                                 Case CTL.BTNOK

@@ -103,7 +103,7 @@ Module wChangeVacuumOil
       If (im > -1 AndAlso im <> IOMSG.ORARIO1SEC) Then
       End If
 
-      If im = IOMSG._ERROR Or im = IOMSG._WARNING Or im = IOMSG.FASE_START Then
+      If im = IOMSG.FASE_START Then
          ' For error, warning and phase messages the high word carries button flags and the low
          ' word the payload. For example, &H00030005 shows both ESC (&H20000) and OK (&H10000) and
          ' leaves 5 in intData01.

@@ -469,6 +469,7 @@ Module wCollaudi
                     ' The abort flags are cleared here so a previous run cannot make this one
                     ' report an abort.
                     gblnAbortProc = False : gblnAbortUser = False
+                    gblnAbortProcId = 0
 
 
                     intSts = STS.LAYOUT
@@ -491,6 +492,10 @@ Module wCollaudi
                     Call io_GoProcedure(IOPROC.COLLAUDO, CInt(gModeTrial))
 
                     'timer tipo wMain
+                    If tmrTestCollaudi IsNot Nothing Then
+                        tmrTestCollaudi.Enabled = False
+                        tmrTestCollaudi.Dispose()
+                    End If
                     tmrTestCollaudi = New Timer
                     tmrTestCollaudi.Enabled = False
                     tmrTestCollaudi.Interval = 200
@@ -570,15 +575,17 @@ Module wCollaudi
                                 str = str.TrimEnd(" "c)
                                 str = str.Replace(CChar(","c), CChar("."c))
 
-                                ' An empty or non-numeric entry makes CSng throw. The trailing pad
+                                ' An empty or non-numeric entry is ignored. The trailing pad
                                 ' spaces were removed and a comma was turned into a point before
                                 ' this.
-                                sng = CSng(str)
-                                ' The value is sent before the OK code, so the DLL already holds
-                                ' the time when it acts on OK.
-                                Call io_SetValue(IOTODLL.AD_FLOATVALUE1, sng)
+                                If IsNumeric(str) Then
+                                    sng = CSng(str)
+                                    ' The value is sent before the OK code, so the DLL already holds
+                                    ' the time when it acts on OK.
+                                    Call io_SetValue(IOTODLL.AD_FLOATVALUE1, sng)
 
-                                Call io_SetValue(IOTODLL.AD_USER, 1)
+                                    Call io_SetValue(IOTODLL.AD_USER, 1)
+                                End If
                             Case CInt(CTL.BTNESC)
                                 'ESC
                                 Call io_SetValue(IOTODLL.AD_USER, 2)
@@ -790,7 +797,9 @@ Module wCollaudi
                 re = New Rectangle(xstr - udm2 + 2, ystr, udm2, min2)
 
                 gGra.FillRectangle(gBruWhite, re)
-                gGra.DrawRectangle(New Pen(Color.Black), re)
+                Using pn As New Pen(Color.Black)
+                    gGra.DrawRectangle(pn, re)
+                End Using
                 gGra.DrawString(str, gFnt, gBruBlack, CSng(x + 1), CSng(y + 1), sf)
 
         End Select

@@ -463,7 +463,7 @@ Module wCompressorHpCycleTest
                                     ' CSng followed by the implicit conversion to Integer rounds,
                                     ' so "3.7" gives 4. Only 1 to 4999 is accepted; anything else
                                     ' shows Wrong Value and asks again.
-                                    numCycle = CSng(txtMobInput.Text)
+                                    numCycle = Math.Max(-1.0F, Math.Min(5000.0F, CSng(txtMobInput.Text)))
                                     app_InputBox(False, INPUTBOXTYP.ALFANUMERIC)
                                     If numCycle > 0 And numCycle < 5000 Then
                                         intSts = STS.INITSTARTPROCEDURE_2
@@ -720,6 +720,7 @@ Module wCompressorHpCycleTest
                 Case STS.done
                     If blnInterno Then io_DebugString("Aiuto: blnInterno settato!!")
                     blnInterno = False                          ' debug only
+                    If tmrReset IsNot Nothing Then tmrReset.Enabled = False
                     fMain.lblDbg.Visible = False
                     fMain.lblCount.Visible = False
                     fMain.lblDbg1.Visible = False

@@ -617,7 +617,7 @@ Friend Module wEsiti
                     gblnOnChangePag = False
 
                     If gblnAsanetProcedure Then
-                        uAsanet.AsanetRunningService.ora_fine_test = Format(Now, "dd.MM.yyyy hh:mm")
+                        uAsanet.AsanetRunningService.ora_fine_test = Format(Now, "dd.MM.yyyy HH:mm")
                         app_ASANETObject_WriteResultDataFile(idEsito)
                         app_removeSTOPFile()
                     End If

@@ -165,7 +165,7 @@ Module wHoseFlush
         ' -1 means this call carries no message.
         Dim curMsg As IOMSG = CType(-1, IOMSG)
         Dim iomsgval As Integer = -1, iomsgextra As Integer = -1
-        Dim curPhase As FSID
+        Static curPhase As FSID
         Static strImgSign As String = ""
         If intMode = 1 Then
             intSts = STS.init

@@ -358,10 +358,11 @@ Friend Module wIntroproc
                                             gPelvebex.FlagSendPatchVehicle = True
                                             gvehicleData.vin = line
                                         End If
-                                        ' Option Strict Off converts the text to Integer here. The
-                                        ' km field is set numeric during setup for this
-                                        ' conversion.
-                                        Dim mileage As Integer = gCtl.Ctl(CTL.TXTKM).ctl.Text.TrimEnd(" ")
+                                        ' The text is parsed to Integer here, and text that does
+                                        ' not parse keeps the stored km. The km field is set
+                                        ' numeric during setup for this conversion.
+                                        Dim mileage As Integer
+                                        If Not Integer.TryParse(gCtl.Ctl(CTL.TXTKM).ctl.Text.TrimEnd(" "), mileage) Then mileage = gvehicleData.km
                                         gPelvebex.FlagSendPatchMileage = IIf(mileage <> gvehicleData.km, True, False)
                                         gvehicleData.km = mileage
 

@@ -397,7 +397,7 @@ Module wMain
         If intMode = AUTOMA.IOMESSAGE Then
             ' IO messages that arrive after the page has left are dropped, so they cannot restart
             ' the machine.
-            If intStsMain = STSMAIN.done Then Exit Sub
+            If intStsMain = STSMAIN.done Or intStsMain = -1 Then Exit Sub
             msgid = CType(intParam, IOMSG)
             option1 = intOption
         End If
@@ -1049,7 +1049,12 @@ pag_entry:
                 app_PaintVersion(GMODEDRAW.FONDO)
                 app_PaintDataOra(GMODEDRAW.FONDO)
 
-                fMain.Controls.Remove(picLogoBT)
+                If picLogoBT IsNot Nothing Then
+                    fMain.Controls.Remove(picLogoBT)
+                    If picLogoBT.Image IsNot Nothing Then picLogoBT.Image.Dispose()
+                    picLogoBT.Dispose()
+                    picLogoBT = Nothing
+                End If
 
                 '   prg locale
                 io_GoProcedure(IOPROC.IDLE, 0)

@@ -264,6 +264,7 @@ Module wPrinterTest
                                 ' The printer programming calls below take no language argument,
                                 ' so gidLngg is set first. idLnggOld still holds the system
                                 ' language for the later restore.
+                                Dim idLnggPrn As LNGG = gidLngg
                                 gidLngg = idselect
 
                                 ' The buttons are hidden during the message boxes and the print so
@@ -291,7 +292,7 @@ Module wPrinterTest
                                     End If
                                 Else
                                     ' verifico e cambio la lingua di stampa in stampante MiniPlus
-                                    If gidLngg <> idLnggOld Then
+                                    If gidLngg <> idLnggPrn Then
                                         If app_VerifyAndProgramPrinter() = 0 Then
 
                                         Else
@@ -319,7 +320,7 @@ Module wPrinterTest
                                     gidLngg = idLnggOld
                                     ' verifico e cambio la lingua di stampa in stampante mPLUS2
                                     If app_VerifyAndProgramPrinter_mPLUS2() <> 0 Then
-
+                                        app_MsgBox(True, MSGBOXTYP.ALARM, lng_Gets(IDS.Errore) & vbLf & lng_Gets(IDS.Lingua_non_disponibile), 2000, False, "")
                                     End If
                                     fMain.lblMsgBottom.Visible = True
                                 Else
@@ -439,7 +440,7 @@ Module wPrinterTest
 
         ' set di partenza
         idselect = LNGG.IT
-        idselect = gidLngg
+        idselect = CType(0, LNGG)
         i = -1
         For lng As LNGG = LNGG.IT To LNGG.RO
             ' A language is offered only if its resource file App.strPath & name & ".dll" exists,

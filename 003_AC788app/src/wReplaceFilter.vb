@@ -302,15 +302,27 @@ Module wReplaceFilter
                             Case CTL.BTNOK
                                 Dim lngLen As Integer
                                 Dim strSerial As String
-                                lngLen = gCtl.Ctl(CTL.TXTSERIAL).ctl.Text.Length
                                 strSerial = CType(gCtl.Ctl(CTL.TXTSERIAL).ctl.Text, String)
-                                strSerial.TrimEnd(" ")
+                                strSerial = strSerial.TrimEnd(" ")
+                                lngLen = strSerial.Length
                                 ' The serial must be exactly 10 characters. The first 4 are read
                                 ' as hex into gauDat(0) and the last 6 into gauDat(1). For
                                 ' example, "0012000345" gives 18 and 837.
+                                Dim intHi As Integer
+                                Dim intLo As Integer
+                                Dim blnHexOk As Boolean = False
                                 If lngLen = 10 Then
-                                    gauDat(0).s = Convert.ToInt32(strSerial.Substring(0, 4), 16)
-                                    gauDat(1).s = Convert.ToInt32(strSerial.Substring(4, 6), 16)
+                                    Try
+                                        intHi = Convert.ToInt32(strSerial.Substring(0, 4), 16)
+                                        intLo = Convert.ToInt32(strSerial.Substring(4, 6), 16)
+                                        blnHexOk = True
+                                    Catch ex As FormatException
+                                    Catch ex As ArgumentException
+                                    End Try
+                                End If
+                                If blnHexOk Then
+                                    gauDat(0).s = intHi
+                                    gauDat(1).s = intLo
                                     'sblocca procedura
                                     gCtl.Ctl(CTL.BTNOK).ctl.Focus()
                                     intSts = STS.WAITPHASE
@@ -319,8 +331,8 @@ Module wReplaceFilter
                                     io_SetValue(IOTODLL.AD_USER, 1)
 
                                 Else
-                                    ' A second OK with an incomplete serial closes the open
-                                    ' message instead of showing it again.
+                                    ' A second OK with an incomplete or invalid serial closes the
+                                    ' open message instead of showing it again.
                                     If gblnMsgBoxView Then
                                         app_MsgBox(False)
                                     Else
@@ -395,7 +407,7 @@ Module wReplaceFilter
                         If gCtl.Ctl(intIoDllMsg).ctl.Visible Then
                             If gblnMsgBoxView Then app_MsgBox(False)
                             'qui gestione db
-                            If gblnDbAutoSelected Or gblnDbPersonalSelected Then
+                            If (gblnDbAutoSelected Or gblnDbPersonalSelected) And Not gblnAsanetProcedure Then
                                 ' Only OK clears both selections. Esc keeps the vehicle data.
                                 Select Case intIoDllMsg
                                     Case CTL.BTNOK

@@ -27,6 +27,7 @@ Module wScaricoOlioManuale
     Private i As Int32
     Private sngLimRef As Single
     Private sng As Single
+    Private blnToggle As Boolean = False
 
 
     '---------------------------------------------------------------------------
@@ -172,7 +173,7 @@ Module wScaricoOlioManuale
         End If
 
         If intProcId = IOMSG._ERROR Or intProcId = IOMSG._WARNING Then
-            intFlagOption = (IoMsgOption And &HFFFF0000)
+            intFlagOption = intFlagOption Or (IoMsgOption And &HFFFF0000)
             IoMsgOption = IoMsgOption And &HFFFF
             gCtl.Ctl(CTL.BTNESC).ctl.Visible = intFlagOption And &H20000
             gCtl.Ctl(CTL.BTNOK).ctl.Visible = intFlagOption And &H10000
@@ -207,6 +208,7 @@ Module wScaricoOlioManuale
 
                 Case STS.init
                     app_TogliControlli(fMain, False)
+                    blnToggle = False
                     ' blnLoop keeps the loop running, so the next state executes in this same call
                     ' without waiting for another event.
                     blnLoop = True
@@ -244,9 +246,8 @@ Module wScaricoOlioManuale
                         End If
                     End If
                 Case STS.WAITUSER_TOGGLE
-                    ' Static, so the value survives between calls and OK presses alternate between
-                    ' open (4) and close (5). It starts from False only on first use.
-                    Static blnToggle As Boolean = False
+                    ' Module level, so the value survives between calls and OK presses alternate between
+                    ' open (4) and close (5). It is reset to False at init.
                     ' User input is a control index. Out-of-range indices and presses on hidden
                     ' buttons are ignored.
                     If intUserInput > -1 And intUserInput < CTL.last Then

@@ -145,7 +145,7 @@ Module wSetTankTare
 
                 Case FSID.SET_TANK_TARE_INPUT
                     app_PageSign("TT1")
-                    gCtl.Ctl(CTL.TXTTARE).ctl.Text = app_ValVideo(DIMENSION.PESO, gauDat(0).s)
+                    gCtl.Ctl(CTL.TXTTARE).ctl.Text = app_ValVideo(IIf(gidMetrica = GMETRICA.EN, DIMENSION.PESOK, DIMENSION.PESO), gauDat(0).s)
                     gCtl.Ctl(CTL.LBLTITLE).ctl.Visible = True
                     gCtl.Ctl(CTL.LBTARE).ctl.Visible = True
                     gCtl.Ctl(CTL.TXTTARE).ctl.Visible = True
@@ -282,6 +282,10 @@ DO_CASE:
                                 Else
 
                                     app_MsgBox(True, MSGBOXTYP.ALARM, lng_Gets(IDS.Dati_errati), 1000)
+                                    gCtl.Ctl(CTL.BTNOK).ctl.Visible = True
+                                    gCtl.Ctl(CTL.BTNESC).ctl.Visible = True
+                                    gCtl.Ctl(CTL.TXTTARE).ctl.Focus()
+                                    intSts = STS.INPUT_USER
 
                                 End If
 

@@ -247,6 +247,10 @@ Module wTankRefill
                     '    
                     ' Predispongo font1 per ...1 
                     ' Predispongo font2 per ...2 e tengo conto del font per .. 0
+                    If FontLabel2 IsNot Nothing AndAlso gCtl.Ctl(CTL.LBLTITLE).ctl.Font Is FontLabel2 Then
+                        gCtl.Ctl(CTL.LBLTITLE).ctl.Font = FontLabel1
+                        FontLabel2.Dispose()
+                    End If
                     FontLabel2 = New Font("Arial", 11, FontStyle.Bold)
                     ' Save the original font before replacing it, so it can be restored when the
                     ' phase ends.
@@ -544,7 +548,7 @@ entrypoint:
             Case STS.EWID_WAITUSER
                 If btn > -1 And btn < CTL.last Then
                     ' A press is passed to the IO side only if that button was made visible by the
-                    ' message flags. The state returns to WAITPHASE on any button index in range.
+                    ' message flags. The state returns to WAITPHASE only after such a press.
                     If gCtl.Ctl(btn).ctl.Visible Then
                         If gblnMsgBoxView Then app_MsgBox(False, MSGBOXTYP.INFO, "")
                         gCtl.Ctl(CTL.BTNOK).ctl.Visible = False
@@ -555,8 +559,8 @@ entrypoint:
                             Case CTL.BTNESC
                                 io_SetValue(IOTODLL.AD_USER, 2)
                         End Select
+                        intSts = STS.WAITPHASE
                     End If
-                    intSts = STS.WAITPHASE
                 End If
                 '
                 ' s t a m p a   d i   s o l i t o   L A Y O U T
@@ -614,6 +618,10 @@ entrypoint:
                 fMain.lblDbg2.Visible = False
                 If gblnMsgBoxView Then app_MsgBox(False, MSGBOXTYP.INFO, "")
                 If gblnPrgBarView Then app_ProgressBar(False, PROGRESSTYP.SETUP, 0)
+                If FontLabel2 IsNot Nothing AndAlso gCtl.Ctl(CTL.LBLTITLE).ctl.Font Is FontLabel2 Then
+                    gCtl.Ctl(CTL.LBLTITLE).ctl.Font = FontLabel1
+                    FontLabel2.Dispose()
+                End If
 
                 io_GoProcedure(IOPROC.IDLE)
                 ' -1 matches no state, so later calls do nothing until a new INIT.

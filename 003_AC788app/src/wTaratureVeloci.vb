@@ -134,6 +134,7 @@ stsnext:
                 If intKey > -1 Then
                     Select Case intKey
                         Case CTL.BTNESC
+                            gblnAbortUser = True
                             io_SetValue(IOTODLL.AD_USER, 2)
                             ' WAITPHASE has no case, so only the completion message moves the page
                             ' on.

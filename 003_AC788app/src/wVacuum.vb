@@ -717,9 +717,10 @@ Module wVacuum
                                     io_SetValue(IOTODLL.AD_USER, 1) 'sanetpause sonda remove
                                 Case CTL.BTNESC
                                     io_SetValue(IOTODLL.AD_USER, 2) 'uscita forzata ok su change retract
-                                    gblnAbortUser = True
+                                    If Not blnEWID Then gblnAbortUser = True
                                     intSts = STS.LAYOUTFINALE
                             End Select
+                            blnEWID = False
                             intSts = STS.WAITPHASE
                             'temination
                             If intOldSts > 0 Then
@@ -768,7 +769,8 @@ Module wVacuum
                     'attendo input utente per fine Procedura cascata
                     ' faccio partire interno con  ok
                     If intKeyPC > INVALIDO Then
-                        If gblnDbAutoSelected Or gblnDbPersonalSelected Then
+                        If (gblnDbAutoSelected Or gblnDbPersonalSelected) _
+                        And Not gblnAsanetProcedure Then
                             Select Case intKeyPC
                                 Case CTL.BTNOK
                                     ' OK clears both selection flags, which is the deletion the

@@ -99,12 +99,12 @@ Module wwAutomatic
 					PagReturn = app_GotoPag(PAG.ASANET)
 				Else
 					PagReturn = app_GotoPag(PAG.STBY)
-				End If
 				
-				If gblnPelveBexProcedurePDF = True Then
-					PagReturn = app_GotoPag(PAG.PELVEBEX)
-				Else
-					PagReturn = app_GotoPag(PAG.STBY)
+					If gblnPelveBexProcedurePDF = True Then
+						PagReturn = app_GotoPag(PAG.PELVEBEX)
+					Else
+						PagReturn = app_GotoPag(PAG.STBY)
+					End If
 				End If
 				
 		End Select

@@ -67,7 +67,11 @@ Public Class clsLblMobile
         Dim sf As New StringFormat
 
         g.Clear(BackColor)
-        If m_blnFrame Then g.DrawRectangle(New Pen(m_FrameColor), 0, 0, w, h)
+        If m_blnFrame Then
+            Using pn As New Pen(m_FrameColor)
+                g.DrawRectangle(pn, 0, 0, w, h)
+            End Using
+        End If
         If m_blnFrame3D Then
             ' Raised bevel as clsEditMobile draws it: grey/black outer edge, white/grey inner edge.
             g.DrawLine(Pens.Gray, 0, 0, w, 0)
@@ -81,7 +85,9 @@ Public Class clsLblMobile
         End If
         sf.Alignment = m_saTextAlignHor
         sf.LineAlignment = m_saTextAlignVer
-        g.DrawString(Text, Font, New SolidBrush(ForeColor), New RectangleF(2, 2, w - 3, h - 3), sf)
+        Using br As New SolidBrush(ForeColor)
+            g.DrawString(Text, Font, br, New RectangleF(2, 2, w - 3, h - 3), sf)
+        End Using
         sf.Dispose()
     End Sub
 End Class

@@ -1603,6 +1603,7 @@ Module modAppLayout
         g.ReleaseHdc(whdc)
         g.Dispose()
         bmp.Save(strnf & ".jpg", System.Drawing.Imaging.ImageFormat.Jpeg)
+        bmp.Dispose()
         If blnmsgbox Then
             MessageBox.Show("saved image: " & vbNewLine & strnf)
         End If
@@ -1622,6 +1623,7 @@ Module modAppLayout
         g.Dispose()
         Dim strImm As String = "immagine.jpg"
         bmp.Save(strImm, System.Drawing.Imaging.ImageFormat.Jpeg)
+        bmp.Dispose()
         MessageBox.Show("Immagine salvata: " & strImm)
     End Sub
 

@@ -939,7 +939,7 @@ Module wFlush
                     If intUserOption > -1 Then
                         ' Only OK clears the selected vehicle record. Esc, or any other option,
                         ' keeps it. Both go to done.
-                        If gblnDbAutoSelected Or gblnDbPersonalSelected Then
+                        If (gblnDbAutoSelected Or gblnDbPersonalSelected) And Not gblnAsanetProcedure Then
                             Select Case intUserOption
                                 Case CTL.BTNOK
                                     gblnDbAutoSelected = False

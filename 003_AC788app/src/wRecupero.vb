@@ -725,7 +725,7 @@ Module wRecupero
                             If gblnMsgBoxView Then app_MsgBox(False)
                             ' Any visible button closes the final screen. Only Ok also drops the
                             ' vehicle database selection.
-                            If gblnDbAutoSelected Or gblnDbPersonalSelected Then
+                            If (gblnDbAutoSelected Or gblnDbPersonalSelected) And Not gblnAsanetProcedure And gblnAbortProcId <> ERRORS.ERROR_ABORT_ASANET Then
                                 Select Case intKeyPc
                                     Case CTL.BTNOK
                                         gblnDbAutoSelected = False

@@ -79,11 +79,7 @@ Module wwCharge
 				If gblnAsanetProcedure = True Then
 					gblnAsanetProcedure = False
 					PagReturn = app_GotoPag(PAG.ASANET)
-				Else
-					PagReturn = app_GotoPag(PAG.STBY)
-				End If
-				
-				If gblnPelveBexProcedurePDF = True Then
+				ElseIf gblnPelveBexProcedurePDF = True Then
 					PagReturn = app_GotoPag(PAG.PELVEBEX)
 				Else
 					PagReturn = app_GotoPag(PAG.STBY)

@@ -199,6 +199,7 @@ stsnext:
                         Case CTL.BTNESC
                             ' A value of 2 asks the procedure to abort and 1 confirms, the same
                             ' codes as in WAITUSER.
+                            gblnAbortUser = True
                             io_SetValue(IOTODLL.AD_USER, 2)
                             intSts = STS.WAITPHASE
                         Case CTL.BTNOK
@@ -250,6 +251,7 @@ stsnext:
                 If intKey > -1 Then
                     Select Case intKey
                         Case CTL.BTNESC
+                            gblnAbortUser = True
                             io_SetValue(IOTODLL.AD_USER, 2)
                             intSts = STS.WAITPHASE
 

@@ -31,7 +31,7 @@ Public Class AppPages
         Assert.Equal(AC788app.modApp.PAG.init, AC788app.modApp.gPag)
     End Sub
 
-    ' A weight with three decimals: the hundredths cut, then 0 or 5 (in pounds for EN).
+    ' A weight with three decimals: the hundredths cut, then 0 or 5 (in pounds for EN); the scale's reading alike.
     <Fact>
     Public Sub ValVideo_WeightToTheHalfHundredthBelow_KgAndPounds()
         Dim old = AC788app.modApp.gidMetrica
@@ -39,6 +39,7 @@ Public Class AppPages
         Try
             AC788app.modApp.gidMetrica = AC788app.modApp.GMETRICA.EU
             Assert.Equal({"0.525", "1.230", "1.235", "0.500"}, {0.525F, 1.234F, 1.237F, 0.5F}.Select(shown))
+            Assert.Equal({"0.525", "1.235"}, {0.525F, 1.237F}.Select(Function(v) AC788app.modIo.Io_strConvert(AC788app.modIo.ADCVAL.B1_REFRIGERANTE, v).Replace(",", ".")))
             AC788app.modApp.gidMetrica = AC788app.modApp.GMETRICA.EN
             Assert.Equal("1.155", shown(0.525F))                                      ' 1.157 lb
         Finally

@@ -73,6 +73,15 @@ Public Class DbJobs
         Keys(13)
         Assert.Equal(0, AC788app.uDbaseP.lstLoghi.Items.Count)
         Assert.Single(File.ReadAllLines(csv))                                ' the header line alone
+        ' A ";" typed in a field stays in that field: the charge is not shifted.
+        Open(AC788app.modApp.PAG.D22)
+        For Each t In {(1, "LANCIA"), (3, "Ypsilon;2011"), (5, "100"), (7, "480"), (9, "")}
+            AC788app.modAppLayout.gCtl.Ctl(t.Item1).ctl.Text = t.Item2
+        Next
+        Keys(13)
+        Open(AC788app.modApp.PAG.D21)
+        Keys(13)
+        Assert.Equal({"LANCIA", "Ypsilon,2011", "480"}, Vehicle())
         File.Delete(csv)
     End Sub
 

@@ -117,7 +117,7 @@ Public Class ServerTests
                     p.StandardInput.Write("ns=ac788peer$$; v=ac$$; ip netns add $ns; ip link add $v type veth peer name ${v}p netns $ns
 ip addr add 10.77.0.1/24 dev $v; ip link set $v up; ip -n $ns addr add 10.77.0.2/24 dev ${v}p; ip -n $ns link set ${v}p up
 for p in 3004 3014 3002; do
-  ip netns exec $ns sh -c ""timeout 5 nc -u -l -W 1 $((p+1)) & sleep 0.5; printf SPXACSTATION#UDP | nc -u -q0 10.77.0.1 $p; wait""; echo
+  ip netns exec $ns sh -c ""timeout 5 nc -u -l -W 1 $((p+1)) & sleep 0.5; printf HELLO | nc -u -q0 10.77.0.1 $p; printf SPXACSTATION#UDP | nc -u -q0 10.77.0.1 $p; wait""; echo
 done
 ip link del $v; ip netns del $ns
 ")
@@ -164,10 +164,11 @@ ip link del $v; ip netns del $ns
                               "AC788#W#SE#I#1#1#ResultDataFile.xml#4#AC788#W#SE#D#<r/>", "AC788#W#SE#NO",
                               "AC788#W#SEDXP#I#1#1#ResultIXTEVIO.xml#4#AC788#W#SEDXP#D#<x/>", "AC788#W#SEDXP#NO",
                               "AC788#W#LA#OK#none.exe", "AC788#W#LA#ERR", "AC788#W#OSPROGRAM#INIT",
-                              "AC788#W#DT#ERR", "AC788#W#DT#ERR", "AC788#W#ERR", "AC788#W#ERR"},
+                              "AC788#W#DT#ERR", "AC788#W#DT#ERR", "AC788#W#DT#ERR", "AC788#W#ERR", "AC788#W#ERR"},
                              Talk(4007, "AC788#W#COMUNICATION", "AC788#W#UL", "AC788#W#SN#" & SN, "AC788#W#TA", "AC788#W#SE", "AC788#W#SE",
                                   "AC788#W#SEDXP", "AC788#W#SEDXP", "AC788#W#LA#\NANDFlash\ac\#none.exe", "AC788#W#LA", "AC788#W#OSPROGRAM",
-                                  "AC788#W#DT#A#31#02#2024#10#00", "AC788#W#DT#A#01#01#2050#10#00", "AC788#W#XX", "HELLO"))
+                                  "AC788#W#DT#A#31#02#2024#10#00", "AC788#W#DT#A#01#01#2050#10#00", "AC788#W#DT#A#1.2.3#01#2024#10#00",
+                                  "AC788#W#XX", "HELLO"))
             End Sub)
     End Sub
 

@@ -132,16 +132,17 @@ Public Class FunctionsMenu
         Menu("", "Right", "3")
         See("!Sostituire_filtro?") : app.Press("Return")
         See("!Sostituire_filtro!") : app.Press("Return")
-        For Each serial In {"0799" & number.ToString("X6"), "0788" & number.ToString("X6")}  ' another type, then this unit's
+        For Each serial In {"0788" & number.ToString("X5") & ".", "0799" & number.ToString("X6"), "0788" & number.ToString("X6")}  ' not hex, another type, then this unit's
             See("!Numero_seriale_filtro")
             Assert.True(app.Until(Function() Not app.Shown("!Errato"), 15))
             Threading.Thread.Sleep(1000)                              ' the page set up: it takes keys
             app.Press(Enumerable.Repeat("BackSpace", 10).Prepend("End").ToArray)
             For Each c In serial                                      ' a pause between keys: no multi-tap letters
-                app.Press(c.ToString) : Threading.Thread.Sleep(1200)
+                app.Press(If(c = "."c, "period", c.ToString)) : Threading.Thread.Sleep(1200)
             Next
             app.Press("Return")
             If serial.StartsWith("0799") Then See("!Numero_di_serie", "!Errato") : Threading.Thread.Sleep(3500) : app.Press("Return")   ' the alarm set up
+            If serial.EndsWith(".") Then See("!Numero_seriale_non_completo") : Threading.Thread.Sleep(3500) : app.Press("Return")
         Next
         See("!Procedura_completata") : app.Press("Return")
         Assert.Equal(number, CInt(UnitApp.SimValue("FilterSerial")))
@@ -392,6 +393,9 @@ Public Class ProductionMenu
         Dim from = app.Log.Length
         Menu(Development, "1")
         See("Number of cycles: ")
+        app.Press("1", "2", "3", "4", "5", "6", "7", "8", "9", "0", "1", "Return")   ' more than an Integer holds
+        See("Wrong Value") : Threading.Thread.Sleep(2500)
+        See("Number of cycles: ")
         app.Press("1", "Return")
         See("Reset Counter of Cycles Completed?") : app.Press("Return")
         Assert.True(app.WaitShown("Test Finished!", 60))              ' a cycle between two 15 s pauses
@@ -418,7 +422,9 @@ Public Class ProductionTestsAtBoot
             Assert.True(app.WaitShown("!Modalita_automatica?", 60))
             app.Press("Escape")                                       ' the tare entered
             Assert.True(app.WaitShown("!Tara", 15))
-            app.Press("End", "BackSpace", "6", "period", "5", "Return")
+            app.Press("End", "BackSpace", "Return")                   ' no tare: refused, then entered
+            Assert.True(app.WaitShown("!Dati_errati", 15)) : Threading.Thread.Sleep(2000)
+            app.Press("6", "period", "5", "Return")
             Assert.True(app.WaitShown("!Procedura_completata", 15)) : app.Press("Return")
             Assert.True(app.WaitShown("!Premere_OK_per_aprire_le_elettrovalvole", 15)) : app.Press("Return")
             Assert.True(app.WaitShown("!Premere_ok_per_accendere_il_compressore", 15)) : app.Press("Escape")

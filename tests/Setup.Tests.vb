@@ -344,15 +344,16 @@ Public Class SetupJobs
 
     <Fact>
     Public Sub Video_OkHandsTheChosenVideoToThePlayer()
-        Keep("SDMemory/Multimedia/AC788_EN_0003_Recovery.wmv", "NANDFlash/ac/player.exe")
+        Keep("SDMemory/Multimedia/AC788_EN_0003_Recovery.wmv", "SDMemory/Multimedia/Intro.wmv", "NANDFlash/ac/player.exe")
         Directory.CreateDirectory("SDMemory/Multimedia")
         File.WriteAllText("SDMemory/Multimedia/AC788_EN_0003_Recovery.wmv", "")
+        File.WriteAllText("SDMemory/Multimedia/Intro.wmv", "")                      ' a name without the four fields
         If saved("NANDFlash/ac/player.exe") Is Nothing Then                          ' where start.sh puts it
             File.Copy(Path.Combine(Path.GetDirectoryName(New Uri(GetType(SetupJobs).Assembly.CodeBase).LocalPath), "../../../../stubs/player/bin/Debug/net48/player.exe"), "NANDFlash/ac/player.exe")
         End If
         Open(AC788app.modApp.PAG.MENUFUNCTIONS)
         Keys(53)                                                                     ' video: the list
-        Assert.Equal({"Recovery"}, Rows())
+        Assert.Equal({"Recovery", "Intro"}, Rows())
         Keys(13)
         Dim cmd = Function(d As String)                                              ' a process's arguments
                       Try : Return File.ReadAllText(d & "/cmdline").Split(ChrW(0)) : Catch : Return {""} : End Try

@@ -187,6 +187,11 @@ Public Class UpdaterTests
             Key(updAC788.frmMain.CTL.BTNOK)
             Assert.Equal("!Set_Date_Time_Error", shown.Last())
             Assert.Equal(2049, Chip().Year)
+            ' So is an empty month (the page stays on the date): the chip keeps its date, no month 0.
+            f.txtmDD.Text = "02" : f.txtmMO.Text = "" : f.txtmYY.Text = "2049" : f.txtmHH.Text = "04" : f.txtmMM.Text = "05"
+            Key(updAC788.frmMain.CTL.BTNOK)
+            Assert.Equal("!Set_Date_Time_Error", shown.Last())
+            Assert.Equal(3, Chip().Month)
         Finally
             caps(0) = caps(0) Or (1 << 25)
             capset(hdr, caps)

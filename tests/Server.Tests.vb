@@ -219,12 +219,13 @@ ip link del $v; ip netns del $ns
             Sub()
                 File.WriteAllText("NANDFlash/ac/A1_2_x_AsanetResult.xml", "<r/>")
                 File.WriteAllText("NANDFlash/ac/A1_2.STOP", "")
-                Dim r = Talk(4001, "AC788#R#SN", "SPXACSTATION#USB", Frame("ASALIST", "NANDFlash\ac\AsanetServices.txt", "A1/2;New"), "AC788#W#XX",
+                Dim r = Talk(4001, "AC788#R#SN", "SPXACSTATION#USB", Frame("ASALIST", "NANDFlash\ac\AsanetServices.txt", "A1/2;New"),
+                             Frame("ASALIST", "AsanetServices.txt", "A3/4;New"), "AC788#W#XX",
                              "AC788#W#SE#A1_2_x_AsanetResult.xml#OK")
                 Assert.Equal("AC788#R#SN#" & SN & "#" & File.ReadAllLines("Windows/osversion")(1).Replace(" ", ""), r(0)) ' the serial alone, no error after it
-                Assert.Equal({"SPXACSTATION#USB#AC788PRO#" & SN, "AC788#W#ASALIST#OK", "AC788#W#ERR", ""}, r.Skip(1))
+                Assert.Equal({"SPXACSTATION#USB#AC788PRO#" & SN, "AC788#W#ASALIST#OK", "AC788#W#ASALIST#OK", "AC788#W#ERR", ""}, r.Skip(1))
                 Assert.Equal({"AsanetServices.txt"}, Files("NANDFlash/ac"))
-                Assert.Equal("A1/2;New", File.ReadAllText("NANDFlash/ac/AsanetServices.txt"))
+                Assert.Equal("A3/4;New", File.ReadAllText("NANDFlash/ac/AsanetServices.txt")) ' a bare name too: in the app's folder
             End Sub)
     End Sub
 
@@ -239,6 +240,13 @@ ip link del $v; ip netns del $ns
             Threading.Thread.Sleep(300)
             Assert.Equal(1, File.ReadAllLines("/proc/net/tcp").Count(Function(l) l.Contains(":" & port.ToString("X4") & " 00000000:0000 0A")))
         Next
+        ' A replaced listener's thread ends once a newer one takes a client: clients add no threads.
+        Dim threads = Function() CInt(File.ReadAllLines("/proc/self/status").First(Function(l) l.StartsWith("Threads:")).Substring(8).Trim)
+        Dim before = threads()
+        For client = 1 To 10
+            Talk(4001, "AC788#R#SN")
+        Next
+        Assert.InRange(threads(), 0, before + 4)
     End Sub
 
 End Class

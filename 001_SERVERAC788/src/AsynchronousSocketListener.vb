@@ -80,10 +80,10 @@ Class AsynchronousSocketListener
             gblnAppKilled = False
             ' Start an asynchronous socket to listen for connections.
 
-            listener.BeginAccept(New AsyncCallback(AddressOf AcceptCallback), listener)
+            Dim result As IAsyncResult = listener.BeginAccept(New AsyncCallback(AddressOf AcceptCallback), listener)
 
             ' Set the event to nonsignaled state.
-            While 1
+            While result.AsyncState Is listener ' until a relaunch replaces this listener
                 allDone.Reset()
                 ' Wait until a connection is made before continuing.
                 allDone.WaitOne()

@@ -92,7 +92,7 @@ Class AsynchronousSocketListenerAsanet
 
             Dim result As [IAsyncResult] = listenerAsanet.BeginAccept(New AsyncCallback(AddressOf AcceptCallback), listenerAsanet)
 
-            Do While (1)
+            Do While result.AsyncState Is listenerAsanet ' until a relaunch replaces this listener
                 ' Set the event to nonsignaled state.
                 allDone.Reset()
 
@@ -145,6 +145,7 @@ Class AsynchronousSocketListenerAsanet
                 handler.Shutdown(SocketShutdown.Both)
                 handler.Close()
                 handler = Nothing
+                gHandlerAsanet = Nothing
             End If
 
             LaunchListeningAsanet()
@@ -311,6 +312,7 @@ Class AsynchronousSocketListenerAsanet
                             Case "SE"
                                 If (arraySplit(4) = "OK") Then
                                     'Elimino il file trasferito
+                                    arraySplit(3) = Path.GetFileName(arraySplit(3))
                                     If (IO.File.Exists("NANDFlash\ac\" & arraySplit(3))) Then
                                         File.Delete("NANDFlash\ac\" & arraySplit(3))
                                     End If
@@ -331,7 +333,8 @@ Class AsynchronousSocketListenerAsanet
                                     If (arraySplit.Length > 6) And arraySplit(3) = "I" Then
                                         'Verifico Header
                                         If arraySplit(8) = "AC788" And arraySplit(9) = "W" And arraySplit(10) = "ASALIST" And arraySplit(11) = "D" Then
-                                            'Elimino
+                                            'Elimino (the list is kept in the app's folder, where the app reads it)
+                                            arraySplit(6) = "NANDFlash\ac\" & Path.GetFileName(arraySplit(6))
                                             If (System.IO.File.Exists(arraySplit(6))) Then
                                                 System.IO.File.Delete(arraySplit(6))
                                             End If
@@ -377,7 +380,7 @@ Class AsynchronousSocketListenerAsanet
 
                                             'Elimina file stop
                                             Dim strOrder As String = arraySplit(5)
-                                            strOrder = strOrder.Replace("/", "_")
+                                            strOrder = Path.GetFileName(strOrder.Replace("/", "_"))
                                             fInf = strSystemPath & strOrder & ".STOP"
                                             If (System.IO.File.Exists(fInf)) Then
                                                 System.IO.File.Delete(fInf)
@@ -450,6 +453,7 @@ Class AsynchronousSocketListenerAsanet
             ' Retrieve the handler socket
             ' from the asynchronous state object.
             handler = CType(ar.AsyncState, Socket)
+            handler.EndSend(ar)
             state.workSocketAsanet = handler
             ' Read data from the remote device.
             handler.BeginReceive(state.bufferAsanet, 0, 10240, 0, New AsyncCallback(AddressOf ReadCallback), state)

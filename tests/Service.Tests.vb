@@ -189,7 +189,10 @@ Public Class ServiceMenu
         UnitApp.Sim("ScaleDrift", "4")                                ' 4 g on the tank scale: 0.004 kg
         Menu(Service, "1", "2")
         See("!Taratura_bilancia_bombola")
-        app.Press("End", "BackSpace", "2", "Return")                  ' 2 kg
+        app.Press("End", "BackSpace", "Return")                       ' no weight: refused, the first still asked
+        See("!Il_valore_non_e_corretto") : Threading.Thread.Sleep(2500)
+        See("!Appoggiare_il_primo_peso_di_riferimento !ed !inserire_il_valore !Premere_OK_per_confermare")
+        app.Press("2", "Return")                                      ' 2 kg
         See("!Appoggiare_il_secondo_peso_di_riferimento !ed !inserire_il_valore !Premere_OK_per_confermare")
         app.Press("1", "2", "Return")                                 ' 12 kg
         See("!Taratura_completata") : app.Press("Return")
@@ -402,6 +405,21 @@ Public Class ProductionMenu
         app.Press("Return")
         Assert.NotEqual(-1, Traced(from, "post VALUE 8 1"))
         Assert.Equal("1.00", LibValue("fCompressorHpCycleTestCounter"))
+        ' Aborted (STOP) with a vehicle picked: OK clears its data, so the next abort no longer asks.
+        app.Standby() : app.Press("F6") : See("!DB_personale")
+        app.Press("1") : See("!Ok")
+        app.Press("8", "8", "8", "Return") : See("VOLKSWAGEN")
+        app.Press("Return") : See("VOLKSWAGEN-Golf V 2003-2008")
+        app.Press("Return") : See("!Olio_usato")
+        For Each asked In {True, False}
+            app.Standby() : Menu(Development, "1")
+            See("Number of cycles: ") : app.Press("1", "Return")
+            See("Reset Counter of Cycles Completed?") : app.Press("Return")
+            See("Cycle In Progress...") : app.Press("F8")
+            See("!Chp_Test_Deleted")
+            Assert.Equal(asked, app.Shown("!Cancellare_dati_veicolo? !Esc = !No; !Ok = !Si"))
+            app.Press(If(asked, "Return", "Escape"))
+        Next
     End Sub
 End Class
 

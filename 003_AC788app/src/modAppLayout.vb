@@ -917,7 +917,7 @@ Module modAppLayout
                 ' from the key: OK 5, H1 71, H2 137, ESC 254. H0 keeps the caller's x.
                 gCtl.Ctl(id).Tag = id
                 gCtl.Ctl(id).typ = CTLTYP.BTN
-                i = app_AddCtl(id, btnmap)
+                i = app_AddCtl(id, IIf(btnmap = BTNHORMAP.last, -1, btnmap))
                 Select Case btnmap
                     Case BTNHORMAP.OK
                         x = 5

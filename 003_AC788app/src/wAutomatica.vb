@@ -1086,10 +1086,9 @@ OUTPROCFIN: '*** procedura finita
             End Select
 
             If intMsgId = IOMSG._ERROR Or intMsgId = IOMSG._WARNING Then
-                ' intMsgParam was already masked to its low 16 bits before the loop, so intRow is
-                ' zero here and both keys are hidden. The warning cases below show again only the
-                ' keys each one needs, and any other error or warning leaves both hidden.
-                intRow = intMsgParam And (Not &HFFFF)
+                ' intMsgParam was already masked to its low 16 bits before the loop, so intRow keeps
+                ' the key flags taken there. The warning cases below also show the keys each needs.
+                intRow = intRow Or (intMsgParam And (Not &HFFFF))
                 intMsgParam = intMsgParam And &HFFFF
 
 

@@ -701,10 +701,15 @@ Module wCompressorHpCycleTest
 
                 Case STS.WAITFINALE
 
-                    ' Any visible control ends the test. The page change is requested first, then
+                    ' Any visible control ends the test. OK where the end asked about the vehicle
+                    ' data also clears that selection. The page change is requested first, then
                     ' the io flow is stopped in the result state and AD_USER gets DISABLECOMP.
                     If intDatId > -1 And intDatId < CTL.last Then
                         If gCtl.Ctl(intDatId).ctl.Visible Then
+                            If intDatId = CTL.BTNOK And gblnAbortProcId <> 3 And Not gblnAsanetProcedure Then
+                                gblnDbAutoSelected = False
+                                gblnDbPersonalSelected = False
+                            End If
                             If gblnMsgBoxView Then app_MsgBox(False, MSGBOXTYP.INFO)
                             gCtl.Ctl(CTL.BTNOK).ctl.Visible = False
                             gCtl.Ctl(CTL.BTNESC).ctl.Visible = False

@@ -229,10 +229,6 @@ Module wTaratureIO
                                 intNxtAu = modApp.app_GotoPag(modApp.gPagp)
                                 intSts = STS.done
                             Case CInt(CTL.BTNOK)
-                                ' The prompt switches to the second weight before the input is
-                                ' checked.
-                                modAppLayout.gCtl.Ctl(CInt(CTL.LBLMSGVAL)).ctl.Text = strMsgVal
-                                modAppLayout.gCtl.Ctl(CInt(CTL.LBLMSGVAL)).ctl.Height = 58
                                 modAppLayout.gCtl.Ctl(CInt(CTL.TXTVAL)).ctl.Focus()
                                 ' Only trailing spaces are trimmed, and a comma is accepted as the
                                 ' decimal separator, e.g. "2,5" becomes "2.5". Empty, non-numeric
@@ -282,6 +278,9 @@ Module wTaratureIO
                                 sngRiferimento = -1
 
                                 modAppLayout.gCtl.Ctl(CInt(CTL.TXTVAL)).ctl.Text = ""
+                                ' The prompt switches to the second weight once the first is taken.
+                                modAppLayout.gCtl.Ctl(CInt(CTL.LBLMSGVAL)).ctl.Text = strMsgVal
+                                modAppLayout.gCtl.Ctl(CInt(CTL.LBLMSGVAL)).ctl.Height = 58
                                 intSts = STS.INPUTGAIN
 
                         End Select
